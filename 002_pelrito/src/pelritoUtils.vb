@@ -367,9 +367,15 @@ Namespace Global
 
         Public Function GetMyMasterConsoleRootFolder(sCompany As String) As String
             Dim sBase As String = GetMyDaldarixFolder()
-            If ExtractMasterCompanyName(sBase) = sCompany Then Return sBase
+            Dim sName As String = sCompany & " DaldaRix"
+            If String.Equals(LastPart(sBase), sName, StringComparison.OrdinalIgnoreCase) Then Return sBase
             If ExtractMasterCompanyName(sBase) <> "" Then sBase = ParentFolder(sBase)
-            Return sBase & "\" & sCompany & " DaldaRix"
+            ' The folder as it is spelt on disk ("Daldarix" or "DaldaRix"), else "<Company> DaldaRix".
+            If Directory.Exists(sBase) Then
+                Dim sFound As String = Directory.GetDirectories(sBase).FirstOrDefault(Function(d) String.Equals(LastPart(d), sName, StringComparison.OrdinalIgnoreCase))
+                If sFound IsNot Nothing Then Return sFound
+            End If
+            Return sBase & "\" & sName
         End Function
 
         ' The company of a path inside a "<Company> DaldaRix" folder, else "".

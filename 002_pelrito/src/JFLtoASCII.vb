@@ -58,10 +58,9 @@ Public Class JFLtoASCII
         Return File.ReadAllLines(sForm).Where(Function(s) pelritoUtils.ExtractJSONfield("FieldName", s) <> "").ToList
     End Function
 
-    ''' <summary>A job header like the one JFLtoXML writes: the job name, user and company.</summary>
+    ''' <summary>A job header: the job (file) name, user and company.</summary>
     Friend Shared Function MkHeader(sJFL As String, sUser As String, sCompany As String) As String
-        Dim sHD As String = pelritoUtils.mkExtendedJobHeader(Path.GetFileNameWithoutExtension(sJFL), "", sUser, "", "", "", "")
-        Return pelritoUtils.UpdateJSONField("Company", sCompany, sHD)
+        Return pelritoUtils.mkExtendedJobHeader(Path.GetFileNameWithoutExtension(sJFL), "", sUser, sCompany, "", "", "")
     End Function
 
     Friend Shared Function Num(d As Double) As String
@@ -99,18 +98,17 @@ Public Class JFLtoASCII
         Return "Area"
     End Function
 
-    ''' <summary>A converter for GPSCOORDSYS-style names: "OSTN" uses the OSTN grid file (index 1), "75"
-    ''' index 2, "ITM" Irish Transverse Mercator (3); otherwise, or when the grid file cannot be set up,
-    ''' the plain British National Grid transformation (0).</summary>
+    ''' <summary>A converter for GPSCOORDSYS-style names, chosen as the desktop converter does: "75" the Irish
+    ''' Grid (index 2), "ITM" Irish Transverse Mercator (3), otherwise the British National Grid through the
+    ''' OSTN grid file (1), C:\DaldaRixLOCAL\Resources\OSTN15.TRN or else [Daldarix]\Resources\OSTN02.TRN.</summary>
     Friend Shared Function NewCoordSys(sCoordSys As String) As UKCoordSys
-        Dim iIndex As Integer = 0
-        If sCoordSys.Contains("OSTN") Then iIndex = 1
+        Dim iIndex As Integer = 1
         If sCoordSys.Contains("75") Then iIndex = 2
         If sCoordSys.Contains("ITM") Then iIndex = 3
         Dim sTRN As String = "C:\DaldaRixLOCAL\Resources\OSTN15.TRN"
         If Not File.Exists(sTRN) Then sTRN = pelritoUtils.GetMyDaldarixFolder() & "\Resources\OSTN02.TRN"
         Dim oCS As New UKCoordSys
-        If Not oCS.SetCoordSystem(iIndex, sTRN) Then oCS.SetCoordSystem(0, "")
+        If Not oCS.SetCoordSystem(iIndex, sTRN) Then Throw New FileNotFoundException("No OSTN grid file for the British National Grid", sTRN)
         Return oCS
     End Function
 
@@ -150,10 +148,7 @@ Public Class JFLtoASCII
     End Function
 
     Private Function QuickCoordSys() As UKCoordSys
-        If _oQuickCoordSys Is Nothing Then
-            _oQuickCoordSys = New UKCoordSys
-            _oQuickCoordSys.SetCoordSystem(0, "")
-        End If
+        If _oQuickCoordSys Is Nothing Then _oQuickCoordSys = NewCoordSys("")
         Return _oQuickCoordSys
     End Function
 
@@ -161,7 +156,7 @@ Public Class JFLtoASCII
 
 #Region "British National Grid <-> WGS84"
 
-    ''' <summary>Easting/northing to X = longitude, Y = latitude, Z = height (plain BNG transformation).</summary>
+    ''' <summary>British National Grid easting/northing/height to X = longitude, Y = latitude, Z = ellipsoidal height.</summary>
     Public Function quickENtoLatLng(pt As pelritoMaths.dPT3d) As pelritoMaths.dPT3d
         Dim dLat, dLng, dAlt As Double
         QuickCoordSys.ENZToLatLngAlt(pt.X, pt.Y, pt.Z, dLat, dLng, dAlt)
@@ -673,9 +668,9 @@ Public Class JFLtoASCII
     ''' </summary>
     Public Sub JFLtoHMDBundle(sJFL As String, sFolder As String)
         Directory.CreateDirectory(sFolder)
-        Dim sFirst As String = File.ReadLines(sJFL).FirstOrDefault
         Dim lHeader As New List(Of String)
-        If sFirst IsNot Nothing AndAlso pelritoUtils.ExtractJSONfield("_CLASS", sFirst) = "" Then lHeader.Add(sFirst)
+        Dim sHeader As String = pelritoUtils.GetJobHeaderLine(sJFL)
+        If sHeader <> "" Then lHeader.Add(sHeader)
         Dim sHMD As String = sFolder & "\" & Path.GetFileNameWithoutExtension(sJFL) & ".HMD"
         pelritoUtils.DeleteFile(sHMD)
         Using oZip As New Ionic.Zip.ZipFile

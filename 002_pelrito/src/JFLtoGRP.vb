@@ -12,15 +12,9 @@ Imports NetTopologySuite.Geometries
 ''' </summary>
 Public Class JFLtoGRP
 
-    ''' <summary>The style of a feature is its class's line in sStyleConfig ("[class]=[colour],[width]")
-    ''' when there is one, else its _STYLE, else Black,1.</summary>
+    ''' <summary>The style of a feature is its class's setting in sStyleConfig ("[class]=[colour],[width]"),
+    ''' else its _STYLE, else Black,1.</summary>
     Public Sub ConvertJFLtoGRP(sJFL As String, sGRP As String, sStyleConfig As String)
-        Dim dStyles As New Dictionary(Of String, String)
-        If sStyleConfig <> "" AndAlso File.Exists(sStyleConfig) Then
-            For Each sLine In File.ReadAllLines(sStyleConfig).Where(Function(s) s.Contains("="))
-                dStyles(pelritoUtils.getCSVField(0, sLine, "=").Trim) = sLine.Substring(sLine.IndexOf("=") + 1).Trim
-            Next
-        End If
         Dim lRecs As List(Of String) = JFLtoASCII.ReadRecords(sJFL).Where(Function(s) pelritoUtils.ExtractJSONfield("_GEOM", s) <> "").ToList
         Dim sHeader As String = "***,128,_CLASS,_FOID"
         Dim lCols As New List(Of String) From {"_CLASS", "_FOID"}
@@ -35,8 +29,8 @@ Public Class JFLtoGRP
         For Each sRec In lRecs
             Dim sWKT As String = pelritoUtils.ExtractJSONfield("_GEOM", sRec)
             oExtent.ExpandToInclude(JFLtoASCII.ReadGeom(sWKT).EnvelopeInternal)
-            Dim sClass As String = pelritoUtils.ExtractJSONfield("_CLASS", sRec)
-            Dim sStyle As String = If(dStyles.ContainsKey(sClass), dStyles(sClass), pelritoUtils.ExtractJSONfield("_STYLE", sRec))
+            Dim sStyle As String = pelritoUtils.GetSetting(pelritoUtils.ExtractJSONfield("_CLASS", sRec), sStyleConfig)
+            If sStyle = "" Then sStyle = pelritoUtils.ExtractJSONfield("_STYLE", sRec)
             lGRP.Add(If(sStyle = "", "Black,1", sStyle) & "," & sWKT)
             lLAY.Add(String.Join(",", lCols.Select(Function(c) JFLtoASCII.Quote(pelritoUtils.ExtractJSONfield(c, sRec)))))
         Next

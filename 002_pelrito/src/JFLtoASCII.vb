@@ -496,7 +496,7 @@ Public Class JFLtoASCII
             Dim sbMIF As New StringBuilder
             sbMIF.AppendLine("Version 300").AppendLine("Charset ""WindowsLatin1""").AppendLine("Delimiter "",""").AppendLine(MIFCoordSys())
             sbMIF.AppendLine("Columns " & lCols.Count)
-            lCols.ForEach(Sub(c) sbMIF.AppendLine("  " & c & " Char(254)"))
+            lCols.ForEach(Sub(c) sbMIF.AppendLine("  " & c.Replace(" ", "_") & " Char(254)"))
             sbMIF.AppendLine("Data")
             Dim sbMID As New StringBuilder
             Dim XY = Function(c As Coordinate) Num(c.X) & " " & Num(c.Y)

@@ -47,7 +47,8 @@ Namespace Global
       End Property
 
       Friend Function asXYZ(sSep As String) As String
-        Return X.ToString("0.000", CultureInfo.InvariantCulture) & sSep & Y.ToString("0.000", CultureInfo.InvariantCulture) & sSep & Z.ToString("0.000", CultureInfo.InvariantCulture)
+        ' at least 3 decimals, up to 9 so that longitude/latitude keep their precision
+        Return X.ToString("0.000######", CultureInfo.InvariantCulture) & sSep & Y.ToString("0.000######", CultureInfo.InvariantCulture) & sSep & Z.ToString("0.000", CultureInfo.InvariantCulture)
       End Function
     End Class
 

@@ -222,7 +222,7 @@ Public Class ConverterTests
         oDB.SimpleQuery("INSERT INTO jobs VALUES ('F1','POINT(100 200 0)','Bob','J1','a'),('F2','POINT(150 260 0)','Bob','J1','b'),('F3','POINT(1 1 0)','Ann','J2','c')")
         Dim sDef As String = Path.Combine(d, "NewJobs.def")
         File.WriteAllLines(sDef, {"SOURCEFILE=" & sDB, "QUERY=SELECT foid, wkt, surveyor, job, note FROM jobs", "CLASS=Survey",
-                                  "USERFIELD=surveyor", "JOBFIELD=job", "WMSURL=http://127.0.0.1:1/wms"})
+                                  "USERFIELD=surveyor", "JOBFIELD=job", "WMS=True"})
         Directory.CreateDirectory(Path.Combine(d, "outbox", "Ann"))
         File.WriteAllText(Path.Combine(d, "outbox", "Ann", "J2.ZMP"), "sent before")
         Dim lMsgs As New List(Of String)
@@ -232,7 +232,7 @@ Public Class ConverterTests
         Dim sJ1 As String = Path.Combine(d, "wmscache", "Bob", "J1", "J1.JFL")
         Assert.Equal("J1", F("Name", File.ReadAllLines(sJ1)(0)))
         Assert.Equal({"F1", "F2"}, Recs(sJ1).Select(Function(s) F("_FOID", s)))
-        Assert.Contains("BOUNDS=100,200,150,260", File.ReadAllLines(Path.Combine(d, "wmscache", "Bob", "J1.wmsreq")))
+        Assert.Equal("100,200,150,260", File.ReadAllText(Path.Combine(d, "wmscache", "Bob", "J1.wmsreq")))
         Assert.False(Directory.Exists(Path.Combine(d, "wmscache", "Ann")))
         Assert.Equal("3 records from NewJobs.def", lMsgs(0))
     End Sub

@@ -31,7 +31,7 @@ Public Class JFLtoSHP
 
     ''' <summary>
     ''' Writes one shapefile set per class into sFolder, named [class] (a class holding more than one
-    ''' geometry kind gets [class]_Point/_Line/_Area). Attributes are _FOID and the fields; with bUseForms
+    ''' geometry kind gets [class]_Point/_Line/_Area). Attributes are FOID (the _FOID) and the fields; with bUseForms
     ''' a class that has a form gets its form's fields (Numeric as numbers, FieldLength as width), and with
     ''' SKIPEXPORTIFNOFORM=1 a class without a form is left out. Returns the number of features written.
     ''' </summary>
@@ -47,7 +47,7 @@ Public Class JFLtoSHP
             Dim lKinds = oClass.GroupBy(Function(o) JFLtoASCII.KindName(o.Geom)).ToList
             For Each oKind In lKinds
                 Dim lRecs As List(Of String) = oKind.Select(Function(o) o.Rec).ToList
-                ' field name in the job file -> dBASE field (names cut to 10 characters, kept unique)
+                ' field name in the job file -> dBASE field (_FOID as FOID, spaces as "_", cut to 10 characters, kept unique)
                 Dim lNames As New List(Of String) From {"_FOID"}
                 If lForm Is Nothing Then
                     lNames.AddRange(JFLtoASCII.AllFieldNames(lRecs).Where(Function(s) Not s.StartsWith("_")))
@@ -56,10 +56,11 @@ Public Class JFLtoSHP
                 End If
                 Dim lFields As New List(Of DbfField)
                 For Each sName In lNames
-                    Dim sDbf As String = Left(sName, 10)
+                    Dim sClean As String = sName.TrimStart("_"c).Replace(" ", "_")
+                    Dim sDbf As String = Left(sClean, 10)
                     Dim n As Integer = 1
                     While lFields.Any(Function(f) f.Name.ToUpper = sDbf.ToUpper)
-                        sDbf = Left(sName, 8) & n.ToString("00") : n += 1
+                        sDbf = Left(sClean, 8) & n.ToString("00") : n += 1
                     End While
                     Dim sFormLine As String = If(lForm Is Nothing, "", lForm.FirstOrDefault(Function(s) pelritoUtils.ExtractJSONfield("FieldName", s) = sName))
                     Dim iLen As Integer = pelritoUtils.ToInt(pelritoUtils.ExtractJSONfield("FieldLength", sFormLine))
@@ -99,7 +100,7 @@ Public Class JFLtoSHP
     ''' <summary>
     ''' Reads a shapefile (its .DBF/.PRJ beside it, same case of extension) into a job file. The class is
     ''' the attribute named by SHPFEATUREFIELD, else the file name. The id is the attribute named by
-    ''' IMPORTCSVFOIDFIELD (moved out of the fields unless DUPLICATEFOIDONIMOPRT), else _FOID, else file
+    ''' IMPORTCSVFOIDFIELD (moved out of the fields unless DUPLICATEFOIDONIMOPRT), else FOID, else file
     ''' name and number; COMPANYNAME goes in front. A geographic .PRJ has its coordinates turned into
     ''' eastings/northings unless MAINTAINSHPLATLNG=1. Multi-part shapes keep their first part.
     ''' </summary>
@@ -130,10 +131,10 @@ Public Class JFLtoSHP
                 If sFOIDField <> "" AndAlso dAttr.ContainsKey(sFOIDField) Then
                     sFOID = dAttr(sFOIDField)
                     If Not _bDuplicateFOID Then dAttr.Remove(sFOIDField)
-                ElseIf dAttr.ContainsKey("_FOID") Then
-                    sFOID = dAttr("_FOID")
+                ElseIf dAttr.ContainsKey("FOID") Then
+                    sFOID = dAttr("FOID")
+                    dAttr.Remove("FOID")
                 End If
-                dAttr.Remove("_FOID")
                 If _sCompanyName <> "" Then sFOID = _sCompanyName & "-" & sFOID
                 Dim sRec As String = "{" & pelritoUtils.mkJSONpair("_FOID", sFOID) & "," & pelritoUtils.mkJSONpair("_CLASS", sClass) & "," &
                     pelritoUtils.mkJSONpair("_GEOM", JFLtoASCII.MkWKT(sKind, lPts))

@@ -102,7 +102,7 @@ Partial Public Class frmExtras
     End Sub
 
 
-    Private Sub lnkBRIRERAHistory_LinkClicked(ByVal sender As Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnkBRIRERAHistory.LinkClicked
+    Private Sub lnkBRIRERAHistory_LinkClicked(ByVal sender As Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnkESBHistory.LinkClicked
         Dim sFolder As String = InputBox("BRIRERA Inbox", "", "C:\Users\jsmith\Documents\Daldarix\CUSTOMERSETUPS\BRIRERA Daldarix\DesktopData\Inbox")
         Dim sPDFFolder As String = InputBox("BRIRERA PDF", "", "C:\inetpub\wwwroot\melratecApp\brirera\exports\PDFs")
         Dim sHistoryFolder As String = InputBox("BRIRERA PDF", "", "C:\daldarix\Docs\WebData\BRIRERA\K-history")

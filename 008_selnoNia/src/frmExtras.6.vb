@@ -36,7 +36,7 @@ Partial Public Class frmExtras
     Private Function CompileUserActivityReport(sTXT As String, sRootFolder As String)
         Dim sFolder = Directory.GetDirectories(sRootFolder)
         Dim oWriter As New StreamWriter(sTXT)
-        For Each dir In sFolder
+        For Each dir As String In sFolder
             Dim sCompanyName = Path.GetFileName(dir)
             Dim sUserfolder = dir & "\K-Users"
             If Not Directory.Exists(sUserfolder) Then

@@ -342,7 +342,7 @@ Partial Public Class frmExtras
 
         Dim srJFLtoRead = New StreamReader(sSourceJFL)
         Dim swJFLtoWRite = New StreamWriter(sNewJFL)
-        Dim sHeader = mkJobHeader("FilteredImport", "System", sCompany)
+        Dim sHeader = frmMaster.mkJobHeader("FilteredImport", "System", sCompany)
         swJFLtoWRite.WriteLine(sHeader)
         Dim iFileCnt As Integer
         Dim iTargetCnt As Integer

@@ -643,17 +643,6 @@ Partial Public Class frmMaster
 
     End Function
 
-    Private Function IsInsideFolder(sFolder As String, sPath As String) As Boolean
-        Try
-            ' The trailing separator keeps a sibling such as C:\queue2 from passing as inside
-            ' C:\queue.
-            Dim sBase As String = Path.GetFullPath(sFolder).TrimEnd("\"c) & "\"
-            Return Path.GetFullPath(sPath).StartsWith(sBase, StringComparison.OrdinalIgnoreCase)
-        Catch ex As Exception
-            Return False
-        End Try
-    End Function
-
     Private Sub BatchCoordUpdate(sAccount As String, sUploadFolder As String, sLocalRoot As String)
         Dim sShortAcct As String = ReplaceFirst(sAccount, "K-", "")
         If IO.Directory.Exists(sUploadFolder) = False Then Exit Sub

@@ -563,7 +563,7 @@ Partial Public Class frmMaster
 
     End Function
 
-    Private Function mkJobHeader(sName As String, sFieldUser As String, sCompany As String) As String
+    Friend Shared Function mkJobHeader(sName As String, sFieldUser As String, sCompany As String) As String
 
         Dim sReturn As String = "{"
 

@@ -1503,6 +1503,7 @@ Public Class clsJFLtoIceDOCX
   End Function
   Public Function ConvertToPdf2(ByVal sPDF As String, sPNG As String) As Boolean
     Dim myDoc As New Spire.Pdf.PdfDocument(sPDF)
+    myDoc.SaveAsImage(0).Save(sPNG, System.Drawing.Imaging.ImageFormat.Png)
     Return True
   End Function
   ''' <summary>

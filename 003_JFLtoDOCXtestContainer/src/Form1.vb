@@ -82,7 +82,7 @@ Public Class Form1
         ' The DOCX is written beside the JFL with only the extension changed.
         DOCXfilename = System.IO.Path.ChangeExtension(JFLfilename, ".DOCX")
 
-        Dim result As Boolean = converter.ConvertJFLtoESBCombined(JFLfilename, docxTemplate, DOCXfilename)
+        Dim result As Boolean = converter.ConvertJFLtoBRIRERACombined(JFLfilename, docxTemplate, DOCXfilename)
 
         docxTemplate = "C:\Users\devuser\Documents\Daldarix\CUSTOMERSETUPS\Gridco Daldarix\Forms\templates\MV Hazard EO Report.docx"
         DOCXfilename = "C:\Users\devuser\Documents\Daldarix\CUSTOMERSETUPS\Gridco Daldarix\DesktopData\Exports\2.docx"

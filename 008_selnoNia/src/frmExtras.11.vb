@@ -68,7 +68,7 @@ Partial Public Class frmExtras
         Dim sFolder As String = InputBox("Enter Forms Folder", , Path.GetDirectoryName(sXLS))
         If sFolder = "" Then Exit Sub
         ' synoTec, laid out beside the console, converts the dictionary into one JSN form per asset.
-        StartNewApp(getAppPath() & "\synoTec.exe", "XLSTOFORMS|" & sXLS & "|" & sFolder, True, True, False)
+        StartNewApp(getAppPath() & "\synoTec.exe", """XLSTOFORMS|" & sXLS & "|" & sFolder & """", True, True, False)
         MessageBox.Show("done")
     End Sub
 

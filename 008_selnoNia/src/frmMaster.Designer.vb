@@ -97,8 +97,6 @@ Partial Public Class frmMaster
         '
         'frmMaster
         '
-        Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
-        Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.ClientSize = New System.Drawing.Size(784, 561)
         Me.Controls.Add(Me.chkAutomationOn)
         Me.Controls.Add(Me.lblRefresh)

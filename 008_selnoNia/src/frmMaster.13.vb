@@ -24,6 +24,7 @@ Partial Public Class frmMaster
     End Sub
 
     Private Sub frmMaster_Resize(sender As Object, e As EventArgs) Handles MyBase.Resize
+        If WindowState = FormWindowState.Minimized Then Return
         Dim iHeight As Integer = (ClientSize.Height - lstActions.Top - 34) \ 2
         lstActions.SetBounds(12, lstActions.Top, ClientSize.Width - 24, iHeight)
         txtProgress.SetBounds(12, lstActions.Bottom + 6, ClientSize.Width - 24, iHeight)

@@ -1074,6 +1074,8 @@ Public Class clsJFLtoIceXLSX
         If File.Exists(sLocalJPGname) Then Return sLocalJPGname
         Dim sMapref As String = "http://203.0.113.10:8080/geoserver/ows/wms?&version=1.1.0&request=GetMap&layers=mmtopo_bd&styles=&transparent=false&version=1.1.0&continuousWorld=true&tiled=true&srs=EPSG:27700&bbox={BBOX}&width={PIXWID}&height={PIXHGT}&format=image%2Fpng"
         If dExX > 500 Then sMapref = "http://203.0.113.10:8080/geoserver/ows/wms?&version=1.1.0&request=GetMap&layers=os_vml:vml_bd&styles=&transparent=false&version=1.1.0&continuousWorld=true&tiled=true&srs=EPSG:27700&bbox={BBOX}&width={PIXWID}&height={PIXHGT}&format=image%2Fpng"
+        ' The setting XLSMAPSERVER (e.g. http://127.0.0.1:8080) names another GeoServer; the fixed address is the default.
+        If pelritoUtils.GetConfigSetting("XLSMAPSERVER") <> "" Then sMapref = sMapref.Replace("http://203.0.113.10:8080", pelritoUtils.GetConfigSetting("XLSMAPSERVER"))
         Dim sRequest As String = sMapref
         sRequest = sRequest.Replace("{PIXWID}", iWid.ToString)
         sRequest = sRequest.Replace("{PIXHGT}", iHgt.ToString)

@@ -543,7 +543,7 @@ Public Class clsJFLtoIceXLSX
         If Not File.Exists(sJPG) Then Return False
         mySheet.Range(iRow, iCol).Text = ""
         Try
-            Dim ClassBitmap As New Bitmap(sJPG)
+            Dim ClassBitmap As New Bitmap(Path.GetFullPath(sJPG))
             If sImageSize.Contains("x") = False Then
                 Dim dAspect = ClassBitmap.Width / ClassBitmap.Height
                 Dim dNewY = pelritoUtils.ToDouble(sImageSize) / dAspect
@@ -1060,7 +1060,7 @@ Public Class clsJFLtoIceXLSX
         Dim iRadius As Integer = iCenX / 15
         g.DrawEllipse(New Pen(Color.Red, 2), New Rectangle(iCenX - iRadius, iCenY - iRadius, iRadius, iRadius))
         g.Dispose()
-        asBitMap.Save(sLocalJPG)
+        asBitMap.Save(Path.GetFullPath(sLocalJPG))
     End Sub
     ''' <summary>
     ''' The map is cached by "MAP-foid-range" alone, so the same feature and range at another pixel
@@ -1353,7 +1353,7 @@ Public Class clsJFLtoIceXLSX
                                 If Not sLocalJPG = "" Then
                                     mySheet.Range(irow, iCol).Text = ""
                                     Try
-                                        Dim ClassBitmap As New Bitmap(sLocalJPG)
+                                        Dim ClassBitmap As New Bitmap(Path.GetFullPath(sLocalJPG))
                                         If sXLSsize.Contains("x") = False Then
                                             Dim dAspect = ClassBitmap.Width / ClassBitmap.Height
                                             Dim dNewY = pelritoUtils.ToDouble(sXLSsize) / dAspect
@@ -1396,7 +1396,7 @@ Public Class clsJFLtoIceXLSX
                                 If Not sLocalJPG = "" Then
                                     mySheet.Range(irow, iCol).Text = ""
 
-                                    Dim ClassBitmap As New Bitmap(sLocalJPG)
+                                    Dim ClassBitmap As New Bitmap(Path.GetFullPath(sLocalJPG))
                                     Dim neww1 As Spire.Xls.ExcelPicture = mySheet.Pictures.Add(irow, iCol, ClassBitmap)
                                     neww1.LeftColumnOffset = 10
                                     neww1.TopRowOffset = 10

@@ -350,7 +350,7 @@ Public Class clsSTCfunctions
     ''' </summary>
     Private Sub EndMHSketch(ByVal myBMP As Bitmap, ByVal sJPG As String)
 
-        myBMP.Save(sJPG, Imaging.ImageFormat.Png)
+        myBMP.Save(Path.GetFullPath(sJPG), Imaging.ImageFormat.Png)
 
         myBMP.Dispose()
         myBMP = Nothing

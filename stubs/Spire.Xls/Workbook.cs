@@ -43,8 +43,8 @@ namespace Spire.Xls
             _sheets.Clear(); _styles.Clear(); _fonts.Clear(); Comments.Clear();
         }
 
-        // Both versions ask for the Office Open XML format. A workbook read from .xls stays in the .xls
-        // format, because NPOI cannot turn one format into the other.
+        // Both versions ask for the Office Open XML workbook format (.xlsx). A workbook read from .xls is
+        // written in the .xls format still, because NPOI cannot turn one format into the other.
         public void SaveToFile(string fileName, ExcelVersion version) => Save(fileName);
         public void SaveToFile(string fileName, FileFormat fileFormat) => Save(fileName);
 
@@ -55,6 +55,7 @@ namespace Spire.Xls
             foreach (ExcelComment c in Comments) c.Write();
             Comments.Clear();
             foreach (Worksheet ws in Worksheets) ws.Sheet.ForceFormulaRecalculation = true;
+            if (Book is XSSFWorkbook x) x.WorkbookType = XSSFWorkbookType.XLSX; // a macro workbook (.xlsm) is saved as .xlsx
             using (FileStream fs = File.Create(fileName)) Book.Write(fs);
         }
 

@@ -36,7 +36,7 @@ namespace Spire.Xls
         public int LastRow => Sheet.PhysicalNumberOfRows == 0 ? 0 : Sheet.LastRowNum + 1;
 
         /// <summary>The last column holding anything in any row, from 1; 0 for an empty sheet.</summary>
-        public int LastColumn
+        internal int LastColumn
         {
             get
             {

@@ -51,7 +51,14 @@ Namespace Global
                 While i < n AndAlso (Char.IsWhiteSpace(sLine(i)) OrElse sLine(i) = ","c)
                     i += 1
                 End While
-                If i >= n OrElse sLine(i) = "}"c Then Exit Do
+                If i >= n Then Exit Do
+                If sLine(i) = "}"c Then
+                    ' A text of several records (lines) is read on into the next record.
+                    i = sLine.IndexOf("{"c, i)
+                    If i < 0 Then Exit Do
+                    i += 1
+                    Continue Do
+                End If
                 Dim p As New JPair With {.KeyStart = i}
                 Dim j As Integer
                 If sLine(i) = """"c Then
@@ -451,7 +458,10 @@ Namespace Global
         ' Moves a file to a new name, or into a folder when sTo is one; an existing target is replaced.
         Public Sub MoveFile(sFrom As String, sTo As String)
             Try
-                If Directory.Exists(sTo) Then sTo = sTo.TrimEnd("\"c, "/"c) & "\" & LastPart(sFrom)
+                If Directory.Exists(sTo) OrElse Path.GetExtension(sTo) = "" Then
+                    Directory.CreateDirectory(sTo)
+                    sTo = sTo.TrimEnd("\"c, "/"c) & "\" & LastPart(sFrom)
+                End If
                 If File.Exists(sTo) Then File.Delete(sTo)
                 File.Move(sFrom, sTo)
             Catch ex As Exception

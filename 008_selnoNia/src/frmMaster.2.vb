@@ -222,7 +222,7 @@ Partial Public Class frmMaster
     End Function
     Private Shared Function IsInsideFolder(sBase As String, sPath As String) As Boolean
         Try
-            Dim sFullBase As String = Path.GetFullPath(sBase & "\").TrimEnd("\"c) & "\"
+            Dim sFullBase As String = Path.GetFullPath(sBase & "\").TrimEnd("\"c, Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
             Dim sFull As String = Path.GetFullPath(sPath)
             Return sFull.StartsWith(sFullBase, StringComparison.OrdinalIgnoreCase)
         Catch ex As Exception

@@ -355,7 +355,7 @@ Partial Public Class frmMaster
 
         ' The package folder must lie under a "\wmscache\" folder. Otherwise the save path equals
         ' the zip path, and the delete below removes the only copy.
-        Dim sSaveFile As String = sZipFile.Replace("\wmscache\", "\outbox\")
+        Dim sSaveFile As String = sZipFile.Replace("/", "\").Replace("\wmscache\", "\outbox\")
         pelritoUtils.CopyFile(sZipFile, sSaveFile)
         pelritoUtils.DeleteFile(sZipFile)
 

@@ -554,7 +554,7 @@ Partial Public Class frmMaster
     End Function
 
     Private Function IsWithinFolder(ByVal sBase As String, ByVal sPath As String) As Boolean
-        Dim sFullBase As String = IO.Path.GetFullPath(If(sBase = "", "\", sBase)).TrimEnd("\"c) & "\"
+        Dim sFullBase As String = IO.Path.GetFullPath(If(sBase = "", "\", sBase)).TrimEnd("\"c, IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
         Dim sFullPath As String = IO.Path.GetFullPath(sPath)
         Return sFullPath.StartsWith(sFullBase, StringComparison.OrdinalIgnoreCase)
     End Function

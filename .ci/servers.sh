@@ -1,0 +1,26 @@
+#!/usr/bin/env bash
+# Starts on 127.0.0.1 the servers the tests use, unless they already answer:
+# PostgreSQL + PostGIS (port 5433, database kportal with kglobal_schema.sql), an FTP server (pyftpdlib, port 2121,
+# account K-TEST / pass) and the WMS stand-in (stubs/WmsServer, port 8090). Prints the PIDs/dirs to stop them.
+set -euo pipefail
+cd "$(dirname "$0")/.."
+up() { (exec 3<>"/dev/tcp/127.0.0.1/$1") 2>/dev/null; }
+if ! up 5433; then
+  PGDIR=$(mktemp -d /tmp/pg.XXXXXX); chown postgres "$PGDIR"
+  PGBIN=$(ls -d /usr/lib/postgresql/*/bin | sort -V | tail -1)
+  su postgres -c "$PGBIN/initdb -D $PGDIR/data -A trust -U postgres" >/dev/null
+  su postgres -c "$PGBIN/pg_ctl -D $PGDIR/data -o '-p 5433 -k $PGDIR -c listen_addresses=127.0.0.1' -l $PGDIR/log -w start" >/dev/null
+  psql -h 127.0.0.1 -p 5433 -U postgres -qc "CREATE DATABASE kportal"
+  psql -h 127.0.0.1 -p 5433 -U postgres -d kportal -q -v ON_ERROR_STOP=1 -f 002_pelrito/src/Resources/kglobal_schema.sql
+  echo "su postgres -c '$PGBIN/pg_ctl -D $PGDIR/data -m fast stop' >/dev/null"
+fi
+if ! up 2121; then
+  FTPROOT=$(mktemp -d /tmp/ftp.XXXXXX)
+  /usr/bin/python3 -m pyftpdlib -i 127.0.0.1 -p 2121 -w -d "$FTPROOT" -u K-TEST -P pass >/dev/null 2>&1 &
+  echo "kill $!"
+fi
+if ! up 8090; then
+  /usr/bin/python3 stubs/WmsServer/wms_server.py 8090 >/dev/null 2>&1 &
+  echo "kill $!"
+fi
+sleep 1

@@ -34,7 +34,9 @@ Public Class clsProfileGraph
       g.DrawString(dMinZ.ToString("0.000"), fnt, Brushes.Black, 2, iHeight - iMargin - 20)
       g.DrawString("0", fnt, Brushes.Black, iMargin, iHeight - iMargin + 4)
       g.DrawString(dLength.ToString("0.0"), fnt, Brushes.Black, iWidth - iMargin - 40, iHeight - iMargin + 4)
-      bmp.Save(sJPG, Imaging.ImageFormat.Jpeg)
+      Using fs As FileStream = File.Create(sJPG)
+        bmp.Save(fs, Imaging.ImageFormat.Jpeg)
+      End Using
     End Using
     Return True
   End Function

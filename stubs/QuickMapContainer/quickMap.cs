@@ -60,7 +60,7 @@ namespace QuickMapContainer
                         else if (part.Length > 1 && !geom.Contains("POINT")) g.DrawLines(pen, part);
                         else foreach (var p in part) g.FillEllipse(Brushes.Red, p.X - 6, p.Y - 6, 12, 12);
                     }
-                    bmp.Save(Path.Combine(sFolder, foid + Setting("SUFFIX") + ".JPG"), ImageFormat.Jpeg);
+                    using (var fs = File.Create(Path.Combine(sFolder, foid + Setting("SUFFIX") + ".JPG"))) bmp.Save(fs, ImageFormat.Jpeg);
                 }
             }
             return true;

@@ -135,6 +135,7 @@ namespace Spire.Doc
                     var c = e.CloneNode(true);
                     c.Descendants<W.SectionProperties>().ToList().ForEach(x => x.Remove());
                     CopyRelations(c, doc.Main, Main);
+                    foreach (var pic in c.Descendants<DocumentFormat.OpenXml.Drawing.Wordprocessing.DocProperties>()) pic.Id = NextPictureId();
                     target.InsertBeforeSelf(c);
                 }
                 var props = (W.SectionProperties)src.CloneNode(true);

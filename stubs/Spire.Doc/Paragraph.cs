@@ -39,7 +39,7 @@ namespace Spire.Doc.Documents
                 var at = runs.Count > 0 ? runs[0].Ancestors().Concat(new[] { runs[0] }).First(a => a.Parent == El) : null;
                 if (at != null) at.InsertBeforeSelf(run); else El.AppendChild(run);
                 runs.ForEach(r => r.Remove());
-                El.ChildElements.Where(c => c.HasChildren && !(c is W.ParagraphProperties) && !c.Descendants<W.Run>().Any())
+                El.ChildElements.Where(c => c.HasChildren && !(c is W.ParagraphProperties) && !(c is W.Run) && !c.Descendants<W.Run>().Any())
                     .ToList().ForEach(c => c.Remove());   // links and fields left empty
             }
         }

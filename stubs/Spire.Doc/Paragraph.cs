@@ -32,7 +32,7 @@ namespace Spire.Doc.Documents
             set
             {
                 var runs = El.Descendants<W.Run>().Where(r => Own(r) && !r.Descendants().Any(IsGraphic)).ToList();
-                var format = runs.Select(r => r.RunProperties).FirstOrDefault(p => p != null);
+                var format = runs.FirstOrDefault()?.RunProperties;
                 var run = new W.Run();
                 if (format != null) run.AppendChild(format.CloneNode(true));
                 run.AppendChild(new W.Text(value ?? "") { Space = SpaceProcessingModeValues.Preserve });

@@ -32,14 +32,14 @@ namespace Spire.Doc.Documents
             set
             {
                 var runs = El.Descendants<W.Run>().Where(r => Own(r) && !r.Descendants().Any(IsGraphic)).ToList();
-                var format = runs.Select(r => r.RunProperties).FirstOrDefault(p => p != null);
+                var format = runs.FirstOrDefault()?.RunProperties;
                 var run = new W.Run();
                 if (format != null) run.AppendChild(format.CloneNode(true));
                 run.AppendChild(new W.Text(value ?? "") { Space = SpaceProcessingModeValues.Preserve });
                 var at = runs.Count > 0 ? runs[0].Ancestors().Concat(new[] { runs[0] }).First(a => a.Parent == El) : null;
                 if (at != null) at.InsertBeforeSelf(run); else El.AppendChild(run);
                 runs.ForEach(r => r.Remove());
-                El.ChildElements.Where(c => c.HasChildren && !(c is W.ParagraphProperties) && !c.Descendants<W.Run>().Any())
+                El.ChildElements.Where(c => c.HasChildren && !(c is W.ParagraphProperties) && !(c is W.Run) && !c.Descendants<W.Run>().Any())
                     .ToList().ForEach(c => c.Remove());   // links and fields left empty
             }
         }

@@ -147,8 +147,9 @@ Public Class JFLtoASCII
         Return """" & s.Replace("""", """""") & """"
     End Function
 
+    ''' <summary>The quick (approximate, no grid file) British National Grid: OSGB36 through the Helmert.</summary>
     Private Function QuickCoordSys() As UKCoordSys
-        If _oQuickCoordSys Is Nothing Then _oQuickCoordSys = NewCoordSys("")
+        If _oQuickCoordSys Is Nothing Then _oQuickCoordSys = New UKCoordSys : _oQuickCoordSys.SetCoordSystem(4, "")
         Return _oQuickCoordSys
     End Function
 
@@ -156,7 +157,7 @@ Public Class JFLtoASCII
 
 #Region "British National Grid <-> WGS84"
 
-    ''' <summary>British National Grid easting/northing/height to X = longitude, Y = latitude, Z = ellipsoidal height.</summary>
+    ''' <summary>British National Grid easting/northing/height to X = longitude, Y = latitude (WGS84), Z = the height.</summary>
     Public Function quickENtoLatLng(pt As pelritoMaths.dPT3d) As pelritoMaths.dPT3d
         Dim dLat, dLng, dAlt As Double
         QuickCoordSys.ENZToLatLngAlt(pt.X, pt.Y, pt.Z, dLat, dLng, dAlt)

@@ -3,20 +3,23 @@ Imports System.IO
 ''' <summary>
 ''' Easting/northing/height to ETRS89 latitude/longitude/ellipsoidal height (degrees, metres) and back for
 ''' 1 = OSGB36 National Grid through the OSTN shift grid (TRN file), 2 = Irish Grid on TM75 (the published
-''' 7-parameter Helmert from ETRS89), 3 = Irish Transverse Mercator (ETRS89 on GRS80). Heights pass
-''' through unchanged for 2 and 3; for 1 the grid's geoid height gives ODN heights.
+''' 7-parameter Helmert from ETRS89), 3 = Irish Transverse Mercator (ETRS89 on GRS80), 4 = OSGB36 National
+''' Grid through the published 7-parameter Helmert (no grid file, a few metres). Heights pass through
+''' unchanged for 2, 3 and 4; for 1 the grid's geoid height gives ODN heights.
 ''' </summary>
 Public Class UKCoordSys
 
-  ' Transverse Mercator of one grid: ellipsoid and projection parameters.
+  ' Transverse Mercator of one grid: ellipsoid and projection parameters; H = Helmert to ETRS89 (tx, ty, tz m,
+  ' rx, ry, rz seconds, scale ppm) for a grid on another datum.
   Private Structure TMGrid
-    Dim a As Double, b As Double, F0 As Double, lat0 As Double, lon0 As Double, E0 As Double, N0 As Double
+    Dim a As Double, b As Double, F0 As Double, lat0 As Double, lon0 As Double, E0 As Double, N0 As Double, H As Double()
   End Structure
 
   Private Const GRS80_A As Double = 6378137.0, GRS80_B As Double = 6356752.314140
   Private Shared ReadOnly NG_GRS80 As New TMGrid With {.a = GRS80_A, .b = GRS80_B, .F0 = 0.9996012717, .lat0 = 49, .lon0 = -2, .E0 = 400000, .N0 = -100000}
   Private Shared ReadOnly ITM As New TMGrid With {.a = GRS80_A, .b = GRS80_B, .F0 = 0.99982, .lat0 = 53.5, .lon0 = -8, .E0 = 600000, .N0 = 750000}
-  Private Shared ReadOnly IRISH As New TMGrid With {.a = 6377340.189, .b = 6377340.189 * (1 - 1 / 299.3249646), .F0 = 1.000035, .lat0 = 53.5, .lon0 = -8, .E0 = 200000, .N0 = 250000}
+  Private Shared ReadOnly IRISH As New TMGrid With {.a = 6377340.189, .b = 6377340.189 * (1 - 1 / 299.3249646), .F0 = 1.000035, .lat0 = 53.5, .lon0 = -8, .E0 = 200000, .N0 = 250000, .H = {482.5, -130.6, 564.6, -1.042, -0.214, -0.631, 8.15}}
+  Private Shared ReadOnly NG_AIRY As New TMGrid With {.a = 6377563.396, .b = 6356256.909, .F0 = 0.9996012717, .lat0 = 49, .lon0 = -2, .E0 = 400000, .N0 = -100000, .H = {446.448, -125.157, 542.06, 0.1502, 0.247, 0.8421, -20.4894}}
 
   ' OSTN grid: 701 x 1251 nodes at 1 km from 0,0 of ETRS89 National Grid coordinates; record n (6 bytes:
   ' east shift, north shift, geoid height as Int16 of (value + origin) x 1000) is node n - 1, record 0 is
@@ -25,10 +28,10 @@ Public Class UKCoordSys
   Private _iSystem As Integer = 0
   Private _grid As Short() = Nothing
 
-  ''' <summary>Selects the system (1 OSTN, 2 TM75 Irish Grid, 3 ITM) and, for OSTN, loads the TRN grid.</summary>
+  ''' <summary>Selects the system (1 OSTN, 2 TM75 Irish Grid, 3 ITM, 4 OSGB36 Helmert) and, for OSTN, loads the TRN grid.</summary>
   Public Function SetCoordSystem(iIndex As Integer, sTRNFile As String) As Boolean
     _iSystem = 0
-    If iIndex < 1 OrElse iIndex > 3 Then Return False
+    If iIndex < 1 OrElse iIndex > 4 Then Return False
     If iIndex = 1 Then
       If Not File.Exists(sTRNFile) Then Return False
       Dim bytes() As Byte = File.ReadAllBytes(sTRNFile)
@@ -54,10 +57,10 @@ Public Class UKCoordSys
         GetShifts(x, y, se, sn, sg)
         ToLatLng(NG_GRS80, x, y, dLat, dLng)
         dAlt = dZ + sg
-      Case 2
-        Dim lat As Double, lng As Double
-        ToLatLng(IRISH, dE, dN, lat, lng)
-        Helmert(lat, lng, dZ, IRISH, True, dLat, dLng)
+      Case 2, 4
+        Dim lat As Double, lng As Double, g As TMGrid = If(_iSystem = 2, IRISH, NG_AIRY)
+        ToLatLng(g, dE, dN, lat, lng)
+        Helmert(lat, lng, dZ, g, True, dLat, dLng)
         dAlt = dZ
       Case 3
         ToLatLng(ITM, dE, dN, dLat, dLng)
@@ -74,10 +77,10 @@ Public Class UKCoordSys
         ToEN(NG_GRS80, dLat, dLng, x, y)
         GetShifts(x, y, se, sn, sg)
         dE = x + se : dN = y + sn : dZ = dAlt - sg
-      Case 2
-        Dim lat As Double, lng As Double
-        Helmert(dLat, dLng, dAlt, IRISH, False, lat, lng)
-        ToEN(IRISH, lat, lng, dE, dN)
+      Case 2, 4
+        Dim lat As Double, lng As Double, g As TMGrid = If(_iSystem = 2, IRISH, NG_AIRY)
+        Helmert(dLat, dLng, dAlt, g, False, lat, lng)
+        ToEN(g, lat, lng, dE, dN)
         dZ = dAlt
       Case 3
         ToEN(ITM, dLat, dLng, dE, dN)
@@ -165,7 +168,7 @@ Public Class UKCoordSys
   End Sub
 #End Region
 
-#Region "TM75 <-> ETRS89 (position-vector Helmert, published parameters)"
+#Region "TM75 / OSGB36 <-> ETRS89 (position-vector Helmert, published parameters)"
   Private Shared Sub ToXYZ(a As Double, b As Double, lat As Double, lng As Double, h As Double, ByRef X As Double, ByRef Y As Double, ByRef Z As Double)
     Dim e2 As Double = (a ^ 2 - b ^ 2) / a ^ 2
     Dim p As Double = lat * Math.PI / 180, l As Double = lng * Math.PI / 180
@@ -188,11 +191,11 @@ Public Class UKCoordSys
     lng = Math.Atan2(Y, X) * 180 / Math.PI
   End Sub
 
-  ''' <summary>TM75 (bToETRS) or ETRS89 lat/lng to the other datum; the height is carried through.</summary>
+  ''' <summary>The grid's datum (bToETRS) or ETRS89 lat/lng to the other datum; the height is carried through.</summary>
   Private Shared Sub Helmert(lat As Double, lng As Double, h As Double, g As TMGrid, bToETRS As Boolean, ByRef latOut As Double, ByRef lngOut As Double)
-    Const tx As Double = 482.5, ty As Double = -130.6, tz As Double = 564.6
+    Dim tx As Double = g.H(0), ty As Double = g.H(1), tz As Double = g.H(2)
     Dim sec As Double = Math.PI / 180 / 3600
-    Dim rx As Double = -1.042 * sec, ry As Double = -0.214 * sec, rz As Double = -0.631 * sec, k As Double = 1 + 0.00000815
+    Dim rx As Double = g.H(3) * sec, ry As Double = g.H(4) * sec, rz As Double = g.H(5) * sec, k As Double = 1 + g.H(6) / 1000000.0
     Dim X As Double, Y As Double, Z As Double
     If bToETRS Then
       ToXYZ(g.a, g.b, lat, lng, h, X, Y, Z)

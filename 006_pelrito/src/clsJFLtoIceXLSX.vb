@@ -543,7 +543,7 @@ Public Class clsJFLtoIceXLSX
         If Not File.Exists(sJPG) Then Return False
         mySheet.Range(iRow, iCol).Text = ""
         Try
-            Dim ClassBitmap As New Bitmap(sJPG)
+            Dim ClassBitmap As New Bitmap(Path.GetFullPath(sJPG))
             If sImageSize.Contains("x") = False Then
                 Dim dAspect = ClassBitmap.Width / ClassBitmap.Height
                 Dim dNewY = pelritoUtils.ToDouble(sImageSize) / dAspect
@@ -1060,7 +1060,7 @@ Public Class clsJFLtoIceXLSX
         Dim iRadius As Integer = iCenX / 15
         g.DrawEllipse(New Pen(Color.Red, 2), New Rectangle(iCenX - iRadius, iCenY - iRadius, iRadius, iRadius))
         g.Dispose()
-        asBitMap.Save(sLocalJPG)
+        asBitMap.Save(Path.GetFullPath(sLocalJPG))
     End Sub
     ''' <summary>
     ''' The map is cached by "MAP-foid-range" alone, so the same feature and range at another pixel
@@ -1074,6 +1074,8 @@ Public Class clsJFLtoIceXLSX
         If File.Exists(sLocalJPGname) Then Return sLocalJPGname
         Dim sMapref As String = "http://203.0.113.10:8080/geoserver/ows/wms?&version=1.1.0&request=GetMap&layers=mmtopo_bd&styles=&transparent=false&version=1.1.0&continuousWorld=true&tiled=true&srs=EPSG:27700&bbox={BBOX}&width={PIXWID}&height={PIXHGT}&format=image%2Fpng"
         If dExX > 500 Then sMapref = "http://203.0.113.10:8080/geoserver/ows/wms?&version=1.1.0&request=GetMap&layers=os_vml:vml_bd&styles=&transparent=false&version=1.1.0&continuousWorld=true&tiled=true&srs=EPSG:27700&bbox={BBOX}&width={PIXWID}&height={PIXHGT}&format=image%2Fpng"
+        ' The setting XLSMAPSERVER (e.g. http://127.0.0.1:8080) names another GeoServer; the fixed address is the default.
+        If pelritoUtils.GetConfigSetting("XLSMAPSERVER") <> "" Then sMapref = sMapref.Replace("http://203.0.113.10:8080", pelritoUtils.GetConfigSetting("XLSMAPSERVER"))
         Dim sRequest As String = sMapref
         sRequest = sRequest.Replace("{PIXWID}", iWid.ToString)
         sRequest = sRequest.Replace("{PIXHGT}", iHgt.ToString)
@@ -1351,7 +1353,7 @@ Public Class clsJFLtoIceXLSX
                                 If Not sLocalJPG = "" Then
                                     mySheet.Range(irow, iCol).Text = ""
                                     Try
-                                        Dim ClassBitmap As New Bitmap(sLocalJPG)
+                                        Dim ClassBitmap As New Bitmap(Path.GetFullPath(sLocalJPG))
                                         If sXLSsize.Contains("x") = False Then
                                             Dim dAspect = ClassBitmap.Width / ClassBitmap.Height
                                             Dim dNewY = pelritoUtils.ToDouble(sXLSsize) / dAspect
@@ -1394,7 +1396,7 @@ Public Class clsJFLtoIceXLSX
                                 If Not sLocalJPG = "" Then
                                     mySheet.Range(irow, iCol).Text = ""
 
-                                    Dim ClassBitmap As New Bitmap(sLocalJPG)
+                                    Dim ClassBitmap As New Bitmap(Path.GetFullPath(sLocalJPG))
                                     Dim neww1 As Spire.Xls.ExcelPicture = mySheet.Pictures.Add(irow, iCol, ClassBitmap)
                                     neww1.LeftColumnOffset = 10
                                     neww1.TopRowOffset = 10

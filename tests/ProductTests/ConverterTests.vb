@@ -185,6 +185,18 @@ Public Class ConverterTests
     End Sub
 
     <Fact>
+    Public Sub QuickNationalGrid_HelmertWithoutGridFile_AndRoundTrip()
+        ' the OS worked example point; WGS84 as PROJ gives it through the OSGB36 Helmert (cs2cs EPSG:27700 EPSG:4326)
+        Dim oJTA As New JFLtoASCII
+        Dim p As pelritoMaths.dPT3d = oJTA.quickENtoLatLng(New pelritoMaths.dPT3d(651409.903, 313177.27, 0))
+        Assert.Equal(1.71605, p.X, 5)
+        Assert.Equal(52.65798, p.Y, 5)
+        Dim q As pelritoMaths.dPT3d = oJTA.quickLatLngtoEN(p)
+        Assert.Equal(651409.903, q.X, 2)
+        Assert.Equal(313177.27, q.Y, 2)
+    End Sub
+
+    <Fact>
     Public Sub FormDefinition_Multiple_OneFormPerClass()
         Dim d As String = NewFolder("form")
         Dim sJFL As String = WriteJFL(Directory.CreateDirectory(Path.Combine(d, "Jobs")).FullName, "Job",

@@ -72,4 +72,26 @@ Public Class TorteRelTests
                      _db.Query("SELECT * FROM Trees ORDER BY FOID"))
     End Sub
 
+    <Fact>
+    Public Sub Pritetor_JoinsSiteIDs_FilesPhotosBySite_CopiesTheQGISProject()
+        Dim sQGIS As String = Path.Combine(Path.GetDirectoryName(_sDaldarix), "QGIS")
+        Dim sLibrary As String = Path.Combine(_sDaldarix, "DesktopData", "ImageLibrary")
+        File.WriteAllLines(Path.Combine(_sDaldarix, "settings.txt"), {"COMPANY=PRITETOR", "COPYQGISPROJECT=" & sQGIS})
+        Directory.CreateDirectory(sLibrary)
+        File.WriteAllText(Path.Combine(sLibrary, "p0.JPG"), "jpg")
+        _db.SimpleQuery("CREATE TABLE Inspection (FOID TEXT, SiteFOID TEXT, SiteID INTEGER)")
+        _db.SimpleQuery("CREATE TABLE tblSite (FOID TEXT, SiteID INTEGER)")
+        _db.SimpleQuery("INSERT INTO tblSite VALUES ('S1', 42)")
+        _db.SimpleQuery("CREATE TABLE Photos (FOID TEXT, FilePath TEXT, SiteID INTEGER, RangerArea TEXT)")
+        _db.SimpleQuery("CREATE TABLE tblImages (FOID TEXT, FilePath TEXT, SiteID INTEGER, RangerArea TEXT)")
+        _db.SimpleQuery("INSERT INTO tblImages VALUES ('F7', 'p0.JPG', 42, 'North')")
+        Commit({"Inspection=", "Photos="}, "{_FOID:""I1"",_CLASS:""Inspection"",_EDITTED:""Y"",SiteFOID:""S1""},")
+
+        Assert.Equal("SiteID:42", _db.Query("SELECT SiteID FROM Inspection WHERE FOID='I1'"))
+        Assert.True(File.Exists(Path.Combine(sLibrary, "North", "42-F7.JPG")))
+        Assert.False(File.Exists(Path.Combine(sLibrary, "p0.JPG")))
+        Assert.EndsWith("42-F7.JPG", _db.Query("SELECT FilePath FROM tblImages"))
+        Assert.True(File.Exists(Path.Combine(sQGIS, "GIS", "Assets.sqlite")))
+    End Sub
+
 End Class

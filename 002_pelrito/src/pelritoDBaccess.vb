@@ -93,9 +93,9 @@ Public Class pelritoDBaccess
             Return WithConnection(bOwnConnection, Function(c)
                                                       Dim cmd As DbCommand
                                                       If Regex.IsMatch(sValue, "^(GeomFromText|geometry::STGeomFromText|SDO_GEOMETRY)\('[^']*',\s*\d+\)$") Then
-                                                          cmd = NewCommand(c, "UPDATE " & sTable & " SET " & sField & "=" & sValue & " WHERE " & sKeyField & "=" & P(0), sKeyValue)
+                                                          cmd = NewCommand(c, "UPDATE " & sTable & " SET " & Q(sField) & "=" & sValue & " WHERE " & sKeyField & "=" & P(0), sKeyValue)
                                                       Else
-                                                          cmd = NewCommand(c, "UPDATE " & sTable & " SET " & sField & "=" & P(0) & " WHERE " & sKeyField & "=" & P(1), sValue, sKeyValue)
+                                                          cmd = NewCommand(c, "UPDATE " & sTable & " SET " & Q(sField) & "=" & P(0) & " WHERE " & sKeyField & "=" & P(1), sValue, sKeyValue)
                                                       End If
                                                       Return cmd.ExecuteNonQuery() > 0
                                                   End Function)
@@ -119,21 +119,26 @@ Public Class pelritoDBaccess
         End Try
     End Function
 
-    ''' <summary>Runs SQL and gives its rows: one line per row (Environment.NewLine), each "Field:Value" joined by tabs. Errors are thrown.</summary>
+    ''' <summary>Runs SQL and gives its rows: one line per row (Environment.NewLine), each "Field:Value" joined by tabs; "" on an error.</summary>
     Public Function Query(sSQL As String) As String
-        Return WithConnection(False, Function(c)
-                                         Dim ssRows As New List(Of String)
-                                         Using r As DbDataReader = NewCommand(c, sSQL).ExecuteReader()
-                                             While r.Read()
-                                                 Dim ssPairs As New List(Of String)
-                                                 For i As Integer = 0 To r.FieldCount - 1
-                                                     ssPairs.Add(r.GetName(i) & ":" & AsText(r.GetValue(i)))
-                                                 Next
-                                                 ssRows.Add(String.Join(vbTab, ssPairs))
-                                             End While
-                                         End Using
-                                         Return String.Join(Environment.NewLine, ssRows)
-                                     End Function)
+        Try
+            Return WithConnection(False, Function(c)
+                                             Dim ssRows As New List(Of String)
+                                             Using r As DbDataReader = NewCommand(c, sSQL).ExecuteReader()
+                                                 While r.Read()
+                                                     Dim ssPairs As New List(Of String)
+                                                     For i As Integer = 0 To r.FieldCount - 1
+                                                         ssPairs.Add(r.GetName(i) & ":" & AsText(r.GetValue(i)))
+                                                     Next
+                                                     ssRows.Add(String.Join(vbTab, ssPairs))
+                                                 End While
+                                             End Using
+                                             Return String.Join(Environment.NewLine, ssRows)
+                                         End Function)
+        Catch ex As Exception
+            pelritoUtils.logtofile("DB Query failed: " & ex.Message & " " & sSQL)
+            Return ""
+        End Try
     End Function
 
     ''' <summary>Runs SQL: the number of rows changed, or of rows given by a SELECT; -1 on an error.</summary>
@@ -196,6 +201,13 @@ Public Class pelritoDBaccess
     Private Function AsText(v As Object) As String
         If v Is Nothing OrElse TypeOf v Is DBNull Then Return ""
         Return Convert.ToString(v, CultureInfo.InvariantCulture)
+    End Function
+
+    ''' <summary>A record's field name as a column: quoted when it holds more than letters, digits and _.</summary>
+    Private Function Q(sName As String) As String
+        If Regex.IsMatch(sName, "^\w+$") Then Return sName
+        If _sType = "ACCESS" Or _sType = "SQL" Then Return "[" & sName.Replace("]", "]]") & "]"
+        Return """" & sName.Replace("""", """""") & """"
     End Function
 
     ''' <summary>The placeholder of parameter i in this source's SQL.</summary>

@@ -29,14 +29,14 @@ Public Class TorteRelTests
 
     <Fact>
     Public Sub Start_CommitsTheInboxRecordsAndRemovesTheJFL()
-        _db.SimpleQuery("CREATE TABLE Trees (FOID TEXT, Species TEXT, Height TEXT, geom BLOB)")
+        _db.SimpleQuery("CREATE TABLE Trees (FOID TEXT, Species TEXT, [Crown Width] TEXT, geom BLOB)")
         Commit({"Trees=AsText(geom)"},
                "{NAME:""Job 1"",USER:""ann""},",
-               "{_FOID:""T1"",_CLASS:""Trees"",_GEOM:""POINT(100.5 200.25 3)"",_EDITTED:""Y"",Species:""OAK|Oak tree"",Height:""12""},")
+               "{_FOID:""T1"",_CLASS:""Trees"",_GEOM:""POINT(100.5 200.25 3)"",_EDITTED:""Y"",Species:""OAK|Oak tree"",Crown Width:""12""},")
 
-        ' A code|desc value keeps its code; the 3D point goes in as a 2D SpatiaLite geometry.
-        Assert.Equal("FOID:T1" & vbTab & "Species:OAK" & vbTab & "Height:12" & vbTab & "g:POINT(100.5 200.25)",
-                     _db.Query("SELECT FOID, Species, Height, AsText(geom) AS g FROM Trees"))
+        ' A code|desc value keeps its code, a field name with a space is a column; the 3D point goes in as 2D.
+        Assert.Equal("FOID:T1" & vbTab & "Species:OAK" & vbTab & "Crown Width:12" & vbTab & "g:POINT(100.5 200.25)",
+                     _db.Query("SELECT FOID, Species, [Crown Width], AsText(geom) AS g FROM Trees"))
         Assert.False(File.Exists(_sJFL))
     End Sub
 

@@ -6,10 +6,10 @@ Imports NetTopologySuite.Geometries
 ''' The definition file holds KEY=value lines: SOURCEFILE (the database, as pelritoDBaccess opens it),
 ''' QUERY (SQL whose columns are the id, the geometry, then the fields), CLASS, GEOMETRY (WKT, E,N or
 ''' LAT,LNG, as pelritoDBaccess reads them; WKT when empty), USERFIELD and JOBFIELD (the fields that name
-''' each row's field user and job) and WMS=True when map tiles are wanted.
-''' Each job becomes [root]\wmscache\[user]\[job]\[job].JFL (a header, then its records); with WMS=True the
-''' request [root]\wmscache\[user]\[job].wmsreq (one line "minX,minY,maxX,maxY", the extent of the job's
-''' features) is written for the tile cache (frmGenCache fills the package folder). A job whose package
+''' each row's field user and job) and, when map tiles are wanted, WMSURL.
+''' Each job becomes [root]\wmscache\[user]\[job]\[job].JFL (a header, then its records); with WMSURL the
+''' request [root]\wmscache\[user]\[job].wmsreq (lines WMSURL=, BOUNDS=minX,minY,maxX,maxY of the job's
+''' features, FOLDER=the package folder) is written for the tile cache (frmGenCache). A job whose package
 ''' [root]\outbox\[user]\[job].ZMP was already made is left out.
 ''' </summary>
 Public Class clsJFLtoOLE
@@ -31,12 +31,12 @@ Public Class clsJFLtoOLE
             Directory.CreateDirectory(sPackage)
             Dim sJFL As String = sPackage & "\" & pelritoUtils.getCSVField(1, oJob.Key, "\") & ".JFL"
             File.WriteAllLines(sJFL, {JFLtoASCII.MkHeader(sJFL, pelritoUtils.getCSVField(0, oJob.Key, "\"), "")}.Concat(oJob))
-            If S("WMS").ToUpper = "TRUE" Then
+            If S("WMSURL") <> "" Then
                 Dim oExtent As New Envelope
                 For Each sRec In oJob
                     oExtent.ExpandToInclude(JFLtoASCII.ReadGeom(pelritoUtils.ExtractJSONfield("_GEOM", sRec)).EnvelopeInternal)
                 Next
-                File.WriteAllText(sPackage & ".wmsreq", String.Join(",", {oExtent.MinX, oExtent.MinY, oExtent.MaxX, oExtent.MaxY}.Select(AddressOf JFLtoASCII.Num)))
+                File.WriteAllLines(sPackage & ".wmsreq", {"WMSURL=" & S("WMSURL"), "BOUNDS=" & String.Join(",", {oExtent.MinX, oExtent.MinY, oExtent.MaxX, oExtent.MaxY}.Select(AddressOf JFLtoASCII.Num)), "FOLDER=" & sPackage})
             End If
             RaiseEvent eProgress("New job " & oJob.Key & ": " & oJob.Count & " records")
         Next

@@ -96,7 +96,7 @@ Partial Public Class frmMaster
     Private Function TransferOutbox(sAccount As String, sLocalRoot As String) As Boolean
         Dim oFTP As New pelritoIFTP
         Dim sKRoot As String = "\"
-        Dim sLocalFolder As String = sLocalRoot & "\TransferQueue\HTTPOutbox"
+        Dim sLocalFolder As String = sLocalRoot & "\TransferQueue\HTTPoutbox"
         Directory.CreateDirectory(sLocalFolder)
 
         AddHandler oFTP.eProgressMessage, AddressOf AddProgress

@@ -268,7 +268,7 @@ Partial Public Class frmMaster
     End Function
 
     Private Function PushAllAllNewFilesIntoPostGIS(sCompany As String, sRootFolder As String) As Boolean
-        Dim sinboxFolder As String = sRootFolder & "\TransferQueue\inbox"
+        Dim sinboxFolder As String = sRootFolder & "\TransferQueue\Inbox"
         Dim soutboxFolder As String = sRootFolder & "\TransferQueue\pushed"
         Dim sJFLS As String() = Directory.GetFiles(sinboxFolder, "*.JFL")
 

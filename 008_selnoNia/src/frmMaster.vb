@@ -218,14 +218,14 @@ Partial Public Class frmMaster
     End Function
 
     Private Function CopyToHttpOutbox(ByVal sFile As String) As Boolean
-        sFile = sFile.Replace("Outbox", "outbox")
+        Dim sSource As String = sFile : sFile = sFile.Replace("Outbox", "outbox")
         If Not sFile.Contains("outbox") Then Return False
         Dim sTarget As String = sFile.Replace("outbox", "HTTPoutbox")
         Directory.CreateDirectory(Path.GetDirectoryName(sTarget))
         If System.IO.Path.GetExtension(sFile).ToUpper = ".JFL" Then
-            mkKmobileXSafe(sFile, sTarget)
+            mkKmobileXSafe(sSource, sTarget)
         Else
-            pelritoUtils.CopyFile(sFile, sTarget)
+            pelritoUtils.CopyFile(sSource, sTarget)
         End If
 
     End Function
@@ -335,21 +335,21 @@ Partial Public Class frmMaster
     ''' </summary>
     Private Function CopyToSent(ByVal sFile As String)
         If Not File.Exists(sFile) Then Return False
-        sFile = sFile.Replace("Outbox", "outbox")
+        Dim sSource As String = sFile : sFile = sFile.Replace("Outbox", "outbox")
         If Not sFile.Contains("outbox") Then Return False
         Dim sTarget As String = sFile.Replace("outbox", "sent")
         Directory.CreateDirectory(Path.GetDirectoryName(sTarget))
-        Dim bCp As Boolean = pelritoUtils.CopyFile(sFile, sTarget)
+        Dim bCp As Boolean = pelritoUtils.CopyFile(sSource, sTarget)
         Return bCp
     End Function
 
     Private Function CopyToFailed(ByVal sFile As String)
         If Not File.Exists(sFile) Then Return False
-        sFile = sFile.Replace("Outbox", "outbox")
+        Dim sSource As String = sFile : sFile = sFile.Replace("Outbox", "outbox")
         If Not sFile.Contains("outbox") Then Return False
         Dim sTarget As String = sFile.Replace("outbox", "failed")
         Directory.CreateDirectory(Path.GetDirectoryName(sTarget))
-        Dim bCp As Boolean = pelritoUtils.CopyFile(sFile, sTarget)
+        Dim bCp As Boolean = pelritoUtils.CopyFile(sSource, sTarget)
         Return bCp
     End Function
     ''' <summary>

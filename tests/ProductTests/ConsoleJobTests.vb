@@ -77,21 +77,25 @@ Public Class ConsoleJobTests
         Directory.CreateDirectory(Path.Combine(sRoot, "TransferQueue", "Inbox"))
         Directory.CreateDirectory(Path.Combine(sRoot, "TransferQueue", "exports"))
         File.WriteAllLines(Path.Combine(sRoot, "TransferQueue", "Inbox", "Job1.JFL"), {"{NAME:""Job1"",USER:""bob"",PROJECT:""P1""},",
-            "{_FOID:""" & sAccount & "G1"",_CLASS:""Gully"",_GEOM:""POINT(-0.1 51.5 5)"",Depth:""1.5""},"})
+            "{_FOID:""" & sAccount & "G1"",_CLASS:""Gully"",_GEOM:""POINT(-0.1 51.5 5)"",Depth:""1.5""},",
+            "{_FOID:""" & sAccount & "K1"",_CLASS:""Kerb"",_GEOM:""LINESTRING(-0.1 51.5,-0.2 51.6)"",_STYLE:""Blue,1""},"})
 
         Run(sHome, sAccount & " | PushAllAllNewFilesIntoPostGIS | " & sRoot)
         Assert.True(File.Exists(Path.Combine(sRoot, "TransferQueue", "pushed", "Job1.JFL")))
 
         Run(sHome, sAccount & " | AutoGenerateExportsFromDB | " & sRoot & " | GEOJSON | MOPUP")
-        Dim sRec As String = File.ReadAllLines(Path.Combine(sRoot, "Temp", "IISGEN.JFL")).Single
+        Dim sRec As String = File.ReadAllLines(Path.Combine(sRoot, "Temp", "IISGEN.JFL"))(0)
         Assert.Equal({sAccount & "G1", "Gully", "bob", "Job1", "1.5"}, {"_FOID", "_CLASS", "fielduser", "jobname", "Depth"}.Select(Function(s) F(s, sRec)))
         Assert.Contains("""" & sAccount & "G1""", File.ReadAllText(Path.Combine(sRoot, "TransferQueue", "exports", "IISGEN.geoJSON")))
 
+        ' a class's style from the style config, else the record's own
         File.WriteAllText(Path.Combine(sRoot, "Temp", "StyleConfig.TXT"), "Gully=Red,3" & vbCrLf)
         Run(sHome, sAccount & " | BuildBackgroundMap | " & sRoot & " | Gullies")
         Dim sZip As String = Path.Combine(sRoot, "TransferQueue", "HTTPoutbox", "GlobalSync", "Gullies-Gullies.zip")
         Assert.Equal({"Gullies.GRP", "Gullies.LAY"}, ZipEntries(sZip))
-        Assert.Equal({"GRP,1,-0.1,51.5,-0.1,51.5", "Red,3,POINT Z (-0.1 51.5 5)"}, File.ReadAllLines(Path.Combine(sRoot, "Temp", "Backgrounds", "Gullies", "Gullies.GRP")))
+        Dim sMap As String = Path.Combine(sRoot, "Temp", "Backgrounds", "Gullies", "Gullies")
+        Assert.Equal({"GRP,2,-0.2,51.5,-0.1,51.6", "Red,3,POINT Z (-0.1 51.5 5)", "Blue,1,LINESTRING(-0.1 51.5,-0.2 51.6)"}, File.ReadAllLines(sMap & ".GRP"))
+        Assert.Equal("***,128,_CLASS,_FOID,llgeom,company,fielduser,project,jobname,Depth".PadRight(126), File.ReadAllLines(sMap & ".LAY")(0))
     End Sub
 
     <Fact>

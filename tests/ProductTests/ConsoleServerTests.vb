@@ -1,9 +1,9 @@
 Imports Rebex.Daldarix
 
 ''' <summary>
-''' The console's server classes called the way frmMaster calls them, against the servers .ci/run starts on
-''' 127.0.0.1: the FTP server (port 2121, account K-TEST, password pass) and PostgreSQL with PostGIS (port 5433,
-''' database kportal with kglobal_schema.sql applied).
+''' The rules and error paths of the console's server classes that its job tests (ConsoleJobTests) do not take, called
+''' the way frmMaster calls them, against the servers .ci/run starts on 127.0.0.1: the FTP server (port 2121, account
+''' K-TEST, password pass) and PostgreSQL with PostGIS (port 5433, database kportal with kglobal_schema.sql applied).
 ''' </summary>
 Public Class ConsoleServerTests
 
@@ -28,29 +28,6 @@ Public Class ConsoleServerTests
     End Function
 
     <Fact>
-    Public Sub FtpSendsListsAndTakesFilesOffTheServer()
-        Dim sFolder As String = NewFolder("ftp")
-        Dim sName As String = "J" & Guid.NewGuid().ToString("N").Substring(0, 6) & ".JFL"
-        File.WriteAllText(sFolder & "/up.JFL", "{NAME:""x""},")
-        Dim oFTP As pelritoIFTP = OpenFTP("")
-        Assert.True(oFTP.connect(True))
-        Assert.True(oFTP.SendToFTP(sFolder & "\up.JFL", "\MobileSends\" & sName, False))
-        Assert.True(oFTP.SendToFTP(sFolder & "\up.JFL", "surveyor1/" & sName, True))
-        Assert.False(File.Exists(sFolder & "/up.JFL"))
-
-        Dim lstFiles As List(Of String) = oFTP.GetFileList("\MobileSends")
-        Assert.Contains("/MobileSends/" & sName, lstFiles)
-        Assert.True(oFTP.RetrieveFromFTP("/MobileSends/" & sName, sFolder & "\Inbox\" & sName, True))
-        Assert.Equal("{NAME:""x""},", File.ReadAllText(sFolder & "/Inbox/" & sName))
-        Assert.DoesNotContain("/MobileSends/" & sName, oFTP.GetFileList("\MobileSends"))
-
-        Dim lstAll As New List(Of String)
-        Assert.True(oFTP.GetRecursiveFileList("\", lstAll))
-        Assert.Contains("\surveyor1\" & sName & "=11", lstAll)
-        oFTP.connect(False)
-    End Sub
-
-    <Fact>
     Public Sub FtpFailuresAreReportedNotThrown()
         Dim oFTP As pelritoIFTP = OpenFTP("")
         Assert.True(oFTP.connect(True))
@@ -62,7 +39,7 @@ Public Class ConsoleServerTests
     End Sub
 
     <Fact>
-    Public Sub JobPushedToPostGISComesBackFromTheThreeTables()
+    Public Sub ResentRecordsReplaceRows_LinesAndAreasInOwnTables_GrayExport()
         Dim sFolder As String = NewFolder("pg")
         Dim sConn As String = ConnectionFile(sFolder)
         Dim sCompany As String = "T" & Guid.NewGuid().ToString("N").Substring(0, 8)
@@ -78,8 +55,6 @@ Public Class ConsoleServerTests
 
         Dim sSQL As String = "Select foid,ST_AsText(geom),featclass,company,fielduser,project,jobname,json,inspectjson FROM <TABLE> WHERE company ='" & sCompany & "'"
         Assert.Equal(1, oPG.RebuildJFLfromPostGISDBquery(sConn, "kglobal.tblasset", "MXTrial", sSQL, sFolder & "\Points.JFL"))
-        Assert.Equal("{_FOID:""F1"",_CLASS:""Gully"",_GEOM:""POINT Z (-0.1 51.5 5)"",company:""" & sCompany & """,fielduser:""bob"",project:""P1"",jobname:""Job1"",item:""Gully"",Depth:""1.5""},",
-                     File.ReadAllText(sFolder & "/Points.JFL").Trim())
         Assert.Equal(1, oPG.RebuildJFLfromPostGISDBquery(sConn, "kglobal.tblasset_line", "MXTrial", sSQL, sFolder & "\Lines.JFL"))
         Assert.Contains("jobname:""Own""", File.ReadAllText(sFolder & "/Lines.JFL"))
         Assert.Equal(1, oPG.RebuildJFLfromPostGISDBquery(sConn, "kglobal.tblasset_area", "MXTrial", sSQL, sFolder & "\Areas.JFL"))

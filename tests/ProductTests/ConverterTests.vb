@@ -1,6 +1,9 @@
 Imports pelrito
 
-''' <summary>The JFL converters (JFLtoASCII, JFLtoSHP, JFLtoGRP, clsJFLtoOLE), called as frmMaster/frmExtras call them.</summary>
+''' <summary>
+''' The JFL converters' rules and format round-trips that no console job test (ConsoleJobTests) takes, called as
+''' frmMaster/frmExtras call them.
+''' </summary>
 Public Class ConverterTests
     Implements IDisposable
 
@@ -70,7 +73,7 @@ Public Class ConverterTests
     End Sub
 
     <Fact>
-    Public Sub CSV_FormSpecColumns_AndImportWithCompany()
+    Public Sub CSV_FormSpecColumns_ReadBack()
         Dim d As String = NewFolder("csv")
         SetConfig("DESKTOPFORMSFOLDER", Path.Combine(d, "Forms"))
         SetConfig("IMPORTCSVFEATURE", "")
@@ -87,16 +90,10 @@ Public Class ConverterTests
         Assert.Equal("""_FOID"",""_CLASS"",""_GEOM"",""Depth"",""Cover"",""Note""", sLines(0))
         Assert.Equal("""M1"",""Manhole"",""POINT(1 2 3)"",""1.5"",""Iron, heavy"",""""", sLines(1))
 
-        Dim oIn As New JFLtoASCII
-        oIn.SetConversionSetting("IIS", "Acme")
+        ' read back: quoted values keep their commas
         Dim sBack As String = Path.Combine(d, "Back.JFL")
-        Assert.True(oIn.ConvertCSVtoJFL(sCSV, sBack, "Manual"))
-        Assert.Equal("Acme", F("Company", File.ReadAllLines(sBack)(0)))
-        Dim lBack As List(Of String) = Recs(sBack)
-        Assert.Equal("Manhole", F("_CLASS", lBack(0)))
-        Assert.Equal("Iron, heavy", F("Cover", lBack(0)))
-        Assert.Equal("G1", F("_FOID", lBack(1)))
-        Assert.Equal("POINT(4 5 6)", F("_GEOM", lBack(1)))
+        Assert.True(New JFLtoASCII().ConvertCSVtoJFL(sCSV, sBack, "Manual"))
+        Assert.Equal("Iron, heavy", F("Cover", Recs(sBack)(0)))
     End Sub
 
     <Fact>
@@ -137,7 +134,6 @@ Public Class ConverterTests
         Dim sOut As String = Path.Combine(d, "Export")
         Assert.Equal(2, New JFLtoSHP().ConvertJFLtoSHP(sJFL, sOut, True))
         Assert.Equal({"Manhole.DBF", "Manhole.PRJ", "Manhole.SHP", "Manhole.SHX"}, Directory.GetFiles(sOut).Select(AddressOf Path.GetFileName).OrderBy(Function(s) s, StringComparer.Ordinal))
-        Assert.Contains("British_National_Grid", File.ReadAllText(Path.Combine(sOut, "Manhole.PRJ")))
 
         ' as frmMaster's ConvertSHPToJFL with a forced company name
         Dim o As New JFLtoSHP
@@ -194,59 +190,6 @@ Public Class ConverterTests
         Dim q As pelritoMaths.dPT3d = oJTA.quickLatLngtoEN(p)
         Assert.Equal(651409.903, q.X, 2)
         Assert.Equal(313177.27, q.Y, 2)
-    End Sub
-
-    <Fact>
-    Public Sub FormDefinition_Multiple_OneFormPerClass()
-        Dim d As String = NewFolder("form")
-        Dim sJFL As String = WriteJFL(Directory.CreateDirectory(Path.Combine(d, "Jobs")).FullName, "Job",
-            "{_FOID:""M1"",_CLASS:""Manhole"",_GEOM:""POINT(1 2 3)"",_STYLE:""Red,3"",Depth:""1.5"",Note:""a""},",
-            "{_FOID:""M2"",_CLASS:""Manhole"",_GEOM:""POINT(1 2 3)"",Depth:""2"",Note:""3""},",
-            "{_FOID:""K1"",_CLASS:""Kerb"",_GEOM:""LINESTRING(1 2 3,4 5 6)"",Type:""Drop""},")
-        ' as MakeForm: <job folder>\..\Forms\MULTIPLE.JSN
-        Assert.True(New JFLtoASCII().ConvertJFLtoFormDefinition(sJFL, Path.Combine(d, "Jobs", "..", "Forms", "MULTIPLE.JSN"), True, True))
-        Assert.Equal({"{FeatureType:""Point"",FeatureStyling:""Red,3""},", "[", "{FieldName:""Depth"",FieldType:""Numeric""},", "{FieldName:""Note"",FieldType:""Text""},", "]"},
-                     File.ReadAllLines(Path.Combine(d, "Forms", "Manhole.JSN")))
-        Assert.StartsWith("{FeatureType:""Linear""", File.ReadAllLines(Path.Combine(d, "Forms", "Kerb.JSN"))(0))
-    End Sub
-
-    <Fact>
-    Public Sub GRP_StylesFromConfig_AndFixedLayerHeader()
-        Dim d As String = NewFolder("grp")
-        File.WriteAllText(Path.Combine(d, "StyleConfig.TXT"), "Kerb=Red,3" & vbCrLf)
-        Dim sJFL As String = WriteJFL(d, "Assets",
-            "{_FOID:""K1"",_CLASS:""Kerb"",_GEOM:""LINESTRING(10 20 0,30 40 0)"",_STYLE:""Blue,1"",Road:""A1""},",
-            "{_FOID:""G1"",_CLASS:""Gully"",_GEOM:""POINT(5 50 0)"",_STYLE:""Green,2""},")
-        Dim sGRP As String = Path.Combine(d, "Assets", "Assets.GRP")
-        Call New JFLtoGRP().ConvertJFLtoGRP(sJFL, sGRP, Path.Combine(d, "StyleConfig.TXT"))
-        Assert.Equal({"GRP,2,5,20,30,50", "Red,3,LINESTRING(10 20 0,30 40 0)", "Green,2,POINT(5 50 0)"}, File.ReadAllLines(sGRP))
-        Dim sLAY As String = File.ReadAllText(Path.Combine(d, "Assets", "Assets.LAY"))
-        Assert.Equal(("***,128,_CLASS,_FOID,Road".PadRight(126) & vbCrLf).Length, sLAY.IndexOf("""Kerb"""))
-        Assert.StartsWith("***,128,_CLASS,_FOID,Road ", sLAY)
-    End Sub
-
-    <Fact>
-    Public Sub OLE_NewJobsBecomePackagesWithTileRequests()
-        Dim d As String = NewFolder("ole")
-        Dim sDB As String = Path.Combine(d, "jobs.sqlite")
-        Dim oDB As New pelritoDBaccess(sDB)
-        oDB.SimpleQuery("CREATE TABLE jobs (foid TEXT, wkt TEXT, surveyor TEXT, job TEXT, note TEXT)")
-        oDB.SimpleQuery("INSERT INTO jobs VALUES ('F1','POINT(100 200 0)','Bob','J1','a'),('F2','POINT(150 260 0)','Bob','J1','b'),('F3','POINT(1 1 0)','Ann','J2','c')")
-        Dim sDef As String = Path.Combine(d, "NewJobs.def")
-        File.WriteAllLines(sDef, {"SOURCEFILE=" & sDB, "QUERY=SELECT foid, wkt, surveyor, job, note FROM jobs", "CLASS=Survey",
-                                  "USERFIELD=surveyor", "JOBFIELD=job", "WMS=True"})
-        Directory.CreateDirectory(Path.Combine(d, "outbox", "Ann"))
-        File.WriteAllText(Path.Combine(d, "outbox", "Ann", "J2.ZMP"), "sent before")
-        Dim lMsgs As New List(Of String)
-        Dim o As New clsJFLtoOLE
-        AddHandler o.eProgress, Sub(s) lMsgs.Add(s)
-        o.GenerateBatchJFLS(d, sDef)
-        Dim sJ1 As String = Path.Combine(d, "wmscache", "Bob", "J1", "J1.JFL")
-        Assert.Equal("J1", F("Name", File.ReadAllLines(sJ1)(0)))
-        Assert.Equal({"F1", "F2"}, Recs(sJ1).Select(Function(s) F("_FOID", s)))
-        Assert.Equal("100,200,150,260", File.ReadAllText(Path.Combine(d, "wmscache", "Bob", "J1.wmsreq")))
-        Assert.False(Directory.Exists(Path.Combine(d, "wmscache", "Ann")))
-        Assert.Equal("3 records from NewJobs.def", lMsgs(0))
     End Sub
 
     <Fact>

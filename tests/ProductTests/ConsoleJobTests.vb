@@ -131,7 +131,7 @@ Public Class ConsoleJobTests
         Dim sHome As String = NewHome("conv")
         Dim sRoot As String = NewFolder("conv_root")
         Dim sRecs() As String = {"{NAME:""Site7"",USER:""bob"",COMPANY:""Acme"",JobExportFormat:""Shapefile""},",
-            "{_FOID:""M1"",_CLASS:""Manhole"",_GEOM:""POINT(400000 300000 0)"",_STYLE:""Red,3"",Depth:""1.5"",_EDITTED:""2024-01-02 10:00:00""},",
+            "{_FOID:""M1"",_CLASS:""Manhole"",_GEOM:""POINT(400000 300000 0)"",_STYLE:""Red,3"",Depth:""1.5"",Note:""a"",_EDITTED:""2024-01-02 10:00:00""},",
             "{_FOID:""K1"",_CLASS:""Kerb"",_GEOM:""LINESTRING(400000 300000 0,400010 300010 0)"",Type:""Drop""},"}
         Directory.CreateDirectory(Path.Combine(sRoot, "TransferQueue", "Inbox"))
         File.WriteAllLines(Path.Combine(sRoot, "TransferQueue", "Inbox", "Site7.JFL"), sRecs)
@@ -146,7 +146,7 @@ Public Class ConsoleJobTests
 
         ' a form per class, beside the job's folder
         Run(sHome, "K-Acme | MakeForm | " & Path.Combine(sData, "inbox", "bob", "Site7.JFL") & " | MULTIPLE")
-        Assert.Equal({"{FeatureType:""Point"",FeatureStyling:""Red,3""},", "[", "{FieldName:""Depth"",FieldType:""Numeric""},", "]"},
+        Assert.Equal({"{FeatureType:""Point"",FeatureStyling:""Red,3""},", "[", "{FieldName:""Depth"",FieldType:""Numeric""},", "{FieldName:""Note"",FieldType:""Text""},", "]"},
                      File.ReadAllLines(Path.Combine(sData, "inbox", "Forms", "Manhole.JSN")))
         Assert.StartsWith("{FeatureType:""Linear""", File.ReadAllLines(Path.Combine(sData, "inbox", "Forms", "Kerb.JSN"))(0))
     End Sub

@@ -178,7 +178,7 @@ Partial Public Class frmMaster
 
     Private Function FullConvert(sAccount As String, sLocalRootFolder As String, sDownloadLocation As String)
         Dim sJFLfn As String = ReplaceFirst(sAccount, "K-", "")
-        Dim sInbox As String = sLocalRootFolder & "\TransferQueue\inbox"
+        Dim sInbox As String = sLocalRootFolder & "\TransferQueue\Inbox"
         Dim sRespFolder As String = sLocalRootFolder & "\Forms"
         SetConfigSetting("DESKTOPFORMSFOLDER", sRespFolder)
         Dim sQRY As String = "*.JFL"

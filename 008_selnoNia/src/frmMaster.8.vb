@@ -487,7 +487,7 @@ Partial Public Class frmMaster
 
     Private Sub RunExternalCommit(sAccount As String, sRootFolder As String) 'works on OLElink
 
-        Dim sExternalInbox = sRootFolder & "\TransferQueue\inbox"
+        Dim sExternalInbox = sRootFolder & "\TransferQueue\Inbox"
         Dim sExternalOutbox = sRootFolder & "\TransferQueue\pushed"
         Dim sExternalTransferQueue = sRootFolder & "\TransferQueue\inboxExternal"
         Dim sExtAppFolder = getAppPath() & "\torteRel"

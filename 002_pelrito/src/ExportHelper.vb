@@ -8,14 +8,11 @@ Public Class ExportHelper
     Public iCount As Integer
   End Class
 
-  ''' <summary>A field of a form definition.</summary>
+  ''' <summary>A field of a form definition; only its name is read (type, size, decimals are not).</summary>
   Public Class FieldDefEntry
     Public sFieldName As String
-    Public sFieldType As String
-    Public sFieldSize As String
-    Public iDecimals As Integer
     Public Sub New(sName As String, sType As String, sSize As String, iDec As Integer)
-      sFieldName = sName : sFieldType = sType : sFieldSize = sSize : iDecimals = iDec
+      sFieldName = sName
     End Sub
   End Class
 
@@ -25,8 +22,7 @@ Public Class ExportHelper
   ''' <summary>One entry per _CLASS of the JFL file, in first-seen order, with its record count.</summary>
   Public Function ExtractClassList(sJFL As String) As List(Of ClassSummaryType)
     Dim lRet As New List(Of ClassSummaryType)
-    If Not File.Exists(sJFL) Then Return lRet
-    For Each sLine As String In File.ReadLines(sJFL)
+    For Each sLine As String In pelritoUtils.ReadAllLines(sJFL)
       Dim sClass As String = pelritoUtils.ExtractJSONfield("_CLASS", sLine)
       If sClass = "" Then Continue For
       Dim c As ClassSummaryType = lRet.Find(Function(x) x.sClass = sClass)

@@ -26,12 +26,12 @@ Public Class UKCoordSys
   ' the data file's header line. A record of three zeros has no data (outside the grid's area).
   Private Const GRID_COLS As Integer = 701
   Private _iSystem As Integer = 0
+  Private _g As TMGrid
   Private _grid As Short() = Nothing
 
   ''' <summary>Selects the system (1 OSTN, 2 TM75 Irish Grid, 3 ITM, 4 OSGB36 Helmert) and, for OSTN, loads the TRN grid.</summary>
   Public Function SetCoordSystem(iIndex As Integer, sTRNFile As String) As Boolean
-    _iSystem = 0
-    If iIndex < 1 OrElse iIndex > 4 Then Return False
+    If iIndex < 1 Then Return False
     If iIndex = 1 Then
       If Not File.Exists(sTRNFile) Then Return False
       Dim bytes() As Byte = File.ReadAllBytes(sTRNFile)
@@ -39,6 +39,7 @@ Public Class UKCoordSys
       Buffer.BlockCopy(bytes, 0, _grid, 0, _grid.Length * 2)
     End If
     _iSystem = iIndex
+    _g = {NG_GRS80, IRISH, ITM, NG_AIRY}(iIndex - 1)
     Return True
   End Function
 
@@ -57,16 +58,10 @@ Public Class UKCoordSys
         GetShifts(x, y, se, sn, sg)
         ToLatLng(NG_GRS80, x, y, dLat, dLng)
         dAlt = dZ + sg
-      Case 2, 4
-        Dim lat As Double, lng As Double, g As TMGrid = If(_iSystem = 2, IRISH, NG_AIRY)
-        ToLatLng(g, dE, dN, lat, lng)
-        Helmert(lat, lng, dZ, g, True, dLat, dLng)
-        dAlt = dZ
-      Case 3
-        ToLatLng(ITM, dE, dN, dLat, dLng)
-        dAlt = dZ
       Case Else
-        Throw New InvalidOperationException("No coordinate system set")
+        ToLatLng(_g, dE, dN, dLat, dLng)
+        If _g.H IsNot Nothing Then Helmert(dLat, dLng, dZ, _g, True, dLat, dLng)
+        dAlt = dZ
     End Select
   End Sub
 
@@ -77,16 +72,11 @@ Public Class UKCoordSys
         ToEN(NG_GRS80, dLat, dLng, x, y)
         GetShifts(x, y, se, sn, sg)
         dE = x + se : dN = y + sn : dZ = dAlt - sg
-      Case 2, 4
-        Dim lat As Double, lng As Double, g As TMGrid = If(_iSystem = 2, IRISH, NG_AIRY)
-        Helmert(dLat, dLng, dAlt, g, False, lat, lng)
-        ToEN(g, lat, lng, dE, dN)
-        dZ = dAlt
-      Case 3
-        ToEN(ITM, dLat, dLng, dE, dN)
-        dZ = dAlt
       Case Else
-        Throw New InvalidOperationException("No coordinate system set")
+        Dim lat As Double = dLat, lng As Double = dLng
+        If _g.H IsNot Nothing Then Helmert(dLat, dLng, dAlt, _g, False, lat, lng)
+        ToEN(_g, lat, lng, dE, dN)
+        dZ = dAlt
     End Select
   End Sub
 

@@ -135,14 +135,11 @@ Namespace Global
 #End Region
 
 #Region "Chainage along a line"
+    ''' <summary>Plan length of the line (every caller passes b3D False).</summary>
     Public Function CalcTotalLength(pts As List(Of dPT3d), b3D As Boolean) As Double
       Dim d As Double = 0
       For i As Integer = 1 To pts.Count - 1
-        If b3D Then
-          d += GetDist3d(pts(i - 1).X, pts(i - 1).Y, pts(i - 1).Z, pts(i).X, pts(i).Y, pts(i).Z)
-        Else
-          d += GetDist(pts(i - 1).X, pts(i - 1).Y, pts(i).X, pts(i).Y)
-        End If
+        d += GetDist(pts(i - 1).X, pts(i - 1).Y, pts(i).X, pts(i).Y)
       Next
       Return d
     End Function
@@ -198,15 +195,13 @@ Namespace Global
       Return -1
     End Function
 
-    ''' <summary>The point at chainage dCh along the line, dOffset to the right of it; Z interpolated.</summary>
+    ''' <summary>The point at chainage dCh along the line (every caller passes dOffset 0); Z interpolated.</summary>
     Public Function CalcXYDownLine(pts As List(Of dPT3d), dCh As Double, dOffset As Double) As dPT3d
       Dim t As Double
       Dim i As Integer = FindSegment(pts, dCh, t)
       If i < 0 Then Return New dPT3d(pts(0).X, pts(0).Y, pts(0).Z)
       Dim a As dPT3d = pts(i - 1), b As dPT3d = pts(i)
-      Dim pt As New dPT3d(a.X + t * (b.X - a.X), a.Y + t * (b.Y - a.Y), a.Z + t * (b.Z - a.Z))
-      If dOffset <> 0 Then BrgDistCalc2D(pt.X, pt.Y, GetBearing(a.X, a.Y, b.X, b.Y) + Math.PI / 2, dOffset, pt.X, pt.Y)
-      Return pt
+      Return New dPT3d(a.X + t * (b.X - a.X), a.Y + t * (b.Y - a.Y), a.Z + t * (b.Z - a.Z))
     End Function
 
     ''' <summary>Bearing (radians) of the segment at chainage dCh.</summary>

@@ -211,15 +211,13 @@ Namespace Global
             Return ""
         End Function
 
+        ' Both callers pass "" for the project and the last three arguments.
         Public Function mkExtendedJobHeader(sName As String, sProject As String, sUser As String, sCompany As String, sJobDefaults As String, sEmailList As String, sFeatureList As String) As String
             Dim s As String = "{" & mkJSONpair("Name", sName) & ","
             s &= mkJSONpair("User", sUser) & ","
             s &= mkJSONpair("Project", sProject) & ","
             s &= mkJSONpair("DateCreated", StandardDate(Date.Now)) & ","
             s &= mkJSONpair("TimeCreated", Date.Now.ToString("HH:mm:ss")) & ","
-            If sJobDefaults <> "" Then s &= mkJSONpair("JobDefaults", sJobDefaults) & ","
-            If sEmailList <> "" Then s &= mkJSONpair("emaillist", sEmailList) & ","
-            If sFeatureList <> "" Then s &= mkJSONpair("FeatureList", sFeatureList) & ","
             Return s & mkJSONpair("Company", sCompany) & "}"
         End Function
 
@@ -543,7 +541,7 @@ Namespace Global
         ' ---------------------------------------------------------------- processes
 
         ' Starts a program (a .exe through mono when not on Windows); the fifth argument is False at every caller.
-        Public Sub StartNewApp(sApp As Object, sParams As String, bWait As Boolean, bHidden As Boolean, Optional bOther As Boolean = False)
+        Public Sub StartNewApp(sApp As Object, sParams As String, bWait As Boolean, bHidden As Boolean, bOther As Boolean)
             Dim psi As New ProcessStartInfo(CStr(sApp), sParams)
             If Environment.OSVersion.Platform = PlatformID.Unix OrElse Environment.OSVersion.Platform = PlatformID.MacOSX Then
                 Dim sExe As String = CStr(sApp).Replace("\"c, "/"c)

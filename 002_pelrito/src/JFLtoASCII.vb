@@ -63,6 +63,12 @@ Public Class JFLtoASCII
         Return pelritoUtils.mkExtendedJobHeader(Path.GetFileNameWithoutExtension(sJFL), "", sUser, sCompany, "", "", "")
     End Function
 
+    ''' <summary>A record line: _FOID, _CLASS, _GEOM, then the fields.</summary>
+    Friend Shared Function MkRecord(sFOID As String, sClass As String, sGeom As String, lFields As IEnumerable(Of KeyValuePair(Of String, String))) As String
+        Return "{" & pelritoUtils.mkJSONpair("_FOID", sFOID) & "," & pelritoUtils.mkJSONpair("_CLASS", sClass) & "," & pelritoUtils.mkJSONpair("_GEOM", sGeom) &
+            String.Concat(lFields.Select(Function(kv) "," & pelritoUtils.mkJSONpair(kv.Key, kv.Value))) & "},"
+    End Function
+
     Friend Shared Function Num(d As Double) As String
         Return d.ToString(CultureInfo.InvariantCulture)
     End Function
@@ -248,11 +254,7 @@ Public Class JFLtoASCII
             ElseIf dRow.ContainsKey("_FOID") Then
                 sFOID = dRow("_FOID")
             End If
-            Dim sRec As String = "{" & pelritoUtils.mkJSONpair("_FOID", sFOID) & "," & pelritoUtils.mkJSONpair("_CLASS", sClass) & "," & pelritoUtils.mkJSONpair("_GEOM", sGeom)
-            For Each kv In dRow.Where(Function(p) p.Key <> "_FOID" And p.Key <> "_CLASS" And p.Key <> "_GEOM")
-                sRec &= "," & pelritoUtils.mkJSONpair(kv.Key, kv.Value)
-            Next
-            lOut.Add(sRec & "},")
+            lOut.Add(MkRecord(sFOID, sClass, sGeom, dRow.Where(Function(p) p.Key <> "_FOID" And p.Key <> "_CLASS" And p.Key <> "_GEOM")))
         Next
         File.WriteAllLines(sJFL, lOut)
         Return lOut.Count > 1
@@ -370,10 +372,9 @@ Public Class JFLtoASCII
             Dim sClass As String = If(_bSingleCADLayer, "CADLayer", sLayer)
             If _bAppendDXFGeomType Then sClass &= "_" & If(sKind = "POINT", "Point", If(sKind = "POLYGON", "Area", "Line"))
             If sType = "TEXT" Then sClass = "TEXT"
-            Dim sRec As String = "{" & pelritoUtils.mkJSONpair("_FOID", sName & "-" & lOut.Count) & "," & pelritoUtils.mkJSONpair("_CLASS", sClass) & "," &
-                pelritoUtils.mkJSONpair("_GEOM", MkWKT(sKind, lPts)) & "," & pelritoUtils.mkJSONpair("Layer", sLayer)
-            If sType = "TEXT" Then sRec &= "," & pelritoUtils.mkJSONpair("Text", If(dGroup.ContainsKey(1), dGroup(1), ""))
-            lOut.Add(sRec & "},")
+            Dim dFields As New Dictionary(Of String, String) From {{"Layer", sLayer}}
+            If sType = "TEXT" Then dFields("Text") = If(dGroup.ContainsKey(1), dGroup(1), "")
+            lOut.Add(MkRecord(sName & "-" & lOut.Count, sClass, MkWKT(sKind, lPts), dFields))
         End While
         File.WriteAllLines(sJFL, lOut)
         Return True
@@ -602,11 +603,7 @@ Public Class JFLtoASCII
             Next
             Dim sFOID As String = If(dRow.ContainsKey("_FOID"), dRow("_FOID"), sName & "-" & (iObj + 1))
             Dim sClass As String = If(dRow.ContainsKey("_CLASS"), dRow("_CLASS"), sName)
-            Dim sRec As String = "{" & pelritoUtils.mkJSONpair("_FOID", sFOID) & "," & pelritoUtils.mkJSONpair("_CLASS", sClass) & "," & pelritoUtils.mkJSONpair("_GEOM", MkWKT(sKind, lPts))
-            For Each kv In dRow.Where(Function(p) p.Key <> "_FOID" And p.Key <> "_CLASS")
-                sRec &= "," & pelritoUtils.mkJSONpair(kv.Key, kv.Value)
-            Next
-            lOut.Add(sRec & "},")
+            lOut.Add(MkRecord(sFOID, sClass, MkWKT(sKind, lPts), dRow.Where(Function(p) p.Key <> "_FOID" And p.Key <> "_CLASS")))
         End While
         File.WriteAllLines(sJFL, lOut)
         Return lOut.Count > 1
@@ -690,12 +687,9 @@ Public Class JFLtoASCII
 
     ''' <summary>A JobStatus record for a task; every field also goes into JobSettings as "name=value+".</summary>
     Private Shared Function MkJobStatus(sTaskName As String, lFields As List(Of KeyValuePair(Of String, String))) As String
-        Dim sRec As String = "{" & pelritoUtils.mkJSONpair("_FOID", "TRS-" & sTaskName) & "," & pelritoUtils.mkJSONpair("_CLASS", "JobStatus") & "," &
-            pelritoUtils.mkJSONpair("_GEOM", "POINT(0 0)") & "," & pelritoUtils.mkJSONpair("JobStatus", "Assigned") & "," & pelritoUtils.mkJSONpair("TaskName", sTaskName)
-        For Each kv In lFields
-            sRec &= "," & pelritoUtils.mkJSONpair(kv.Key, kv.Value)
-        Next
-        Return sRec & "," & pelritoUtils.mkJSONpair("JobSettings", String.Concat(lFields.Select(Function(kv) kv.Key & "=" & kv.Value & "+"))) & "},"
+        Dim dFirst As New Dictionary(Of String, String) From {{"JobStatus", "Assigned"}, {"TaskName", sTaskName}}
+        Dim sSettings As String = String.Concat(lFields.Select(Function(kv) kv.Key & "=" & kv.Value & "+"))
+        Return MkRecord("TRS-" & sTaskName, "JobStatus", "POINT(0 0)", dFirst.Concat(lFields).Concat({New KeyValuePair(Of String, String)("JobSettings", sSettings)}))
     End Function
 
     ''' <summary>Adds records to a job file; a new file gets a header first (several sheets of one workbook
@@ -761,12 +755,8 @@ Public Class JFLtoASCII
                 Dim sVals() As String = sLine.Split(vbTab(0))
                 Dim sMatch As String = sVals.Select(Function(s) s.Trim).FirstOrDefault(Function(s) dNetwork.ContainsKey(s))
                 If sMatch Is Nothing Then Continue For
-                Dim sRec As String = "{" & pelritoUtils.mkJSONpair("_FOID", sCompany & "-" & sName & "-" & lOut.Count) & "," & pelritoUtils.mkJSONpair("_CLASS", "RepairDesign") & "," &
-                    pelritoUtils.mkJSONpair("_GEOM", dNetwork(sMatch))
-                For k As Integer = 0 To Math.Min(sHeads.Length, sVals.Length) - 1
-                    If sHeads(k).Trim <> "" Then sRec &= "," & pelritoUtils.mkJSONpair(FieldPair(sHeads(k), "").Key, sVals(k).Trim)
-                Next
-                lOut.Add(sRec & "},")
+                lOut.Add(MkRecord(sCompany & "-" & sName & "-" & lOut.Count, "RepairDesign", dNetwork(sMatch),
+                    Enumerable.Range(0, Math.Min(sHeads.Length, sVals.Length)).Where(Function(k) sHeads(k).Trim <> "").Select(Function(k) FieldPair(sHeads(k), sVals(k)))))
             Next
         Next
         File.WriteAllLines(sJFL, lOut)

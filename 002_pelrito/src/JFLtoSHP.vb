@@ -136,12 +136,7 @@ Public Class JFLtoSHP
                     dAttr.Remove("FOID")
                 End If
                 If _sCompanyName <> "" Then sFOID = _sCompanyName & "-" & sFOID
-                Dim sRec As String = "{" & pelritoUtils.mkJSONpair("_FOID", sFOID) & "," & pelritoUtils.mkJSONpair("_CLASS", sClass) & "," &
-                    pelritoUtils.mkJSONpair("_GEOM", JFLtoASCII.MkWKT(sKind, lPts))
-                For Each kv In dAttr
-                    sRec &= "," & pelritoUtils.mkJSONpair(kv.Key, kv.Value)
-                Next
-                lOut.Add(sRec & "},")
+                lOut.Add(JFLtoASCII.MkRecord(sFOID, sClass, JFLtoASCII.MkWKT(sKind, lPts), dAttr))
             Next
         End Using
         File.WriteAllLines(sJFL, lOut)

@@ -14,16 +14,8 @@ Namespace Portal
     ''' after the final file) carrying the company, then every record, each passed through fnRecord.
     ''' </summary>
     Private Sub RewriteJob(sTempJFL As String, sFinalJFL As String, sCompany As String, Optional fnRecord As Func(Of String, String) = Nothing)
-      Dim sHeader As String = ""
-      Dim lOut As New List(Of String)
-      For Each sLine As String In File.ReadAllLines(sTempJFL)
-        If sLine.Trim = "" Then Continue For
-        If pelritoUtils.ExtractJSONfield("_CLASS", sLine) = "" Then
-          If sHeader = "" Then sHeader = sLine
-        Else
-          lOut.Add(If(fnRecord Is Nothing, sLine, fnRecord(sLine)))
-        End If
-      Next
+      Dim sHeader As String = pelritoUtils.GetJobHeaderLine(sTempJFL)
+      Dim lOut As List(Of String) = JFLtoASCII.ReadRecords(sTempJFL).Select(Function(s) If(fnRecord Is Nothing, s, fnRecord(s))).ToList
       If sHeader = "" Then
         sHeader = ExportHelper.mkJobHeader(Path.GetFileNameWithoutExtension(sFinalJFL), "", sCompany)
       Else
@@ -105,7 +97,7 @@ Namespace Portal
         End If
         Dim lHave As List(Of String) = pelritoUtils.ExtractJSONFieldNames(lLines(i))
         For Each sField As String In dForms(sClass)
-          If Not lHave.Contains(sField) Then lLines(i) = pelritoUtils.ReplaceJSONfield(sField, "", lLines(i))
+          If Not lHave.Contains(sField, StringComparer.OrdinalIgnoreCase) Then lLines(i) = pelritoUtils.ReplaceJSONfield(sField, "", lLines(i))
         Next
       Next
       File.WriteAllLines(sJFL, lLines)

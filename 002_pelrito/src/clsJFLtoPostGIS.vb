@@ -32,14 +32,7 @@ Public Class clsJFLtoPostGIS
     ' Writes the rows of the query (<TABLE> stands for sTable) to sJFL, one record a line. Returns the count, -1 on error.
     Public Function RebuildJFLfromPostGISDBquery(sConnectionFile As String, sTable As String, sClass As String, sSQL As String, sJFL As String) As Integer
         Try
-            Dim lstRecords As New List(Of String)
-            Using oConn As NpgsqlConnection = OpenConnection(sConnectionFile),
-                  oCmd As New NpgsqlCommand(sSQL.Replace("<TABLE>", sTable), oConn),
-                  oReader As NpgsqlDataReader = oCmd.ExecuteReader()
-                While oReader.Read()
-                    lstRecords.Add(RowToRecord(oReader, sClass))
-                End While
-            End Using
+            Dim lstRecords As List(Of String) = ReadRows(sConnectionFile, sTable, sSQL, Function(r) RowToRecord(r, sClass))
             Directory.CreateDirectory(Path.GetDirectoryName(sJFL))
             File.WriteAllLines(sJFL, lstRecords)
             Return lstRecords.Count
@@ -67,19 +60,8 @@ Public Class clsJFLtoPostGIS
     ' The rows of the query: rows by line break, columns by tab, each cell "name<sSeparator>value". "" on error.
     Public Function Query(sConnectionFile As String, sTable As String, sSQL As String, sSeparator As String) As String
         Try
-            Dim lstRows As New List(Of String)
-            Using oConn As NpgsqlConnection = OpenConnection(sConnectionFile),
-                  oCmd As New NpgsqlCommand(sSQL.Replace("<TABLE>", sTable), oConn),
-                  oReader As NpgsqlDataReader = oCmd.ExecuteReader()
-                While oReader.Read()
-                    Dim lstCells As New List(Of String)
-                    For i As Integer = 0 To oReader.FieldCount - 1
-                        lstCells.Add(oReader.GetName(i) & sSeparator & CellText(oReader, i))
-                    Next
-                    lstRows.Add(String.Join(vbTab, lstCells))
-                End While
-            End Using
-            Return String.Join(Environment.NewLine, lstRows)
+            Return String.Join(Environment.NewLine, ReadRows(sConnectionFile, sTable, sSQL,
+                Function(r) String.Join(vbTab, Enumerable.Range(0, r.FieldCount).Select(Function(i) r.GetName(i) & sSeparator & CellText(r, i)))))
         Catch ex As Exception
             pelritoUtils.logtofile("Query failed: " & ex.Message)
             Return ""
@@ -147,6 +129,19 @@ Public Class clsJFLtoPostGIS
         Dim oConn As New NpgsqlConnection(oBuilder.ConnectionString)
         oConn.Open()
         Return oConn
+    End Function
+
+    ' The rows of the query (<TABLE> stands for sTable), each made text by rowText.
+    Private Function ReadRows(sConnectionFile As String, sTable As String, sSQL As String, rowText As Func(Of NpgsqlDataReader, String)) As List(Of String)
+        Dim lstRows As New List(Of String)
+        Using oConn As NpgsqlConnection = OpenConnection(sConnectionFile),
+              oCmd As New NpgsqlCommand(sSQL.Replace("<TABLE>", sTable), oConn),
+              oReader As NpgsqlDataReader = oCmd.ExecuteReader()
+            While oReader.Read()
+                lstRows.Add(rowText(oReader))
+            End While
+        End Using
+        Return lstRows
     End Function
 
     Private Function RowToRecord(oReader As NpgsqlDataReader, sClass As String) As String

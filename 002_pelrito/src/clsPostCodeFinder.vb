@@ -18,12 +18,10 @@ Public Class clsPostCodeFinder
     For Each sFile As String In Directory.GetFiles(_sFolder, "*", SearchOption.AllDirectories)
       If Path.GetExtension(sFile).ToLower <> ".csv" Then Continue For
       For Each sLine As String In File.ReadLines(sFile)
-        Dim sFields() As String = sLine.Split(","c)
-        If sFields.Length < 4 Then Continue For
-        Dim dE As Double = ToDouble(sFields(2).Trim(""""c))
-        Dim dN As Double = ToDouble(sFields(3).Trim(""""c))
-        If dE = 0 And dN = 0 Then Continue For 'a header line or a postcode with no position
-        _lCodes.Add(sFields(0).Trim(""""c).Trim)
+        Dim dE As Double = getCSVFieldN(2, sLine, ",")
+        Dim dN As Double = getCSVFieldN(3, sLine, ",")
+        If dE = 0 And dN = 0 Then Continue For 'a header line, a short line or a postcode with no position
+        _lCodes.Add(getCSVField(0, sLine, ",").Trim(""""c).Trim)
         _lPoints.Add(New pelritoMaths.dPT3d(dE, dN, 0))
       Next
     Next

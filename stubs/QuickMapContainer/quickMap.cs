@@ -14,7 +14,7 @@ namespace QuickMapContainer
 {
     public class quickMap
     {
-        readonly Dictionary<string, string> _settings = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+        readonly Dictionary<string, string> _settings = new Dictionary<string, string>();
 
         public void SetMapSetting(string sSetting, string sVal) => _settings[sSetting] = sVal;
 

@@ -25,12 +25,8 @@ namespace Spire.Doc
 
         public Document Document => Doc;
 
-        public DocumentObjectType DocumentObjectType =>
-            this is Paragraph ? DocumentObjectType.Paragraph : this is Table ? DocumentObjectType.Table
-            : this is TableRow ? DocumentObjectType.TableRow : this is TableCell ? DocumentObjectType.TableCell
-            : this is Section ? DocumentObjectType.Section : this is HeaderFooter ? DocumentObjectType.HeaderFooter
-            : this is Fields.TextBox ? DocumentObjectType.TextBox : this is Fields.DocPicture ? DocumentObjectType.Picture
-            : DocumentObjectType.Body;
+        /// <summary>Paragraph or Table: the callers ask it of what NextSibling gives.</summary>
+        public DocumentObjectType DocumentObjectType => this is Paragraph ? DocumentObjectType.Paragraph : DocumentObjectType.Table;
 
         /// <summary>The next paragraph or table in the same body; none after the end of a section.</summary>
         public DocumentObject NextSibling
@@ -83,22 +79,20 @@ namespace Spire.Doc
 
         public RowCollection Rows => new RowCollection(WRows.Select(r => new TableRow(r, Doc, Part)));
 
-        /// <summary>Adds a row with the cell count and formatting of the last row.</summary>
-        public TableRow AddRow(bool isCopyFormat) =>
-            AddRow(isCopyFormat, WRows.LastOrDefault()?.Elements<W.TableCell>().Count() ?? 1);
+        /// <summary>Adds a row with the cell count and formatting of the last row (every caller passes True).</summary>
+        public TableRow AddRow(bool isCopyFormat) => AddRow(WRows.LastOrDefault()?.Elements<W.TableCell>().Count() ?? 1);
 
-        public TableRow AddRow(int columnsNum) => AddRow(true, columnsNum);
-
-        TableRow AddRow(bool isCopyFormat, int columnsNum)
+        /// <summary>Adds a row of columnsNum cells formatted as the last row.</summary>
+        public TableRow AddRow(int columnsNum)
         {
             var last = WRows.LastOrDefault();
             var lastCells = last?.Elements<W.TableCell>().ToList() ?? new List<W.TableCell>();
             var row = new W.TableRow();
-            if (isCopyFormat && last?.TableRowProperties != null) row.AppendChild(last.TableRowProperties.CloneNode(true));
+            if (last?.TableRowProperties != null) row.AppendChild(last.TableRowProperties.CloneNode(true));
             for (int i = 0; i < columnsNum; i++)
             {
                 var cell = new W.TableCell();
-                var props = isCopyFormat && lastCells.Count > 0 ? lastCells[System.Math.Min(i, lastCells.Count - 1)].TableCellProperties : null;
+                var props = lastCells.Count > 0 ? lastCells[System.Math.Min(i, lastCells.Count - 1)].TableCellProperties : null;
                 if (props != null)
                 {
                     var copy = (W.TableCellProperties)props.CloneNode(true);

@@ -37,12 +37,11 @@ namespace Spire.Doc.Collections
 
     public class SectionCollection : DocList<Section>
     {
-        readonly Document _doc;
-        internal SectionCollection(Document doc, IEnumerable<Section> items) : base(items) { _doc = doc; }
+        internal SectionCollection(IEnumerable<Section> items) : base(items) { }
 
         public override void RemoveAt(int index)
         {
-            _doc.RemoveSection((DocumentFormat.OpenXml.Wordprocessing.SectionProperties)Items[index].El);
+            Items[index].Doc.RemoveSection((DocumentFormat.OpenXml.Wordprocessing.SectionProperties)Items[index].El);
             Items.RemoveAt(index);
         }
     }

@@ -44,7 +44,7 @@ namespace Spire.Doc
                 ms.Write(bytes, 0, bytes.Length);
                 _pkg = WordprocessingDocument.Open(ms, true);
             }
-            if (WBody.Elements<W.SectionProperties>().FirstOrDefault() == null) WBody.AppendChild(new W.SectionProperties());
+            if (!WBody.Elements<W.SectionProperties>().Any()) WBody.AppendChild(new W.SectionProperties());
             _lastPicId = Main.Document.Descendants<DocumentFormat.OpenXml.Drawing.Wordprocessing.DocProperties>()
                 .Select(d => d.Id?.Value ?? 0U).DefaultIfEmpty(0U).Max();
         }
@@ -89,7 +89,7 @@ namespace Spire.Doc
                 e.Remove();
         }
 
-        public SectionCollection Sections => new SectionCollection(this, Breaks().Select(s => new Section(s, this)));
+        public SectionCollection Sections => new SectionCollection(Breaks().Select(s => new Section(s, this)));
 
         public TextBoxCollection TextBoxes => new TextBoxCollection(
             WBody.Descendants<W.TextBoxContent>().Select(t => new Fields.TextBox(new Body(t, this, Main))));

@@ -11,7 +11,7 @@ namespace Spire.Doc.Documents
 {
     public enum HyperlinkType { WebLink }
 
-    public enum DocumentObjectType { Body, Section, HeaderFooter, Paragraph, Table, TableRow, TableCell, TextBox, Picture }
+    public enum DocumentObjectType { Paragraph, Table }
 
     public class Paragraph : DocumentObject
     {

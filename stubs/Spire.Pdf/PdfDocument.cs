@@ -14,7 +14,6 @@ namespace Spire.Pdf
         public PdfDocument(string filename)
         {
             _file = Path.DirectorySeparatorChar == '/' ? filename.Replace('\\', '/') : filename;
-            if (!File.Exists(_file)) throw new FileNotFoundException("PDF not found", filename);
         }
 
         /// <summary>The page (0-based) as an image at 96 dpi.</summary>

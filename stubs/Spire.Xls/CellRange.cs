@@ -69,7 +69,7 @@ namespace Spire.Xls
             }
         }
 
-        public CellStyle Style => new CellStyle(this);
+        public CellStyleObject Style => new CellStyleObject(this);
 
         public bool HasFormula => FindCell()?.CellType == CellType.Formula;
 
@@ -148,11 +148,6 @@ namespace Spire.Xls
         public ExcelFont Font => new ExcelFont(Range);
     }
 
-    public class CellStyle : CellStyleObject
-    {
-        internal CellStyle(CellRange range) : base(range) { }
-    }
-
     /// <summary>A cell's font (changes go to that cell), or a free font made by Workbook.CreateFont.</summary>
     public class ExcelFont
     {
@@ -160,8 +155,6 @@ namespace Spire.Xls
         bool _bold;
         Color _color = Color.Black;
         internal ExcelFont(CellRange range) { _range = range; }
-
-        IFont Current => _range.CurrentStyle.GetFont(_range.Sheet.Owner.Book);
 
         void Change(string change, Action<IFont> apply)
         {
@@ -171,18 +164,14 @@ namespace Spire.Xls
 
         public bool IsBold
         {
-            get => _range == null ? _bold : Current.IsBold;
             set { if (_range == null) _bold = value; else Change("bold" + value, f => f.IsBold = value); }
         }
 
+        /// <summary>The colour of a cell's font.</summary>
         public Color Color
         {
-            get => _range == null ? _color : _range.Sheet.Owner.FontColor(Current);
-            set
-            {
-                if (_range == null) _color = value;
-                else Change("color" + value.ToArgb(), f => _range.Sheet.Owner.SetFontColor(f, value));
-            }
+            get => _range.Sheet.Owner.FontColor(_range.CurrentStyle.GetFont(_range.Sheet.Owner.Book));
+            set => Change("color" + value.ToArgb(), f => _range.Sheet.Owner.SetFontColor(f, value));
         }
 
         public string FontName { get; set; } = "Calibri";
@@ -224,7 +213,7 @@ namespace Spire.Xls
             a.Row2 = a.Row1 + (int)Math.Ceiling(Height / 20.0);
             IComment comment = _range.Sheet.Drawing.CreateCellComment(a);
             IRichTextString text = helper.CreateRichTextString(Text);
-            foreach (var part in RichText.Fonts) text.ApplyFont(part.Item1, Math.Min(part.Item2, Text.Length), part.Item3.Make(owner));
+            foreach (var part in RichText.Fonts) text.ApplyFont(part.Item1, part.Item2, part.Item3.Make(owner));
             comment.String = text;
             cell.CellComment = comment;
         }
@@ -238,7 +227,7 @@ namespace Spire.Xls
         public void SetFont(int start, int end, ExcelFont font) => Fonts.Add(Tuple.Create(start, end, font));
     }
 
-    /// <summary>Data validation of a range: a drop-down list taken from the cells of DataRange.</summary>
+    /// <summary>Data validation of a range: a drop-down list taken from the cells of DataRange (on the same sheet).</summary>
     public class Validation
     {
         readonly CellRange _target;
@@ -250,7 +239,7 @@ namespace Spire.Xls
             {
                 ISheet sheet = _target.Sheet.Sheet;
                 string source = new CellRangeAddress(value.Row - 1, value.LastRow - 1, value.Column - 1, value.LastColumn - 1)
-                    .FormatAsString(value.Sheet == _target.Sheet ? null : value.Sheet.Name, true);
+                    .FormatAsString(null, true);
                 IDataValidationHelper helper = sheet.GetDataValidationHelper();
                 IDataValidationConstraint list = helper.CreateFormulaListConstraint(source);
                 sheet.AddValidationData(helper.CreateValidation(list,

@@ -26,11 +26,10 @@ namespace Spire.Xls
         readonly Dictionary<string, ICellStyle> _styles = new Dictionary<string, ICellStyle>();
         readonly Dictionary<string, IFont> _fonts = new Dictionary<string, IFont>();
 
-        /// <summary>A new workbook has three empty sheets, Sheet1 to Sheet3.</summary>
+        /// <summary>A new workbook has no sheets (every caller clears the sheets of a new one or loads a file).</summary>
         public Workbook()
         {
             Book = new XSSFWorkbook();
-            for (int i = 1; i <= 3; i++) Book.CreateSheet("Sheet" + i);
             Worksheets = new WorksheetsCollection(this);
         }
 

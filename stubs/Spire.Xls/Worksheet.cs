@@ -111,13 +111,12 @@ namespace Spire.Xls
         internal HyperLink(CellRange range) { _range = range; }
 
         /// <summary>The text shown in the cell.</summary>
-        public string TextToDisplay { get => _range.Text; set => _range.Text = value; }
+        public string TextToDisplay { set => _range.Text = value; }
 
         public HyperLinkType Type { get; set; }
 
         public string Address
         {
-            get => _link?.Address;
             set
             {
                 if (_link == null)
@@ -144,8 +143,8 @@ namespace Spire.Xls
             _picture = picture;
         }
 
-        public int LeftColumnOffset { get => _left; set { _left = value; Place(); } }
-        public int TopRowOffset { get => _top; set { _top = value; Place(); } }
+        public int LeftColumnOffset { set { _left = value; Place(); } }
+        public int TopRowOffset { set { _top = value; Place(); } }
 
         void Place()
         {

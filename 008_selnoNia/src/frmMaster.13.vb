@@ -93,7 +93,7 @@ Partial Public Class frmMaster
 
     ''' <summary>The select of every asset of a company, for callers to narrow ("* from" names the columns, " And ..." extends it).</summary>
     Private Function BuildSimpleStandardSelect(sCompany As String) As String
-        Return "SELECT foid,ST_AsText(geom),* from <TABLE> WHERE company='" & Replace(sCompany, "'", "''") & "'"
+        Return "SELECT foid,ST_AsText(geom),* from <TABLE> WHERE company=" & sqlTextDelim(sCompany)
     End Function
 
     ''' <summary>Queues the Digitiser command that sets one attribute of one asset.</summary>
@@ -127,9 +127,7 @@ Partial Public Class frmMaster
 
     ''' <summary>A setting of the company's portal configuration (K-Config.txt); "" without one.</summary>
     Private Function GetPortalConfigSetting(sCompany As String, sSetting As String) As String
-        Dim sConfig As String = _sPortalConfigFolder & "\" & sCompany & "\K-Config.txt"
-        If Not File.Exists(sConfig) Then Return ""
-        Return pelritoUtils.GetSetting(sSetting, sConfig, -1)
+        Return pelritoUtils.GetSetting(sSetting, _sPortalConfigFolder & "\" & sCompany & "\K-Config.txt", -1)
     End Function
 
     ''' <summary>A developer's run: the console runs from a Debug build, as the other Debug checks assume.</summary>

@@ -18,10 +18,6 @@ Public Class ConsoleJobTests
         Assert.Equal(0, RunProgram(ProgramPath("008_selnoNia", "selnoNia"), sLine, sHome))
     End Sub
 
-    Private Shared Function F(sField As String, sRec As String) As String
-        Return pelritoUtils.ExtractJSONfield(sField, sRec)
-    End Function
-
     Private Shared Function Unique(sPrefix As String) As String
         Return sPrefix & Guid.NewGuid().ToString("N").Substring(0, 8).ToUpper
     End Function

@@ -31,10 +31,6 @@ Public Class ConverterTests
         Return File.ReadAllLines(sJFL).Where(Function(s) pelritoUtils.ExtractJSONfield("_CLASS", s) <> "").ToList
     End Function
 
-    Private Shared Function F(sField As String, sRec As String) As String
-        Return pelritoUtils.ExtractJSONfield(sField, sRec)
-    End Function
-
     Private Shared Sub WriteForm(sForms As String, sClass As String, ParamArray sFields() As String)
         Directory.CreateDirectory(sForms)
         File.WriteAllLines(Path.Combine(sForms, sClass & ".JSN"), {"{FeatureType:""Point"",FeatureStyling:""Black,0""},", "["}.

@@ -27,6 +27,11 @@ Public Module TestSupport
         Return s
     End Function
 
+    ''' <summary>A field of a JFL record.</summary>
+    Public Function F(sField As String, sRec As String) As String
+        Return pelritoUtils.ExtractJSONfield(sField, sRec)
+    End Function
+
     ''' <summary>
     ''' Runs a built program under Mono with one command-line argument; HOME is the given folder, so the
     ''' user's documents folder (and the Daldarix folder below it) belong to the test. Returns the exit code.

@@ -74,6 +74,12 @@ Public Class JFLtoASCII
     End Function
 
     Friend Shared Function ReadGeom(sWKT As String) As Geometry
+        ' The product's own polygons have one bracket pair and an open ring (pelritoMaths.PolyLinetoWKT).
+        If sWKT.StartsWith("POLYGON(") AndAlso Not sWKT.StartsWith("POLYGON((") Then
+            Dim lPts As New List(Of pelritoMaths.dPT3d)
+            pelritoMaths.WKTtoPTS(sWKT, lPts)
+            sWKT = MkWKT("POLYGON", lPts.Select(Function(p) CType(New CoordinateZ(p.X, p.Y, p.Z), Coordinate)).ToList())
+        End If
         Return New NetTopologySuite.IO.WKTReader().Read(sWKT)
     End Function
 

@@ -45,6 +45,7 @@ Partial Public Class frmExtras
 
     Public Sub New()
         InitializeComponent()
+        AddHandler Me.Load, AddressOf frmExtras_Load
     End Sub
 
     Private Sub BuildESBArchive(sFolder As String)

@@ -25,6 +25,7 @@ Partial Public Class frmMaster
         Me.lblEditActions = New System.Windows.Forms.LinkLabel()
         Me.lblRefresh = New System.Windows.Forms.LinkLabel()
         Me.lnkPointCloudUtils = New System.Windows.Forms.LinkLabel()
+        Me.Button1 = New System.Windows.Forms.Button()
         Me.SuspendLayout()
         '
         'chkAutomationOn
@@ -62,6 +63,13 @@ Partial Public Class frmMaster
         Me.lnkPointCloudUtils.Name = "lnkPointCloudUtils"
         Me.lnkPointCloudUtils.Text = "Point Cloud Utils"
         '
+        'Button1
+        '
+        Me.Button1.Location = New System.Drawing.Point(697, 6)
+        Me.Button1.Name = "Button1"
+        Me.Button1.Size = New System.Drawing.Size(75, 23)
+        Me.Button1.Text = "Button1"
+        '
         'lstActions
         '
         Me.lstActions.IntegralHeight = False
@@ -95,6 +103,7 @@ Partial Public Class frmMaster
         Me.Controls.Add(Me.lblEditActions)
         Me.Controls.Add(Me.lnkExtras)
         Me.Controls.Add(Me.lnkPointCloudUtils)
+        Me.Controls.Add(Me.Button1)
         Me.Controls.Add(Me.lstActions)
         Me.Controls.Add(Me.txtProgress)
         Me.Controls.Add(Me.lblStatus)

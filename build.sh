@@ -15,4 +15,7 @@ fi
 STOP="$STOP $(.ci/servers.sh | tr '\n' ';')"
 dotnet build selnoNia.sln -nologo -v q -clp:ErrorsOnly
 RUNNER="$(ls -d "${NUGET_PACKAGES:-$HOME/.nuget/packages}"/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)"
-mono "$RUNNER" tests/ProductTests/bin/Debug/ProductTests.dll -parallel none "$@"
+# The tests run with a HOME of their own, so the user's Documents\Daldarix folder is left alone.
+TESTHOME="$(mktemp -d)"
+STOP="$STOP rm -rf $TESTHOME;"
+HOME="$TESTHOME" mono "$RUNNER" tests/ProductTests/bin/Debug/ProductTests.dll -parallel none "$@"

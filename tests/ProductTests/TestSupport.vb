@@ -1,4 +1,6 @@
 Imports System.Diagnostics
+Imports System.Reflection
+Imports System.Windows.Forms
 
 ''' <summary>
 ''' What the job tests share: the repository's root, a fresh folder for each test, and a run of a built
@@ -50,6 +52,47 @@ Public Module TestSupport
             End If
             Return p.ExitCode
         End Using
+    End Function
+
+    ''' <summary>
+    ''' Clicks a link of a tool form (frmExtras) the way its user does, answering the dialogs it opens in turn: each
+    ''' InputBox takes the next answer (Nothing, or none left, cancels it); each message box with a choice clicks the
+    ''' button the next answer names ("Yes", "No", "Cancel"); message boxes with OK alone are closed. Returns the
+    ''' texts of the message boxes shown.
+    ''' </summary>
+    Public Function ClickLink(f As Form, sLink As String, ParamArray sAnswers() As String) As List(Of String)
+        Dim lstMessages As New List(Of String)
+        Dim qAnswers As New Queue(Of String)(sAnswers)
+        Dim lstDone As New HashSet(Of Form)
+        Dim iFlags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+        Using t As New Timer With {.Interval = 20}
+            AddHandler t.Tick, Sub()
+                                   For Each dlg As Form In Application.OpenForms.Cast(Of Form).Where(Function(x) x.Modal AndAlso Not lstDone.Contains(x)).ToList
+                                       Dim fText As FieldInfo = dlg.GetType.GetField("msgbox_text", iFlags)
+                                       Dim sAnswer As String = Nothing
+                                       If fText IsNot Nothing Then
+                                           lstMessages.Add(CStr(fText.GetValue(dlg)))
+                                           If CType(dlg.GetType.GetField("msgbox_buttons", iFlags).GetValue(dlg), MessageBoxButtons) = MessageBoxButtons.OK Then
+                                               dlg.DialogResult = DialogResult.OK
+                                           Else
+                                               If qAnswers.Count > 0 Then sAnswer = qAnswers.Dequeue
+                                               dlg.DialogResult = If(sAnswer Is Nothing, DialogResult.Cancel, CType([Enum].Parse(GetType(DialogResult), sAnswer), DialogResult))
+                                           End If
+                                       ElseIf dlg.Controls.OfType(Of TextBox).Count = 1 Then
+                                           If qAnswers.Count > 0 Then sAnswer = qAnswers.Dequeue
+                                           If sAnswer IsNot Nothing Then dlg.Controls.OfType(Of TextBox).Single.Text = sAnswer
+                                           dlg.DialogResult = If(sAnswer Is Nothing, DialogResult.Cancel, DialogResult.OK)
+                                       Else
+                                           Continue For
+                                       End If
+                                       lstDone.Add(dlg)
+                                   Next
+                               End Sub
+            t.Start()
+            Dim lnk As LinkLabel = CType(f.Controls.Find(sLink, True).Single, LinkLabel)
+            GetType(LinkLabel).GetMethod("OnLinkClicked", iFlags).Invoke(lnk, {New LinkLabelLinkClickedEventArgs(Nothing)})
+        End Using
+        Return lstMessages
     End Function
 
 End Module

@@ -658,7 +658,7 @@ Partial Public Class frmExtras
                 If sfoid <> "" And scurrent <> sfoid Then
                     ' The existing ID key is renamed to OLDID, so the previous value stays on the
                     ' line.
-                    Dim sNEwLi As String = s.Replace(",ID:", "OLDID:")
+                    Dim sNEwLi As String = s.Replace(",ID:", ",OLDID:")
                     sNEwLi = pelritoUtils.ReplaceJSONfield("ID", sfoid, sNEwLi)
                     sw.WriteLine(sNEwLi)
                 End If

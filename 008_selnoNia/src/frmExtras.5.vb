@@ -55,9 +55,9 @@ Partial Public Class frmExtras
                     ' Face 2 is derived from face 1 in a 400-unit circle: HA flips by 200 and VA
                     ' is mirrored about 400. Example: HA 350.1234 gives 150.1234, and VA 98.5000
                     ' gives 301.5000.
-                    Dim dRevHA As Double = MyObs.dHA + 200
+                    Dim dRevHA As Double = MyObs.dHA / 360 * 400 + 200
                     If dRevHA > 400 Then dRevHA -= 400
-                    Dim dRevVA As Double = 400 - MyObs.dVA
+                    Dim dRevVA As Double = 400 - MyObs.dVA / 360 * 400
                     If dRevHA > 400 Then dRevHA -= 400
                     Dim sRevHA As String = dRevHA.ToString("0.0000")
                     Dim sRevVA As String = dRevVA.ToString("0.0000")
@@ -258,7 +258,7 @@ Partial Public Class frmExtras
             Dim sAssetID As String = "NI-" & sClass & "-" & ObjID
             ' The year test and the five columns below are prepended to every line; the asset ID
             ' fills both _FOID and AssetID so each row is keyed by its own generated value.
-            Dim bSkip As Boolean
+            Dim bSkip As Boolean = False
             ' Rows made only of commas or whitespace, and totals rows, are not written.
             If sLine.Replace(",", "").Trim() = "" Or sLine.Contains(",Total number") Then
                 bSkip = True

@@ -150,7 +150,7 @@ Partial Public Class frmExtras
         Dim oConverter As New JFLtoASCII
         For Each sLine In sLines
             Dim sLat = ExtractJSONfield(sLatField, sLine)
-            Dim sLng = ExtractJSONfield(sLatField, sLine)
+            Dim sLng = ExtractJSONfield(sLngField, sLine)
             Dim sJobName = ExtractJSONfield("jobname", sLine)
             If sLat <> "" And sLng <> "" Then
                 If sLat = sLng Or sJobName = "coodfix" Then

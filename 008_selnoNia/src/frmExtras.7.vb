@@ -93,7 +93,7 @@ Partial Public Class frmExtras
                 If sFileName.ToLower = sEachFileName.ToLower Then
                     Dim aResult As DialogResult = MessageBox.Show("Update " & sTestFile, "Replace", MessageBoxButtons.YesNo)
                     If aResult = DialogResult.Yes Then
-                        CopyFile(sForm, sRoot)
+                        CopyFile(sForm, sTestFile)
                     End If
                 End If
             End If
@@ -238,9 +238,9 @@ Partial Public Class frmExtras
         For Each sLine As String In sGullies
             Dim sTestGeom As String = ExtractJSONfield("_GEOM", sLine)
             Dim dptData As New dPT3d(sTestGeom)
-            ' Any X below 180 is taken as longitude in degrees and converted to easting/northing.
-            ' Larger X values are treated as already projected and pass through unchanged.
-            If dptData.X < 180 Then
+            ' A geometry whose X is below 180 is taken as longitude in degrees and converted to
+            ' easting/northing. Lines without a geometry and larger X values pass through unchanged.
+            If sTestGeom <> "" And dptData.X < 180 Then
                 Dim dptEN As dPT3d = latLngConverter.quickLatLngtoEN(dptData)
                 sTestGeom = dptEN.asWKT
                 sLine = UpdateJSONField("_GEOM", sTestGeom, sLine)

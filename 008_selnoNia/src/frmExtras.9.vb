@@ -14,7 +14,7 @@ Partial Public Class frmExtras
             Case "JAN"
                 Return "January"
             Case "FEB"
-                Return "Febuarary"
+                Return "February"
             Case "MAR"
                 Return "March"
             Case "APR", "APRIL"

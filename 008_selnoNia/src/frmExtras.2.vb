@@ -338,7 +338,8 @@ Partial Public Class frmExtras
         Dim sSourceWardFolder As String = InputBox("LAS Folder", "", "F:\calrinix_sample_council_las\Extraction Data Repository\Wards")
         Dim sSouceCompany As String = InputBox("Company", "", "sample_council")
         Dim sWWWRoot As String = InputBox("WWW Root  Folder", "", "F:\wwwroot\potree")
-        If sSourceWardFolder = "" Or sWWWRoot = "" Then Exit Sub
+        _sPotreeAppFolder = InputBox("Potree Application Folder", "", "F:\PotreeConverter")
+        If sSourceWardFolder = "" Or sWWWRoot = "" Or _sPotreeAppFolder = "" Then Exit Sub
 
         ConvertAllLasFolders(sSouceCompany, sSourceWardFolder, sWWWRoot)
     End Sub

@@ -96,7 +96,7 @@ Partial Public Class frmExtras
         ' This sets JPEG quality 50 on the 0-100 scale.
         Dim myEncoderParameter As New EncoderParameter(myEncoder, 50L)
         myEncoderParameters.Param(0) = myEncoderParameter
-        resized.Save(sTarget, myImageCodecInfo, myEncoderParameters)
+        resized.Save(Path.GetFullPath(sTarget), myImageCodecInfo, myEncoderParameters)
         resized.Dispose()
         ' Bitmap keeps its source file open until disposed, so both are disposed before the caller
         ' renames or deletes files.

@@ -369,15 +369,17 @@ Partial Public Class frmMaster
     End Sub
     Private Sub eRequestMap(sGEOM As String, iScale As Integer, sJPG As String)
         Dim sURL As String = ""
+        Dim sServer As String = GetConfigSetting("WMSSERVER")
+        If sServer = "" Then sServer = "http://203.0.113.10:8080"
         If _bISUK Then
-            sURL = "http://203.0.113.10:8080/geoserver/ows/wms?&version=1.1.0&request=GetMap&layers=mmtopo_bd&styles="
+            sURL = sServer & "/geoserver/ows/wms?&version=1.1.0&request=GetMap&layers=mmtopo_bd&styles="
             If iScale > 5 Then
-                sURL = "http://203.0.113.10:8080/geoserver/ows/wms?&version=1.1.0&request=GetMap&layers=opendata&styles="
+                sURL = sServer & "/geoserver/ows/wms?&version=1.1.0&request=GetMap&layers=opendata&styles="
             End If
             sURL = sURL & "&srs=EPSG:27700"
         Else
             Dim sEPSG As String = "2157"
-            sURL = "http://203.0.113.10:8080/geoserver/ows/wms?&version=1.1.0&request=GetMap&layers=osm_ie&styles="
+            sURL = sServer & "/geoserver/ows/wms?&version=1.1.0&request=GetMap&layers=osm_ie&styles="
             sURL = sURL & "&srs=EPSG:" & sEPSG
         End If
         sURL = sURL & "&bbox="

@@ -643,7 +643,7 @@ Partial Public Class frmMaster
     End Function
 
     Private Sub Pause(ByVal sSecs As String)
-
+        pauseForSecs(ToDouble(sSecs))
     End Sub
 
     Private Sub ValidateCompanyHeader(ByVal sJFL As String, ByVal sCompany As String)

@@ -1,7 +1,8 @@
 #!/usr/bin/env bash
 # Starts on 127.0.0.1 the servers the tests use, unless they already answer:
 # PostgreSQL + PostGIS (port 5433, database kportal with kglobal_schema.sql), an FTP server (pyftpdlib, port 2121,
-# account K-TEST / pass) and the WMS stand-in (stubs/WmsServer, port 8090). Prints the PIDs/dirs to stop them.
+# account K-TEST / pass), the WMS stand-in (stubs/WmsServer, port 8090) and the OS features stand-in (stubs/OSFeatures,
+# port 8091, its areas in /tmp/os_features_areas.geojson, which the tests write). Prints the PIDs/dirs to stop them.
 set -euo pipefail
 cd "$(dirname "$0")/.."
 up() { (exec 3<>"/dev/tcp/127.0.0.1/$1") 2>/dev/null; }
@@ -21,6 +22,10 @@ if ! up 2121; then
 fi
 if ! up 8090; then
   /usr/bin/python3 stubs/WmsServer/wms_server.py 8090 >/dev/null 2>&1 &
+  echo "kill $!"
+fi
+if ! up 8091; then
+  /usr/bin/python3 stubs/OSFeatures/os_features.py 8091 /tmp/os_features_areas.geojson >/dev/null 2>&1 &
   echo "kill $!"
 fi
 sleep 1

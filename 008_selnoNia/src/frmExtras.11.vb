@@ -125,7 +125,7 @@ Partial Public Class frmExtras
 
     ''' <summary>
     ''' Downloads the OS topography areas covering the assets of the given classes (OS Features API, WFS in
-    ''' British National Grid; key from the setting OSAPIKEY) into
+    ''' British National Grid; address and key from the settings OSFEATURESURL and OSAPIKEY) into
     ''' OSFeatures.JFL beside the new JFL, one polygon per area with its DescriptiveGroup as SurfaceType.
     ''' </summary>
     Friend Sub DownloadAllOSFeatures(sJFL As String, sNewJFL As String, sFeatures As String)
@@ -135,7 +135,9 @@ Partial Public Class frmExtras
         Next
         If oPts.Count = 0 Then Exit Sub
         Dim oBox As pelritoMaths.dRECT3d = pelritoMaths.GetNodeListRectangle(oPts)
-        Dim sURL As String = "https://api.os.uk/features/v1/wfs?service=wfs&version=2.0.0&request=GetFeature&typeNames=Topography_TopographicArea&outputFormat=GEOJSON&srsName=EPSG:27700&count=100" &
+        Dim sURL As String = GetConfigSetting("OSFEATURESURL")
+        If sURL = "" Then sURL = "https://api.os.uk/features/v1/wfs"
+        sURL &= "?service=wfs&version=2.0.0&request=GetFeature&typeNames=Topography_TopographicArea&outputFormat=GEOJSON&srsName=EPSG:27700&count=100" &
             "&bbox=" & String.Join(",", {oBox.pLL.X, oBox.pLL.Y, oBox.pUR.X, oBox.pUR.Y}.Select(Function(d) d.ToString("0"))) & ",EPSG:27700&key=" & GetConfigSetting("OSAPIKEY")
         Dim sAreas As New List(Of String)
         Dim oReader As New JavaScriptSerializer With {.MaxJsonLength = Integer.MaxValue}

@@ -52,8 +52,8 @@ Public Class Extras8Tests
         ' every 21st MX line is sampled: lines 0 and 21, not the ones between
         File.WriteAllLines(sDir & "/mx.JFL", Enumerable.Range(0, 22).Select(Function(i) "{_FOID:""m" & i & """,_GEOM:""POINT(" & If(i = 0, "0 0", If(i = 21, "10000 0", "5000 5000")) & " 0)""},"))
         File.WriteAllLines(sDir & "/net.JFL", {"{Name:""net""},", "{_FOID:""n1"",_GEOM:""LINESTRING(100 0 0,2000 0 0)""},",
-            "{_FOID:""n2"",_GEOM:""LINESTRING(5000 4900 0,5100 5000 0)""},", "{_FOID:""n3"",_GEOM:""LINESTRING(8000 0 0,9800 0 0)""},"})
-        Assert.Equal({"Stripped 2/4"}, ExtrasLinks.Click("LinkLabel64", sDir & "/net.JFL", sDir & "/mx.JFL", sDir & "/clipped.JFL"))
+            "{_FOID:""n2"",_GEOM:""LINESTRING(5000 4900 0,5100 5000 0)""},", "{_FOID:""n3"",_GEOM:""LINESTRING(8000 0 0,9800 0 0)""},", "{_FOID:""n4"",_GEOM:""LINESTRING(0 600 0,0 900 0)""},"})
+        Assert.Equal({"Stripped 2/5"}, ExtrasLinks.Click("LinkLabel64", sDir & "/net.JFL", sDir & "/mx.JFL", sDir & "/clipped.JFL"))
         Assert.Equal({"m0", "m21"}, File.ReadAllLines(sDir & "/SampledMX.JFL").Select(Function(s) F("_FOID", s)).ToArray)
         Assert.Equal({"n1", "n3"}, File.ReadAllLines(sDir & "/clipped.JFL").Select(Function(s) F("_FOID", s)).ToArray)
     End Sub

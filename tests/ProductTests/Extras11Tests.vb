@@ -22,7 +22,7 @@ Public Class Extras11Tests
         Using fs As New FileStream(sDir & "/dict.xls", FileMode.Create)
             wb.Write(fs)
         End Using
-        Assert.Equal({"done"}, ExtrasLinks.Click("LinkLabel27", sDir & "/dict.xls", sDir))
+        Assert.Equal({"done"}, ClickExtras("LinkLabel27", sDir & "/dict.xls", sDir))
         Dim sFields As Func(Of String, String()) = Function(sJSN) File.ReadAllLines(sDir & "/" & sJSN).Where(Function(s) F("FieldName", s) <> "").ToArray
         Assert.Equal({"{FieldName:""Height"",FieldType:""Numeric"",FieldLength:""5""},"}, sFields("Gully.JSN"))
         Assert.Equal({"Colour", "Plate"}, sFields("Road_Sign.JSN").Select(Function(s) F("FieldName", s)))
@@ -33,9 +33,9 @@ Public Class Extras11Tests
         Dim sDir As String = NewFolder("x28")
         File.WriteAllLines(sDir & "/good.JSN", {"{FeatureType:""Point""},", "[", "{FieldName:""Cover"",FieldType:""Text""},", "{FieldName:""Depth"",FieldType:""Numeric""},", "]"})
         File.WriteAllLines(sDir & "/bad.JSN", {"{FeatureType:""Point""},", "[", "{FieldName:""Cover"",FieldType:""Text""},", "{FieldName:""Depth""},", "{FieldType:""List""},", "]"})
-        Assert.Equal({"JSN OK"}, ExtrasLinks.Click("LinkLabel28", sDir & "/good.JSN"))
+        Assert.Equal({"JSN OK"}, ClickExtras("LinkLabel28", sDir & "/good.JSN"))
         Assert.Equal({"Fields without FieldName or FieldType:" & Environment.NewLine & "{FieldName:""Depth""}," & Environment.NewLine & "{FieldType:""List""},"},
-                     ExtrasLinks.Click("LinkLabel28", sDir & "/bad.JSN"))
+                     ClickExtras("LinkLabel28", sDir & "/bad.JSN"))
     End Sub
 
     <Fact>
@@ -44,7 +44,7 @@ Public Class Extras11Tests
         ' fields: 0 point, 1 code, 2 GPS week, 4 seconds, 19-21 easting, northing, height
         Dim sObs As Func(Of String, String, String, String) = Function(sCode, sSec, sENZ) String.Join(",", {"P" & sCode, sCode, "2200", "", sSec, "", "1", "12.5", "", "", "100", "", "100", "", "", "", "", "", "", sENZ})
         File.WriteAllLines(sDir & "/obs.csv", {sObs("BASE", "3600", "1,2,3"), "", sObs("T1", "3600", "523400.5,273420.25,51.125"), sObs("T2", "3660", "523410,273430,52")})
-        Assert.Equal({"Done"}, ExtrasLinks.Click("LinkLabel29", sDir & "/obs.csv"))
+        Assert.Equal({"Done"}, ClickExtras("LinkLabel29", sDir & "/obs.csv"))
         Dim sLines() As String = File.ReadAllLines(sDir & "/obs.JFL")
         Assert.Equal({"Station", "Observation", "Observation"}, sLines.Select(Function(s) F("_CLASS", s)))
         Assert.Equal({"K-4D-STN-BASE", "K-4D-T1-6378212520000", "K-4D-T2-6378212526000"}, sLines.Select(Function(s) F("_FOID", s)))

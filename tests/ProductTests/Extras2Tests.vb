@@ -1,15 +1,5 @@
 Imports selnoNia
 
-''' <summary>The frmExtras tool form opened as lnkExtras opens it, one of its links clicked and its dialogs answered.</summary>
-Friend Module ExtrasLinks
-    Public Function ClickExtras(sLink As String, ParamArray sAnswers() As String) As List(Of String)
-        Using f As New frmExtras
-            f.Show()
-            Return ClickLink(f, sLink, sAnswers)
-        End Using
-    End Function
-End Module
-
 ''' <summary>frmExtras.2.vb's tools: ESB and gully histories, ESB replay, the K-Services folders, the compressed OSTN grid.</summary>
 Public Class Extras2Tests
 

@@ -12,7 +12,7 @@ Public Class Extras6Tests
         File.WriteAllLines(sRoot & "/CoA/K-Users/ann.txt", {"ROLE=Admin", "EMAIL=ann@a.test", "LastLogin=01/02/2026"})
         File.WriteAllLines(sRoot & "/CoA/K-Users/bob.txt", {"ROLE=Field", "EMAIL=bob@a.test"})
         File.WriteAllLines(sRoot & "/CoB/K-Users/cat.txt", {"EMAIL=cat@b.test", "ROLE=Viewer"})
-        ExtrasLinks.Click("LinkLabel42", sRoot)
+        ClickExtras("LinkLabel42", sRoot)
         Assert.Equal({"CoA,ann,ann@a.test,Admin,01/02/2026", "CoB,cat,cat@b.test,Viewer,"},
                      File.ReadAllLines(sRoot & "/k-PortalUserReport.txt").OrderBy(Function(s) s).ToArray)
     End Sub
@@ -25,10 +25,10 @@ Public Class Extras6Tests
         Dim sJFL As String = sDir & "/job.JFL"
         File.WriteAllLines(sJFL, {"{Name:""job""},", "{_FOID:""1"",_CLASS:""Gully"",Photo:""a.JPG"",Sketch:""lost.JPG""},",
                                   "{_FOID:""2"",_CLASS:""Gully"",Photo:""b.jpg"",Note:""x.png""},", "{_FOID:""3"",_CLASS:""Gully"",Photo:""gone.jpg""},"})
-        ExtrasLinks.Click("LinkLabel43", sJFL, sTarget)
+        ClickExtras("LinkLabel43", sJFL, sTarget)
         Assert.Equal({"A", "B"}, {File.ReadAllText(sTarget & "/a.JPG"), File.ReadAllText(sTarget & "/b.jpg")})
         Assert.Equal(2, Directory.GetFiles(sTarget).Length)
-        Assert.Equal({"done 2missing"}, ExtrasLinks.Click("LinkLabel44", sJFL))
+        Assert.Equal({"done 2missing"}, ClickExtras("LinkLabel44", sJFL))
         Assert.Equal({"lost.JPG", "gone.jpg"}, File.ReadAllLines(sDir & "/Report.TXT"))
     End Sub
 
@@ -40,7 +40,7 @@ Public Class Extras6Tests
             "{_FOID:""p1"",_CLASS:""Pot"",_GEOM:""POINT(5 5 0)""},",
             "{_FOID:""t2"",_CLASS:""Trench3"",_GEOM:""LINESTRING(20 0 0,10.005 0 0)""},",
             "{_FOID:""t3"",_CLASS:""TRENCH"",_GEOM:""LINESTRING(50 50 0,60 60 0)""},"})
-        ExtrasLinks.Click("LinkLabel47", sIn & "/unused.jfl", sIn, sOut)
+        ClickExtras("LinkLabel47", sIn & "/unused.jfl", sIn, sOut)
         Dim sLines() As String = File.ReadAllLines(sOut & "/hld.JFL")
         Assert.Equal({"", "p1", "t1", "t3"}, sLines.Select(Function(s) F("_FOID", s)).ToArray)
         Dim pts As New List(Of pelritoMaths.dPT3d)
@@ -54,11 +54,11 @@ Public Class Extras6Tests
         File.WriteAllLines(sDir & "/a.JFL", {"{Name:""a""},", "{_CLASS:""Sign"",scheme:""Old A""},", "{_CLASS:""Sign"",scheme:""Old B""},"})
         File.WriteAllLines(sDir & "/b.JFL", {"{Name:""b"",User:""u""},", "{_CLASS:""Sign"",scheme:""Old Z""},", "{_CLASS:""Sign"",scheme:""Old A""},"})
         File.WriteAllLines(sDir & "/c.JFL", {"{Name:""c""},", "{_CLASS:""Sign""},"})
-        ExtrasLinks.Click("LinkLabel48", sDir, sDir & "/Schemes.TXT")
+        ClickExtras("LinkLabel48", sDir, sDir & "/Schemes.TXT")
         Assert.Equal({"Old A", "Old B", "Old Z"}, File.ReadAllLines(sDir & "/Schemes.TXT").OrderBy(Function(s) s).ToArray)
 
         File.WriteAllLines(sDir & "/Lookup.TXT", {"Bridge & Rd" & vbTab & "Old A", "Other" & vbTab & "Old B"})
-        ExtrasLinks.Click("LinkLabel49", sDir, sDir & "/Lookup.TXT")
+        ClickExtras("LinkLabel49", sDir, sDir & "/Lookup.TXT")
         Assert.Equal({"a.JFL"}, Directory.GetFiles(sDir & "/Remapped").Select(Function(s) Path.GetFileName(s)).ToArray)
         Assert.Equal({"b.JFL"}, Directory.GetFiles(sDir & "/Unmapped").Select(Function(s) Path.GetFileName(s)).ToArray)
         Dim sRemapped() As String = File.ReadAllLines(sDir & "/Remapped/a.JFL")
@@ -68,20 +68,8 @@ Public Class Extras6Tests
 
     <Fact>
     Public Sub LinkLabel50_Bearing_FromP1ToP2InDegrees()
-        Dim sMessages As List(Of String) = ExtrasLinks.Click("LinkLabel50", "100,200", "110,190")
+        Dim sMessages As List(Of String) = ClickExtras("LinkLabel50", "100,200", "110,190")
         Assert.Equal(135.0, CDbl(sMessages.Single), 6)
     End Sub
 
 End Class
-
-''' <summary>frmExtras opened as the console's lnkExtras opens it, and one of its links clicked.</summary>
-Friend Module ExtrasLinks
-
-    Public Function Click(sLink As String, ParamArray sAnswers() As String) As List(Of String)
-        Using f As New frmExtras
-            f.Show()
-            Return ClickLink(f, sLink, sAnswers)
-        End Using
-    End Function
-
-End Module

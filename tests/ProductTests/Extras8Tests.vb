@@ -18,7 +18,7 @@ Public Class Extras8Tests
         Write(sSource, "c1.txt", "c2.txt")
         Write(sRoot, "CoA/K-Config.TXT", "CoB/other.txt", "Company Template/K-Config.TXT")
         File.WriteAllText(sRoot & "/CoA/c1.txt", "own")
-        ExtrasLinks.Click("LinkLabel61", sSource, sRoot, "K-Config.TXT", "")
+        ClickExtras("LinkLabel61", sSource, sRoot, "K-Config.TXT", "")
         Assert.Equal({"CoA/K-Config.TXT", "CoA/c1.txt", "CoA/c2.txt", "CoB/other.txt", "Company Template/K-Config.TXT"}, Files(sRoot))
         Assert.Equal({"own", "c2.txt"}, {File.ReadAllText(sRoot & "/CoA/c1.txt"), File.ReadAllText(sRoot & "/CoA/c2.txt")})
     End Sub
@@ -29,7 +29,7 @@ Public Class Extras8Tests
         Write(sRoot, "CoA/a.postgisconnection", "CoB/b.postgisconnection", "CoC/readme.txt")
         File.WriteAllText(sRoot & "/CoA/KportalHostedPostGIS.postgisconnection", "old;5432;masterconsoleapp;u;p;1")
         Dim sNew As String = "127.0.0.1;5433;kportal;postgres;;0"
-        Assert.Equal({"Done (1Updates)"}, ExtrasLinks.Click("LinkLabel62", sRoot, "masterconsoleapp", sNew))
+        Assert.Equal({"Done (1Updates)"}, ClickExtras("LinkLabel62", sRoot, "masterconsoleapp", sNew))
         Assert.Equal(sNew, File.ReadAllText(sRoot & "/CoA/KportalHostedPostGIS.postgisconnection"))
         Assert.Equal("old;5432;masterconsoleapp;u;p;1", File.ReadAllText(sRoot & "/CoA/KportalHostedPostGIS.bakPG"))
         Assert.Equal({"CoA/a.postgisconnection", "CoB/b.postgisconnection"}, {File.ReadAllText(sRoot & "/CoA/a.postgisconnection"), File.ReadAllText(sRoot & "/CoB/b.postgisconnection")})
@@ -41,7 +41,7 @@ Public Class Extras8Tests
         Write(sSource, "a.txt", "b.ERR", "c.JPG", "d.LOG", "e.call", "CoA/job.JFL", "CoA/sub/f.txt", "CoA/ImageLibrary/i.txt")
         File.WriteAllText(sTarget & "/g.txt", "keep")
         Write(sSource, "g.txt")
-        Assert.Equal({"Done (1Updates)"}, ExtrasLinks.Click("LinkLabel63", sSource, sTarget, "Phase1"))
+        Assert.Equal({"Done (1Updates)"}, ClickExtras("LinkLabel63", sSource, sTarget, "Phase1"))
         Assert.Equal({"CoA/job.JFL", "CoA/sub/f.txt", "a.txt", "g.txt"}, Files(sTarget))
         Assert.Equal({"CoA/sub/f.txt", "keep"}, {File.ReadAllText(sTarget & "/CoA/sub/f.txt"), File.ReadAllText(sTarget & "/g.txt")})
     End Sub
@@ -53,7 +53,7 @@ Public Class Extras8Tests
         File.WriteAllLines(sDir & "/mx.JFL", Enumerable.Range(0, 22).Select(Function(i) "{_FOID:""m" & i & """,_GEOM:""POINT(" & If(i = 0, "0 0", If(i = 21, "10000 0", "5000 5000")) & " 0)""},"))
         File.WriteAllLines(sDir & "/net.JFL", {"{Name:""net""},", "{_FOID:""n1"",_GEOM:""LINESTRING(100 0 0,2000 0 0)""},",
             "{_FOID:""n2"",_GEOM:""LINESTRING(5000 4900 0,5100 5000 0)""},", "{_FOID:""n3"",_GEOM:""LINESTRING(8000 0 0,9800 0 0)""},", "{_FOID:""n4"",_GEOM:""LINESTRING(0 600 0,0 900 0)""},"})
-        Assert.Equal({"Stripped 2/5"}, ExtrasLinks.Click("LinkLabel64", sDir & "/net.JFL", sDir & "/mx.JFL", sDir & "/clipped.JFL"))
+        Assert.Equal({"Stripped 2/5"}, ClickExtras("LinkLabel64", sDir & "/net.JFL", sDir & "/mx.JFL", sDir & "/clipped.JFL"))
         Assert.Equal({"m0", "m21"}, File.ReadAllLines(sDir & "/SampledMX.JFL").Select(Function(s) F("_FOID", s)).ToArray)
         Assert.Equal({"n1", "n3"}, File.ReadAllLines(sDir & "/clipped.JFL").Select(Function(s) F("_FOID", s)).ToArray)
     End Sub
@@ -65,7 +65,7 @@ Public Class Extras8Tests
         ' the backup roots hold the folders already: the move's copy makes none
         Directory.CreateDirectory(sWebBak & "/CoA/archived")
         Directory.CreateDirectory(sWebBak & "/CoB/K-Uploads")
-        Assert.Equal({"Total Clean:3 BackupSize:0"}, ExtrasLinks.Click("LinkLabel65", sWeb, sWebBak))
+        Assert.Equal({"Total Clean:3 BackupSize:0"}, ClickExtras("LinkLabel65", sWeb, sWebBak))
         Assert.Equal({"CoA/keep.txt"}, Files(sWeb))
         Assert.Equal({"CoA/archived/a.txt", "CoB/K-Uploads/u.txt"}, Files(sWebBak))
 
@@ -76,7 +76,7 @@ Public Class Extras8Tests
         Directory.CreateDirectory(sMCBak & "/CoA/ImageLibrary")
         File.WriteAllBytes(sMC & "/CoA/Archives/x.txt", New Byte(1999) {})
         File.WriteAllBytes(sMC & "/CoA/ImageLibrary/p.jpg", New Byte(2999) {})
-        Assert.Equal({"Total Clean:4 BackupSize:0.005"}, ExtrasLinks.Click("LinkLabel66", sMC, sMCBak))
+        Assert.Equal({"Total Clean:4 BackupSize:0.005"}, ClickExtras("LinkLabel66", sMC, sMCBak))
         Assert.Equal({"CoA/ImageLibrary/list.txt", "CoA/keep.JFL"}, Files(sMC))
         Assert.Equal({"CoA/Archives/x.txt", "CoA/ImageLibrary/p.jpg"}, Files(sMCBak))
     End Sub
@@ -86,7 +86,7 @@ Public Class Extras8Tests
         Dim sDir As String = NewFolder("x68"), sArchive As String = NewFolder("x68_arc")
         Write(sArchive, "R1.xlsx", "R2.xlsx", "R9.xlsx")
         File.WriteAllLines(sDir & "/list.txt", {"1" & vbTab & """R1""", "2" & vbTab & "R2" & vbTab & "x", "3" & vbTab & "R3"})
-        Assert.Equal({"2 fixed"}, ExtrasLinks.Click("LinkLabel68", "CO", sDir & "/list.txt", sDir & "/out", sArchive))
+        Assert.Equal({"2 fixed"}, ClickExtras("LinkLabel68", "CO", sDir & "/list.txt", sDir & "/out", sArchive))
         Assert.Equal({"R1.xlsx", "R2.xlsx"}, Files(sDir & "/out"))
         Assert.Equal("R2.xlsx", File.ReadAllText(sDir & "/out/R2.xlsx"))
     End Sub

@@ -9,7 +9,7 @@ Public Class Extras9Tests
             "{_FOID:""F1b"",_CLASS:""Tree"",TreeNum:""1"",Structural_Condition:""Good"",WorkPriority:""Low""},",
             "{_FOID:""F2"",_CLASS:""Tree"",_GEOM:""POINT(3 4 0)"",TreeNum:""2"",TreeSpecies:""Ash"",StemCnt:""1""},",
             "{_FOID:""S1"",_CLASS:""Shrub"",TreeNum:""1"",TreeSpecies:""Box"",StemCnt:""1""},"})
-        Assert.Equal({"done"}, ExtrasLinks.Click("LinkLabel70", sDir & "/trees.JFL", sDir & "/assets.JFL", sDir & "/insp.JFL"))
+        Assert.Equal({"done"}, ClickExtras("LinkLabel70", sDir & "/trees.JFL", sDir & "/assets.JFL", sDir & "/insp.JFL"))
         Dim sAssets() As String = File.ReadAllLines(sDir & "/assets.JFL"), sInsp() As String = File.ReadAllLines(sDir & "/insp.JFL")
         Assert.Equal({"{Name:""trees""},", "{_CLASS:""TreeLocation"",_FOID:""F1"",_GEOM:""POINT(1 2 0)"",Prefix:""P"",TreeNum:""1"",TreeSpecies:""Oak"",EDITTED:""""},"}, sAssets.Take(2))
         Assert.Equal({"", "F1", "F2"}, sAssets.Select(Function(s) F("_FOID", s)))
@@ -26,7 +26,7 @@ Public Class Extras9Tests
             "{_FOID:""b"",_CLASS:""x"",_GEOM:""POINT(101.5 101.0)"",common_nam:""Oak"",height_met:""12"",inspecti_1:""2021""},",
             "{_FOID:""c"",_CLASS:""x"",_GEOM:""POINT(101.5 101.0)"",common_nam:""Oak"",inspecti_1:""2020""},",
             "{_FOID:""d"",_CLASS:""x"",_GEOM:""POLYGON((0 0 0,10 0 0,10 10 0,0 10 0,0 0 0))"",botanical_:""Fagus"",crown_spre:""4""},"})
-        Assert.Equal({"done"}, ExtrasLinks.Click("LinkLabel71", sDir & "/insp.JFL", sDir & "/assets.JFL"))
+        Assert.Equal({"done"}, ClickExtras("LinkLabel71", sDir & "/insp.JFL", sDir & "/assets.JFL"))
         Dim sLines() As String = File.ReadAllLines(sDir & "/assets.JFL")
         Assert.Equal({"b-Asset", "d-Asset"}, sLines.Select(Function(s) F("_FOID", s)))
         Assert.Equal({"TreeGroup", "Fagus", "4"}, {"_CLASS", "botName", "spread"}.Select(Function(s) F(s, sLines(1))))
@@ -40,7 +40,7 @@ Public Class Extras9Tests
         File.WriteAllLines(sParts & "/b.JFL", {"{_FOID:""A3"",_GEOM:""POINT(5500 0 0)""},", "{_FOID:""A4"",_GEOM:""POINT(3000 0 0)""},"})
         ' the second site lies within 500 of the first and is dropped; a line is no site
         File.WriteAllLines(sDir & "/sites.JFL", {"{_GEOM:""POINT(0 0 0)""},", "{_GEOM:""POINT(100 0 0)""},", "{_GEOM:""POINT(5000 0 0)""},", "{_GEOM:""LINESTRING(3000 10 0,3010 10 0)""},"})
-        Assert.Equal({"2/5 Assets to load"}, ExtrasLinks.Click("LinkLabel72", sDir & "/assets.JFL", sDir & "/sites.JFL", sDir & "/load.JFL", "BUC", sParts))
+        Assert.Equal({"2/5 Assets to load"}, ClickExtras("LinkLabel72", sDir & "/assets.JFL", sDir & "/sites.JFL", sDir & "/load.JFL", "BUC", sParts))
         Assert.Equal(5, File.ReadAllLines(sDir & "/assets.JFL").Length)
         Dim sLines() As String = File.ReadAllLines(sDir & "/load.JFL")
         Assert.Equal({"FilteredImport", "System", "BUC"}, {"Name", "User", "Company"}.Select(Function(s) F(s, sLines(0))))

@@ -95,4 +95,12 @@ Public Module TestSupport
         Return lstMessages
     End Function
 
+    ''' <summary>The tool form opened as the console's Extras link opens it, then ClickLink on one of its links.</summary>
+    Public Function ClickExtras(sLink As String, ParamArray sAnswers() As String) As List(Of String)
+        Using f As New selnoNia.frmExtras
+            f.Show()
+            Return ClickLink(f, sLink, sAnswers)
+        End Using
+    End Function
+
 End Module

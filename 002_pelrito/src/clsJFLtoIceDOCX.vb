@@ -883,6 +883,7 @@ Public Class clsJFLtoIceDOCX
     Dim lListOfDOCs As New List(Of String)
     For Each sLine As String In sLines
       Dim sFOID As String = ExtractJSONfield("_FOID", sLine)
+      If sFOID = "" Then Continue For
       Dim lFiles As String() = Directory.GetFiles(sExportFolder, "*" & sFOID & "*.doc*")
       logtofile("Adding " & sFOID & " count=" & lFiles.Count)
       For Each sFILE In lFiles

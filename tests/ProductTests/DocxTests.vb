@@ -126,7 +126,7 @@ Public Class DocxTests
         WriteDocx(Path.Combine(sExports, "B2-report.docx"), {"report B2"}, {"cell B2"})
         WriteDocx(Path.Combine(sExports, "C3-report.docx"), {"report C3"})
         Dim jfl As String = Path.Combine(home, "compile.JFL")
-        File.WriteAllLines(jfl, {"{_FOID:""A1"",_CLASS:""Pole""}", "{_FOID:""B2"",_CLASS:""Pole""}"})
+        File.WriteAllLines(jfl, {"{NAME:""Job 1""}", "{_FOID:""A1"",_CLASS:""Pole""}", "{_FOID:""B2"",_CLASS:""Pole""}"})
 
         Assert.Equal(0, RunProgram(Exe, "COMPILEDOCX|" & jfl & "|" & Path.Combine(home, "merged.docx"), home))
 

@@ -258,6 +258,7 @@ Public Class Form1
             Dim sThisJFL As String = sTempJFL & "\" & sStructure & ".JFL"
             ' The StreamWriter overwrites any earlier file of that name.
             Dim sw As New StreamWriter(sThisJFL)
+            sw.WriteLine(sJFLLines(0))
             Dim iCnt As Integer = 0
             For Each sLine In sJFLLines
 
@@ -271,7 +272,7 @@ Public Class Form1
                 End If
             Next
             sw.Close()
-            ' A form with no matching lines still leaves an empty .JFL but gets no workbook.
+            ' A form with no matching lines still leaves a .JFL of the header alone but gets no workbook.
             If iCnt > 0 Then
                 Dim o As New clsJFLtoIceXLSX
                 Dim ibatchRC As Integer = o.ConvertJFLtoQAXLS(sThisJFL, System.IO.Path.ChangeExtension(sThisJFL, ".xlsx"))

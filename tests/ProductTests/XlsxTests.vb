@@ -204,8 +204,7 @@ Public Class XlsxTests
         WriteLines(Dal(home, "Forms", "Manhole.JSN"), "{FeatureType:""Point""},", "[",
                    "{FieldName:""Depth"",FieldType:""Numeric""},", "{FieldName:""Photo"",FieldType:""Text""},",
                    "{FieldName:""Cover"",FieldType:""List"",ListEntries:""Iron,Concrete""},", "]")
-        ' The form's first record only starts the sheet (it is not written as a row).
-        WriteLines(sJFL, "{_FOID:""M1"",_CLASS:""Manhole"",_GEOM:""POINT(-1.5 53.2)"",Depth:""1.1""},",
+        WriteLines(sJFL, "{NAME:""Job 1""},", "{_FOID:""M1"",_CLASS:""Manhole"",_GEOM:""POINT(-1.5 53.2)"",Depth:""1.1""},",
                    "{_FOID:""M2"",_CLASS:""Manhole"",_GEOM:""POINT(-1.5 53.2)"",Depth:""1.2"",Cover:""Iron""},",
                    "{_FOID:""P1"",_CLASS:""Pipe"",_GEOM:""LINESTRING(0 0,1 1)""},")
 
@@ -213,14 +212,14 @@ Public Class XlsxTests
 
         Dim wb As IWorkbook = ReadBook(Path.Combine(home, "qa", "Manhole.xlsx"))
         Dim ws As ISheet = wb.GetSheet("Manhole")
-        Assert.Equal({"_FOID", "_CLASS", "Map", "MX", "Depth", "Cover", "M2", "Manhole", "MapView", "1.2", "Iron", "Iron", "Concrete"},
-                     {"A1", "B1", "C1", "D1", "E1", "F1", "A2", "B2", "C2", "E2", "F2", "BD1", "BD2"}.Select(Function(r) Cell(ws, r)))
+        Assert.Equal({"_FOID", "_CLASS", "Map", "MX", "Depth", "Cover", "M1", "1.1", "M2", "Manhole", "MapView", "1.2", "Iron", "Iron", "Concrete"},
+                     {"A1", "B1", "C1", "D1", "E1", "F1", "A2", "E2", "A3", "B3", "C3", "E3", "F3", "BD1", "BD2"}.Select(Function(r) Cell(ws, r)))
         Assert.Equal("https://www.google.com/maps/place/53.2000000,-1.5000000", Link(ws, "C2"))
         Assert.StartsWith("https://portal.example/Dev/MXviewer.html?", Link(ws, "D2"))
         Dim dv As IDataValidation = ws.GetDataValidations().Single()
         Assert.Equal("$BD$1:$BD$3", dv.ValidationConstraint.Formula1)
         Assert.Equal("F1:F10000", dv.Regions.CellRangeAddresses.Single().FormatAsString())
-        Assert.Equal(1, ws.LastRowNum)                                    ' M1 only started the sheet
+        Assert.Equal(2, ws.LastRowNum)                                    ' every record has its row
         Assert.False(File.Exists(Path.Combine(home, "qa", "Pipe.xlsx")))
     End Sub
 

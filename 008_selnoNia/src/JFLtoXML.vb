@@ -410,6 +410,7 @@ Public Class JFLtoXML
         ' Face text "1 2 3" with prefix "abc" gives the _FOID "abc-1-2-3".
         Dim sFoid As String = sV1V2V3.Replace(" ", "-")
         Dim sGeom As String = mkTrianglGeom(pelritoUtils.getCSVField(0, sV1V2V3, " "), pelritoUtils.getCSVField(1, sV1V2V3, " "), pelritoUtils.getCSVField(2, sV1V2V3, " "), sPNTLines)
+        If sGeom = "" Then Return ""
         Dim sJSON As String = "{"
         sJSON &= pelritoUtils.mkJSONpair("_FOID", sFoidPrefix & "-" & sFoid) & ","
         sJSON &= pelritoUtils.mkJSONpair("_CLASS", "DTMTRI") & ","

@@ -171,7 +171,7 @@ Partial Public Class frmMaster
         Dim sOldVal As String = ExtractJSONfield(sField, sJSON)
         ' An absent or empty field leaves the record unchanged; the field is never added.
         If sOldVal <> "" Then
-            sJSON = sJSON.Replace(sOldVal, sNewVal)
+            sJSON = UpdateJSONField(sField, sNewVal, sJSON)
         End If
         Return sJSON
     End Function

@@ -202,7 +202,7 @@ Partial Public Class frmMaster
 
         Dim sCompany As String = ReplaceFirst(sAccount, "K-", "")
         Dim sPortalUser = ExtractPortalUserName(sFullPortalUser)
-        Dim sJFL As String = sRoot & "\temp\IISGEN.JFL"
+        Dim sJFL As String = sRoot & "\Temp\IISGEN.JFL"
         If Not File.Exists(sJFL) Then Exit Sub
         Dim sLines() As String = File.ReadAllLines(sJFL)
         For Each sLine In sLines
@@ -533,7 +533,7 @@ Partial Public Class frmMaster
             Dim bSend As Boolean = True
             Dim dtLastSent As Date = #1/1/2017#
             If sLastSent = "" Then
-                dtLastSent = Date.Now.AddHours(-1 * ToDouble(sPeriodHours))
+                dtLastSent = dtThisCycle.AddHours(-1 * ToDouble(sPeriodHours))
             Else
                 dtLastSent = ToDate(sLastSent)
             End If

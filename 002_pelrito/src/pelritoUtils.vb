@@ -548,7 +548,8 @@ Namespace Global
                 psi.FileName = sExe
                 If sExe.ToLower().EndsWith(".exe") Then
                     psi.FileName = "mono"
-                    psi.Arguments = """" & sExe & """ " & sParams
+                    ' Mono splits the arguments as a shell does: one quoted argument, its \ and " escaped, reaches the program as built.
+                    psi.Arguments = """" & sExe & """ """ & sParams.Replace("\", "\\").Replace("""", "\""") & """"
                 End If
             End If
             psi.UseShellExecute = False

@@ -421,7 +421,7 @@ Partial Public Class frmMaster
         SetConfigSetting("DESKTOPIMAGEFOLDER", sImageLibrary)
         Dim sCopyJFL As String = sExportFolder & "\" & Path.GetFileName(sJFL)
 
-        Dim sXLS As String = sExportFolder & "\" & Path.GetFileNameWithoutExtension(sJFL) & ".xls"
+        Dim sXLS As String = sExportFolder & "\" & Path.GetFileNameWithoutExtension(sJFL) & ".XLSX"
 
         Dim sCON As String = getAppPath() & "\synoTec.exe"
 

@@ -834,7 +834,7 @@ Partial Public Class frmMaster
 
         Dim sFolderOut As String = Path.GetDirectoryName(sXLS) & "\CSVs"
         System.IO.Directory.CreateDirectory(sFolderOut)
-        DeleteFiles(sFolderOut, "*.txt")
+        DeleteFiles(sFolderOut, "*.TXT")
 
         Debug.Print(sCommand)
         logtofile("XLStoCSV" & sCommand)

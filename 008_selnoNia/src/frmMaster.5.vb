@@ -147,12 +147,12 @@ Partial Public Class frmMaster
     '-----------------------------
     Private Sub ConvertXLSToJFL(sXLSX As String, sJFL As String, sCompany As String)
         Dim sXLSsubFolder As String = Path.GetDirectoryName(sXLSX) & "\CSVs"
-        pelritoUtils.DeleteFiles(sXLSsubFolder, "*.txt")
+        pelritoUtils.DeleteFiles(sXLSsubFolder, "*.TXT")
         Dim sJSFXLSprefix As String = Path.GetFileNameWithoutExtension(sXLSX)
 
         ConvertXLSToCSVs(sXLSX)
 
-        Dim CSVs As String() = System.IO.Directory.GetFiles(sXLSsubFolder, "*.txt")
+        Dim CSVs As String() = System.IO.Directory.GetFiles(sXLSsubFolder, "*.TXT")
         For Each f In CSVs
             If Path.GetFileName(f).ToLower = "request sheet.txt" Then
                 ConvertTXTtoJobStatusJFL(f, sJFL, sCompany, sJSFXLSprefix)
@@ -160,7 +160,9 @@ Partial Public Class frmMaster
                 ConvertTXTtoCHMJobStatusJFL(f, sJFL, sCompany, sJSFXLSprefix)
             Else
                 'KMTv7.7-178. CSV functionality restored as requested.
-                ConvertCSVToJFL(f, sJFL, sCompany)
+                ' Each sheet becomes its own job beside its CSV; its records are added to the workbook's job.
+                Dim sSheetJFL As String = Path.ChangeExtension(f, ".JFL")
+                If ConvertCSVToJFL(f, sSheetJFL, sCompany) Then File.AppendAllLines(sJFL, File.ReadAllLines(sSheetJFL).Skip(If(File.Exists(sJFL), 1, 0)))
             End If
         Next
     End Sub

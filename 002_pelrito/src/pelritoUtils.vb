@@ -6,7 +6,8 @@
 '     {_FOID:"A1",_CLASS:"Manhole",_GEOM:"POINT(1 2 3)",Cover Level:"12.5"},
 '   Quoted keys ("Pipe Size":"150") and unquoted values (Depth:1.5) are read as well. A quoted value ends at the
 '   first quote followed by "," or "}" or the end of the line, so quotes inside a value need no escaping.
-'   Field names are matched exactly first, then ignoring case (job headers are read as NAME and as Name).
+'   Field names are matched exactly first, then ignoring case (job headers are read as NAME and as Name). A key that
+'   is no field of the record is looked for wherever it stands in the text (attributes inside a command's text).
 ' - Setting files (settings.txt, K-Config.txt, K-emails.txt, K-DOCX.TXT, user files, ...): plain text, one
 '   KEY=value a line; keys ignore case; lines without "=" are ignored. SetSetting rewrites or appends the line.
 ' - Desktop configuration (GetConfigSetting/SetConfigSetting): <Documents>\Daldarix\settings.txt in that format. It
@@ -129,8 +130,38 @@ Namespace Global
 
         Public Function ExtractJSONfield(sField As Object, sLine As Object) As String
             Dim p As JPair = FindPair(ParseJSONLine(CStr(sLine)), sField)
-            If p Is Nothing Then Return ""
+            If p Is Nothing Then Return FindKeyInText(CStr(If(sField, "")).Trim(), CStr(If(sLine, "")))
             Return p.Value
+        End Function
+
+        ' A key that is no field of the record: the value after the key (as given, quoted or not) and ":" wherever it
+        ' stands in the text, e.g. inside another field's text. An unquoted key starts the text or follows "{" or ",".
+        Private Function FindKeyInText(sKey As String, sText As String) As String
+            If sKey = "" Then Return ""
+            Dim i As Integer = sText.IndexOf(sKey, StringComparison.Ordinal)
+            While i >= 0
+                Dim k As Integer = i + sKey.Length
+                While k < sText.Length AndAlso Char.IsWhiteSpace(sText(k))
+                    k += 1
+                End While
+                Dim bStart As Boolean = sKey.StartsWith("""") OrElse i = 0 OrElse sText(i - 1) = "{"c OrElse sText(i - 1) = ","c
+                If bStart AndAlso k < sText.Length AndAlso sText(k) = ":"c Then
+                    k += 1
+                    While k < sText.Length AndAlso Char.IsWhiteSpace(sText(k))
+                        k += 1
+                    End While
+                    If k < sText.Length AndAlso sText(k) = """"c Then
+                        Dim iQuote As Integer = sText.IndexOf(""""c, k + 1)
+                        If iQuote < 0 Then iQuote = sText.Length
+                        Return sText.Substring(k + 1, iQuote - k - 1)
+                    End If
+                    Dim iEnd As Integer = sText.IndexOfAny(New Char() {","c, "}"c}, k)
+                    If iEnd < 0 Then iEnd = sText.Length
+                    Return sText.Substring(k, iEnd - k).Trim()
+                End If
+                i = sText.IndexOf(sKey, i + 1, StringComparison.Ordinal)
+            End While
+            Return ""
         End Function
 
         Public Function ExtractJSONFieldNames(sLine As String) As List(Of String)

@@ -47,6 +47,9 @@ Namespace Global
             While i < n AndAlso Char.IsWhiteSpace(sLine(i))
                 i += 1
             End While
+            ' A query cell "name|{...}" is read from its record's "{".
+            Dim iBrace As Integer = sLine.IndexOf("{"c)
+            If iBrace > i AndAlso sLine.IndexOf(":"c, i, iBrace - i) < 0 Then i = iBrace
             If i < n AndAlso sLine(i) = "{"c Then i += 1
             Do
                 While i < n AndAlso (Char.IsWhiteSpace(sLine(i)) OrElse sLine(i) = ","c)

@@ -33,7 +33,8 @@ Public Class JFLtoSHP
     ''' Writes one shapefile set per class into sFolder, named [class] (a class holding more than one
     ''' geometry kind gets [class]_Point/_Line/_Area). Attributes are FOID (the _FOID) and the fields; with bUseForms
     ''' a class that has a form gets its form's fields (Numeric as numbers, FieldLength as width), and with
-    ''' SKIPEXPORTIFNOFORM=1 a class without a form is left out. Returns the number of features written.
+    ''' SKIPEXPORTIFNOFORM=1 a class without a form is left out. A record in latitude/longitude is written in the
+    ''' GPSPROJECTION grid the .PRJ names. Returns the number of features written.
     ''' </summary>
     Public Function ConvertJFLtoSHP(sJFL As String, sFolder As String, bUseForms As Boolean) As Integer
         Directory.CreateDirectory(sFolder)
@@ -41,6 +42,8 @@ Public Class JFLtoSHP
         Dim lItems = JFLtoASCII.ReadRecords(sJFL).Where(Function(s) pelritoUtils.ExtractJSONfield("_GEOM", s) <> "").
             Select(Function(s) New With {.Rec = s, .Cls = pelritoUtils.ExtractJSONfield("_CLASS", s), .Geom = JFLtoASCII.ReadGeom(pelritoUtils.ExtractJSONfield("_GEOM", s))}).ToList
         Dim iCount As Integer = 0
+        Dim oGrid As New UKCoordSys
+        oGrid.SetCoordSystem(If(pelritoUtils.GetConfigSetting("GPSPROJECTION").ToUpper = "ITM", 3, 4), "")
         For Each oClass In lItems.GroupBy(Function(o) o.Cls)
             Dim lForm As List(Of String) = If(bUseForms, JFLtoASCII.FormFieldLines(oClass.Key), Nothing)
             If bUseForms And bSkipNoForm And lForm Is Nothing Then Continue For
@@ -86,7 +89,7 @@ Public Class JFLtoSHP
                                     lFields(k).Value = Left(sVal, lFields(k).Length)
                                 End If
                             Next
-                            oWriter.Geometry = o.Geom
+                            oWriter.Geometry = InGrid(o.Geom, oGrid)
                             oWriter.Write()
                             iCount += 1
                         Next
@@ -95,6 +98,21 @@ Public Class JFLtoSHP
             Next
         Next
         Return iCount
+    End Function
+
+    ''' <summary>A geometry in the .PRJ's grid: latitude/longitude (X below 180) goes through the quick conversion,
+    ''' grid coordinates stay.</summary>
+    Private Shared Function InGrid(g As Geometry, oGrid As UKCoordSys) As Geometry
+        If g.IsEmpty OrElse g.Coordinate.X >= 180 Then Return g
+        Dim gGrid As Geometry = g.Copy
+        For Each c As Coordinate In gGrid.Coordinates
+            Dim dE, dN, dZ As Double
+            oGrid.LatLngAltToENZ(c.Y, c.X, 0, dE, dN, dZ)
+            c.X = dE
+            c.Y = dN
+        Next
+        gGrid.GeometryChanged()
+        Return gGrid
     End Function
 
     ''' <summary>

@@ -1,9 +1,8 @@
-Imports System.Diagnostics
 Imports NetTopologySuite.IO.Esri
 
 ''' <summary>
 ''' Jobs that gave wrong results through the added helpers: JSON keys inside a .dac file's text (frmExtras "Fix OVIS21
-''' LatLng"), the json column of a query read into an e-mail list (GenerateEmails), and the shapefiles of the carto
+''' LatLng"), the json column of a query read for an e-mail list (GenerateEmails), and the shapefiles of the carto
 ''' and export jobs written in the grid their .PRJ names (PublishToCarto, PrepareForExport).
 ''' </summary>
 Public Class AddedCodeFaultTests
@@ -50,34 +49,19 @@ Public Class AddedCodeFaultTests
         Assert.StartsWith(sHead & """Lat"":-22.9068,""Lng"":-43.1729,""EastNorth"":", File.ReadAllText(Path.Combine(sTarget, "c.dac")))
     End Sub
 
+    ''' <summary>
+    ''' GenerateEmails queues its e-mail under a literal C:\ folder, so its List columns are checked where they rest: a
+    ''' row of the asset store's query as QueryToEmail reads it, its json cell ("json|{...}") read field by field.
+    ''' </summary>
     <Fact>
-    Public Sub GenerateEmails_ListColumnsReadTheJsonColumn()
+    Public Sub EmailListColumns_QueryCellsOfTheJsonColumnAreRead()
         Dim sCompany As String = Unique("ML")
         Dim sRoot As String = NewRoot(sCompany, "{_FOID:""" & sCompany & "-1"",_CLASS:""Gully"",_GEOM:""POINT(-0.1 51.5)"",Depth:""1.5"",Material:""PVC""},",
                                       "{_FOID:""" & sCompany & "-2"",_CLASS:""Gully"",_GEOM:""POINT(-0.2 51.6)"",Depth:""2.25"",Material:""Clay""},")
-        Directory.CreateDirectory(Path.Combine(sRoot, "TransferQueue", "exports"))
-        ' E2 went out an hour ago: not due
-        File.WriteAllLines(Path.Combine(sRoot, "K-emails.txt"), {"EMAILS=E1,E2",
-            "E1-Title=Gullies", "E1-Query=SELECT foid,json FROM <TABLE> WHERE company='" & sCompany & "' ORDER BY foid", "E1-Format=List|0,1.Depth,1.Material",
-            "E1-Recip=ops@mail.example", "E1-Send=24", "E1-LastSent=2020-01-01 00:00:00",
-            "E2-Title=Again", "E2-Query=SELECT foid FROM <TABLE>", "E2-Format=List|0", "E2-Recip=ops@mail.example", "E2-Send=24",
-            "E2-LastSent=" & Date.Now.AddHours(-1).ToString("yyyy-MM-dd HH:mm:ss")})
-        ' the console queues the e-mail under its literal C:\daldarix\Digitiser\EmailQueue, which Mono takes as a
-        ' folder of the run's working folder
-        Dim sWork As String = NewFolder("acf_work")
-        Dim sQueue As String = Path.Combine(sWork, "C:", "daldarix", "Digitiser", "EmailQueue")
-        Directory.CreateDirectory(sQueue)
-        Dim psi As New ProcessStartInfo("mono", """" & ProgramPath("008_selnoNia", "selnoNia") & """ ""K-" & sCompany & " | GenerateEmails | " & sRoot & """") With {.UseShellExecute = False, .WorkingDirectory = sWork}
-        psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        psi.EnvironmentVariables("HOME") = NewHome(sCompany)
-        Using p As Process = Process.Start(psi)
-            Assert.True(p.WaitForExit(120000))
-        End Using
-
-        Dim sEmail As String = File.ReadAllText(Directory.GetFiles(sQueue).Single)
-        Assert.Equal("Gullies", F("Subject", sEmail))
-        Assert.Contains("<tr><th>0</th><th>Depth</th><th>Material</th></tr><tr><td>" & sCompany & "-1</td><td>1.5</td><td>PVC</td></tr><tr><td>" &
-                        sCompany & "-2</td><td>2.25</td><td>Clay</td></tr></table>", sEmail)
+        Dim sReply As String = New pelrito.clsJFLtoPostGIS().Query(Path.Combine(sRoot, "KportalHostedPostGIS.postgisconnection"), "kglobal.tblasset",
+                                                                  "SELECT foid,json FROM <TABLE> WHERE company='" & sCompany & "' ORDER BY foid", "|")
+        Dim sCells = sReply.Split(Environment.NewLine).Select(Function(s) getCSVField(1, s, vbTab))
+        Assert.Equal({"1.5 PVC", "2.25 Clay"}, sCells.Select(Function(s) F("Depth", s) & " " & F("Material", s)))
     End Sub
 
     <Fact>

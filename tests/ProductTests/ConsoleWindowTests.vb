@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports System.Windows.Forms
 Imports selnoNia
 
@@ -7,10 +6,6 @@ Imports selnoNia
 ''' names), the automation box whose timer runs the lines in turn, and the Refresh link.
 ''' </summary>
 Public Class ConsoleWindowTests
-
-    Private Shared Function Member(f As frmMaster, sName As String) As Object
-        Return GetType(frmMaster).GetProperty(sName, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f)
-    End Function
 
     ''' <summary>Lets the window's timer run until the condition holds (20 s at most).</summary>
     Private Shared Sub WaitFor(bDone As Func(Of Boolean))
@@ -37,19 +32,20 @@ Public Class ConsoleWindowTests
         File.WriteAllText(sRedirect, sFolder)
         Try
             Using f As New frmMaster
-                Dim lst As ListBox = CType(Member(f, "lstActions"), ListBox)
+                Dim lst As ListBox = CType(f.Controls.Find("lstActions", True).Single, ListBox)
                 Assert.Empty(ClickLink(f, "lblRefresh"))
                 Assert.Equal(2, lst.Items.Count)
 
                 ' from the selected line after the countdown, then the next, then back to the first
                 lst.SelectedIndex = 0
-                CType(Member(f, "chkAutomationOn"), CheckBox).Checked = True
+                Dim chk As CheckBox = CType(f.Controls.Find("chkAutomationOn", True).Single, CheckBox)
+                chk.Checked = True
                 WaitFor(Function() File.Exists(Path.Combine(sFolder, "t1", "z1.txt")))
                 Assert.False(Directory.Exists(Path.Combine(sFolder, "t2")))
                 Assert.Equal(1, lst.SelectedIndex)
                 WaitFor(Function() File.Exists(Path.Combine(sFolder, "t2", "z2.txt")))
                 Assert.Equal(0, lst.SelectedIndex)
-                CType(Member(f, "chkAutomationOn"), CheckBox).Checked = False
+                chk.Checked = False
 
                 File.WriteAllLines(sList, {"K-TEST | A", "K-TEST | B", "K-TEST | C"})
                 ClickLink(f, "lblRefresh")

@@ -1,7 +1,9 @@
 #!/usr/bin/env bash
 # Starts on 127.0.0.1 the servers the tests use, unless they already answer:
 # PostgreSQL + PostGIS (port 5433, database kportal with kglobal_schema.sql), an FTP server (pyftpdlib, port 2121,
-# account K-TEST / pass) and the WMS stand-in (stubs/WmsServer, port 8090). Prints the PIDs/dirs to stop them.
+# account K-TEST / pass), the WMS stand-in (stubs/WmsServer, port 8090) and an SMTP sink (aiosmtpd, port 587, the
+# console's mail port; its mails kept in the Maildir $TMPDIR/selnoNia-mail), with the console's mail host
+# mail.tracking.example resolving to 127.0.0.1 (an /etc/hosts line, where it may be written). Prints the PIDs/dirs to stop them.
 set -euo pipefail
 cd "$(dirname "$0")/.."
 up() { (exec 3<>"/dev/tcp/127.0.0.1/$1") 2>/dev/null; }
@@ -21,6 +23,11 @@ if ! up 2121; then
 fi
 if ! up 8090; then
   /usr/bin/python3 stubs/WmsServer/wms_server.py 8090 >/dev/null 2>&1 &
+  echo "kill $!"
+fi
+grep -q " mail.tracking.example" /etc/hosts || { [ -w /etc/hosts ] && echo "127.0.0.1 mail.tracking.example" >> /etc/hosts; } || true
+if ! up 587; then
+  /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:587 -c aiosmtpd.handlers.Mailbox "${TMPDIR:-/tmp}/selnoNia-mail" >/dev/null 2>&1 &
   echo "kill $!"
 fi
 sleep 1

@@ -6,6 +6,7 @@ Imports Rebex.Daldarix
 ''' test's own.
 ''' </summary>
 Public Class ConsoleFtpJobTests
+    Implements IDisposable
 
     Private ReadOnly _sHome As String = ConsoleFileJobTests.NewHome("ftp", "FTPSERVER=127.0.0.1", "FTPPORT=2121", "FTPPASSWORD=pass")
     Private ReadOnly _sRoot As String = NewFolder("ftp_root")
@@ -15,6 +16,10 @@ Public Class ConsoleFtpJobTests
     Public Sub New()
         _oFTP.Configure("127.0.0.1", "K-TEST", "pass", 2121)
         Assert.True(_oFTP.connect(True))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _oFTP.connect(False)
     End Sub
 
     ''' <summary>Writes a local file of the test and sends a copy to the server.</summary>

@@ -7,12 +7,8 @@ Imports NetTopologySuite.IO.Esri
 ''' </summary>
 Public Class AddedCodeFaultTests
 
-    Private Shared Function Unique(sPrefix As String) As String
-        Return sPrefix & Guid.NewGuid().ToString("N").Substring(0, 8).ToUpper
-    End Function
-
     ''' <summary>A test's HOME with the desktop settings and the company's own settings.</summary>
-    Private Shared Function NewHome(sCompany As String, ParamArray sCompanySettings() As String) As String
+    Private Shared Function NewCompanyHome(sCompany As String, ParamArray sCompanySettings() As String) As String
         Dim sHome As String = NewFolder("acf_home")
         Directory.CreateDirectory(Path.Combine(sHome, "Daldarix", sCompany & " DaldaRix"))
         File.WriteAllText(Path.Combine(sHome, "Daldarix", "settings.txt"), "")
@@ -71,7 +67,7 @@ Public Class AddedCodeFaultTests
         ' G1 and G2 are already in grid coordinates
         Dim sStore As String = NewRoot(sCompany, "{_FOID:""L1"",_CLASS:""" & sClass & """,_GEOM:""POINT(-0.1276 51.5072)""},", "{_FOID:""G1"",_CLASS:""" & sClass & """,_GEOM:""POINT(530000 180000)""},",
                 "{_FOID:""D1"",_CLASS:""" & sIrish & """,_GEOM:""POINT(-6.2603 53.3498)""},", "{_FOID:""G2"",_CLASS:""" & sIrish & """,_GEOM:""POINT(715000 734000)""},")
-        Dim sHome As String = NewHome(sCompany, "SKIPFTPSEND=true")
+        Dim sHome As String = NewCompanyHome(sCompany, "SKIPFTPSEND=true")
         Dim Points = Function(sRoot As String, sCls As String)
                          Using z As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(Path.Combine(sRoot, "StageingArea", sCls & ".ZIP")), fsShp As New MemoryStream, fsDbf As New MemoryStream
                              z(sCls & ".SHP").Extract(fsShp)

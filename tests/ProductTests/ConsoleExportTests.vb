@@ -10,10 +10,10 @@ Imports NPOI.XWPF.UserModel
 Public Class ConsoleExportTests
 
     ''' <summary>Runs the built console with one action line, HOME sHome, whose Daldarix\settings.txt holds the settings.</summary>
-    Private Shared Sub RunConsole(sHome As String, sLine As String, ParamArray sSettings() As String)
+    Private Shared Sub RunWithSettings(sHome As String, sLine As String, ParamArray sSettings() As String)
         Directory.CreateDirectory(Path.Combine(sHome, "Daldarix"))
         File.WriteAllLines(Path.Combine(sHome, "Daldarix", "settings.txt"), sSettings)
-        Assert.Equal(0, RunProgram(ProgramPath("008_selnoNia", "selnoNia"), sLine, sHome))
+        RunConsole(sHome, sLine)
     End Sub
 
     Private Shared Function ReadSheet(sFile As String) As ISheet
@@ -34,7 +34,7 @@ Public Class ConsoleExportTests
             "{_FOID:""M1"",_CLASS:""Manhole"",_GEOM:""POINT(400000 300000 0)"",Depth:""1.5"",Note:""cracked"",_EDITTED:""2024-01-02 10:00:00""},",
             "{_FOID:""M2"",_CLASS:""Manhole"",_GEOM:""POINT(400010 300020 0)"",Depth:""2.25"",Note:""sound"",_EDITTED:""2024-01-02 11:00:00""},"})
 
-        RunConsole(sHome, " | ProcessAllNewFiles | " & sRoot)
+        RunWithSettings(sHome, " | ProcessAllNewFiles | " & sRoot)
 
         ' the queued e-mail: recipient, subject, body, attachment
         Dim sMail() As String = File.ReadAllLines(Directory.GetFiles(Path.Combine(sRoot, "TransferQueue", "emails"), "*.email").Single)
@@ -76,14 +76,14 @@ Public Class ConsoleExportTests
             "{_FOID:""M2"",_CLASS:""Manhole"",_GEOM:""POINT(400010 300020 0)"",Depth:""2.25"",Note:""sound""},"})
         Dim sExports As String = Path.Combine(sRoot, "TransferQueue", "exports")
 
-        RunConsole(sHome, "K-Acme | AutoGenerateExports | " & sRoot & " | XLSSHEETS", sForms)
+        RunWithSettings(sHome, "K-Acme | AutoGenerateExports | " & sRoot & " | XLSSHEETS", sForms)
         Assert.Equal({"M1.xlsx", "M2.xlsx"}, Directory.GetFiles(sExports).Select(AddressOf Path.GetFileName).OrderBy(Function(s) s))
         Assert.Equal({"M1", "Depth 1.5", "Job1"}, RowText(ReadSheet(Path.Combine(sExports, "M1.xlsx")), 0))
         Assert.Equal({"M2", "Depth 2.25", "Job1"}, RowText(ReadSheet(Path.Combine(sExports, "M2.xlsx")), 0))
 
         ' the job pushed again is exported again, now as Word reports
         File.SetLastWriteTime(sJFL, Date.Now.AddMinutes(1))
-        RunConsole(sHome, "K-Acme | AutoGenerateExports | " & sRoot & " | DOCSHEETS", sForms)
+        RunWithSettings(sHome, "K-Acme | AutoGenerateExports | " & sRoot & " | DOCSHEETS", sForms)
         Dim sFiles As String = Path.Combine(sExports, "Job1_Files")
         Assert.Equal({"M1.docx", "M2.docx"}, Directory.GetFiles(sFiles).Select(AddressOf Path.GetFileName).OrderBy(Function(s) s))
         For Each sRec In {"M1|1.5|cracked", "M2|2.25|sound"}
@@ -118,7 +118,7 @@ Public Class ConsoleExportTests
             wb.Write(fs)
         End Using
 
-        RunConsole(sHome, "K-Acme | PeformWebRequestTasks | " & sRoot & " | " & Path.Combine(sRoot, "TransferQueue", "HTTPoutbox") & " | PortalUser=ann")
+        RunWithSettings(sHome, "K-Acme | PeformWebRequestTasks | " & sRoot & " | " & Path.Combine(sRoot, "TransferQueue", "HTTPoutbox") & " | PortalUser=ann")
 
         Dim sJob() As String = File.ReadAllLines(Path.Combine(sRoot, "TransferQueue", "HTTPoutbox", "bob", "Survey1.JFL"))
         Assert.Equal({"Survey1", "bob", "Acme", "poles and stays"}, {"Name", "User", "Company", "JobDesc"}.Select(Function(s) F(s, sJob(0))))

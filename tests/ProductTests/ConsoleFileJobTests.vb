@@ -4,18 +4,6 @@
 ''' </summary>
 Public Class ConsoleFileJobTests
 
-    ''' <summary>A HOME whose Daldarix folder holds the desktop settings.</summary>
-    Friend Shared Function NewHome(sName As String, ParamArray sSettings() As String) As String
-        Dim sHome As String = NewFolder(sName & "_home")
-        Directory.CreateDirectory(Path.Combine(sHome, "Daldarix"))
-        File.WriteAllLines(Path.Combine(sHome, "Daldarix", "settings.txt"), sSettings)
-        Return sHome
-    End Function
-
-    Friend Shared Sub RunLine(sHome As String, sLine As String)
-        Assert.Equal(0, RunProgram(ProgramPath("008_selnoNia", "selnoNia"), sLine, sHome))
-    End Sub
-
     ''' <summary>Each line becomes a task file of the user's Tasks folder; the console runs them all, then they are gone.</summary>
     Friend Shared Sub RunTasks(sHome As String, ParamArray sLines() As String)
         Dim sTasks As String = Path.Combine(sHome, "Daldarix", "Tasks")
@@ -23,15 +11,9 @@ Public Class ConsoleFileJobTests
         For i As Integer = 0 To sLines.Length - 1
             File.WriteAllText(Path.Combine(sTasks, "t" & i & ".TSK"), sLines(i))
         Next
-        RunLine(sHome, " | ProcessWindowsScheduledTasks")
+        RunConsole(sHome, " | ProcessWindowsScheduledTasks")
         Assert.Empty(Directory.GetFiles(sTasks))
     End Sub
-
-    Friend Shared Function ZipEntries(sZip As String) As String()
-        Using z As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(sZip)
-            Return z.Entries.Select(Function(e) e.FileName).OrderBy(Function(s) s, StringComparer.Ordinal).ToArray
-        End Using
-    End Function
 
     Private Shared Sub WriteZip(sZip As String, ParamArray sEntries() As String)
         Directory.CreateDirectory(Path.GetDirectoryName(sZip))
@@ -130,7 +112,7 @@ Public Class ConsoleFileJobTests
             "{_FOID:""T1"",_CLASS:""Trees"",_GEOM:""POINT(10 20 0)"",_EDITTED:""Y"",Species:""Oak""},",
             "{_FOID:""T2"",_CLASS:""Trees"",_GEOM:""POINT(30 40 0)"",_EDITTED:""Y"",Species:""Ash""},"})
 
-        RunLine(NewHome("commit"), "K-TEST | RunExternalCommit | " & sRoot)
+        RunConsole(NewHome("commit"), "K-TEST | RunExternalCommit | " & sRoot)
 
         Assert.Equal("FOID:T1" & vbTab & "Species:Oak" & vbTab & "E:10" & vbTab & "N:20" & Environment.NewLine &
                      "FOID:T2" & vbTab & "Species:Ash" & vbTab & "E:30" & vbTab & "N:40", db.Query("SELECT * FROM Trees ORDER BY FOID"))

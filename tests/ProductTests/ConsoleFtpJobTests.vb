@@ -8,7 +8,7 @@ Imports Rebex.Daldarix
 Public Class ConsoleFtpJobTests
     Implements IDisposable
 
-    Private ReadOnly _sHome As String = ConsoleFileJobTests.NewHome("ftp", "FTPSERVER=127.0.0.1", "FTPPORT=2121", "FTPPASSWORD=pass")
+    Private ReadOnly _sHome As String = NewHome("ftp", "FTPSERVER=127.0.0.1", "FTPPORT=2121", "FTPPASSWORD=pass")
     Private ReadOnly _sRoot As String = NewFolder("ftp_root")
     Private ReadOnly _sU As String = "U" & Guid.NewGuid().ToString("N").Substring(0, 8).ToUpper
     Private ReadOnly _oFTP As New pelritoIFTP
@@ -78,7 +78,7 @@ Public Class ConsoleFtpJobTests
         File.WriteAllText(Path.Combine(sOutbox, _sU, "plan.PDF"), "pdf")
         File.WriteAllText(Path.Combine(sOutbox, "loose.TXT"), "not in a user's folder")
 
-        ConsoleFileJobTests.RunLine(_sHome, "K-TEST | UploadOutbox | " & sOutbox)
+        RunConsole(_sHome, "K-TEST | UploadOutbox | " & sOutbox)
 
         Assert.Equal({"job.JFL", "plan.PDF"}, Remote("/" & _sU))
         Assert.Empty(Names(Path.Combine(sOutbox, _sU)))
@@ -92,7 +92,7 @@ Public Class ConsoleFtpJobTests
         Dim sRoot2 As String = NewFolder("ftp_down")
         Directory.CreateDirectory(Path.Combine(sRoot2, "outbox", "ann"))
         File.WriteAllText(Path.Combine(sRoot2, "outbox", "ann", "job.JFL"), sJob)
-        ConsoleFileJobTests.RunLine(ConsoleFileJobTests.NewHome("ftpdown", "FTPSERVER=127.0.0.1", "FTPPORT=1", "FTPPASSWORD=pass"), "K-TEST | UploadOutbox | " & Path.Combine(sRoot2, "outbox"))
+        RunConsole(NewHome("ftpdown", "FTPSERVER=127.0.0.1", "FTPPORT=1", "FTPPASSWORD=pass"), "K-TEST | UploadOutbox | " & Path.Combine(sRoot2, "outbox"))
         Assert.Equal({"HTTPoutbox", "failed", "outbox"}, Directory.GetDirectories(sRoot2).Select(AddressOf Path.GetFileName).OrderBy(Function(s) s, StringComparer.Ordinal))
         Assert.Equal(sJob, File.ReadAllText(Path.Combine(sRoot2, "failed", "ann", "job.JFL")))
         Assert.True(File.Exists(Path.Combine(sRoot2, "HTTPoutbox", "ann", "job.JFL")))
@@ -107,17 +107,17 @@ Public Class ConsoleFtpJobTests
         File.WriteAllText(Path.Combine(sForms, _sU & "b.JSN"), "{FeatureType:""Linear""},")
         Dim sLine As String = "K-TEST | UploadFormsIfNeeded | " & sForms
 
-        ConsoleFileJobTests.RunLine(_sHome, sLine)
+        RunConsole(_sHome, sLine)
         Assert.Contains(_sU & "a.JSN", Remote("/Forms"))
         Dim sAudit As String = File.ReadAllText(Path.Combine(sForms, "Audit.TXT"))
 
         ' unchanged forms are not sent again
         _oFTP.GetFileList("/Forms").Where(Function(s) s.Contains(_sU)).ToList.ForEach(Sub(s) Assert.True(_oFTP.RetrieveFromFTP(s, Path.Combine(_sRoot, "got.JSN"), True)))
-        ConsoleFileJobTests.RunLine(_sHome, sLine)
+        RunConsole(_sHome, sLine)
         Assert.DoesNotContain(_sU & "a.JSN", Remote("/Forms"))
 
         File.AppendAllText(Path.Combine(sForms, _sU & "b.JSN"), "[")
-        ConsoleFileJobTests.RunLine(_sHome, sLine)
+        RunConsole(_sHome, sLine)
         Assert.Contains(_sU & "a.JSN", Remote("/Forms"))
         Assert.Contains(_sU & "b.JSN", Remote("/Forms"))
         Assert.NotEqual(sAudit, File.ReadAllText(Path.Combine(sForms, "Audit.TXT")))

@@ -10,18 +10,10 @@ Imports selnoNia
 ''' </summary>
 Public Class ConsoleGapTests
 
-    ''' <summary>Runs the built console with one action line; HOME a new folder whose Daldarix\settings.txt holds the settings given.</summary>
-    Private Shared Sub RunConsole(sLine As String, ParamArray sSettings() As String)
-        Dim sHome As String = NewFolder("gap_home")
-        Directory.CreateDirectory(Path.Combine(sHome, "Daldarix"))
-        File.WriteAllLines(Path.Combine(sHome, "Daldarix", "settings.txt"), sSettings)
-        Assert.Equal(0, RunProgram(ProgramPath("008_selnoNia", "selnoNia"), sLine, sHome))
-    End Sub
-
     <Fact>
     Public Sub Pause_WaitsTheSecondsGiven()
         Dim sLogs As String = NewFolder("pause_log")
-        RunConsole("K-TEST | Pause | 2", "SERVERLOGFOLDER=" & sLogs)
+        RunConsole(NewHome("gap", "SERVERLOGFOLDER=" & sLogs), "K-TEST | Pause | 2")
 
         ' the console's log: "HH:mm:ss *<line>" when the line starts, "HH:mm:ss Done Pause" when it ends
         Dim sLog() As String = File.ReadAllLines(Directory.GetFiles(Path.Combine(sLogs, "MasterConsoleLogs")).Single)
@@ -47,7 +39,7 @@ Public Class ConsoleGapTests
             doc.Write(fs)
         End Using
 
-        RunConsole(" | ProcessAllNewFiles | " & sRoot, "WMSSERVER=http://127.0.0.1:8090")
+        RunConsole(NewHome("gap", "WMSSERVER=http://127.0.0.1:8090"), " | ProcessAllNewFiles | " & sRoot)
 
         Dim sFiles As String = Path.Combine(sRoot, "Acme DaldaRix", "DesktopData", "Export", "Site7", "Site7_Files")
         For Each sFOID As String In {"M1", "M2"}

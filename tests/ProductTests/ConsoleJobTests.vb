@@ -7,27 +7,6 @@ Imports Rebex.Daldarix
 ''' </summary>
 Public Class ConsoleJobTests
 
-    Private Shared Function NewHome(sName As String, ParamArray sSettings() As String) As String
-        Dim sHome As String = NewFolder(sName & "_home")
-        Directory.CreateDirectory(Path.Combine(sHome, "Daldarix"))
-        File.WriteAllLines(Path.Combine(sHome, "Daldarix", "settings.txt"), sSettings)
-        Return sHome
-    End Function
-
-    Private Shared Sub Run(sHome As String, sLine As String)
-        Assert.Equal(0, RunProgram(ProgramPath("008_selnoNia", "selnoNia"), sLine, sHome))
-    End Sub
-
-    Private Shared Function Unique(sPrefix As String) As String
-        Return sPrefix & Guid.NewGuid().ToString("N").Substring(0, 8).ToUpper
-    End Function
-
-    Private Shared Function ZipEntries(sZip As String) As List(Of String)
-        Using z As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(sZip)
-            Return z.Entries.Where(Function(e) Not e.IsDirectory).Select(Function(e) e.FileName).OrderBy(Function(s) s, StringComparer.Ordinal).ToList
-        End Using
-    End Function
-
     <Fact>
     Public Sub FtpJobs_MobileSendsDownloaded_AssignmentsUploaded_UserOutboxesPulled()
         Dim sHome As String = NewHome("ftp", "FTPSERVER=127.0.0.1", "FTPPORT=2121", "FTPPASSWORD=pass")
@@ -40,7 +19,7 @@ Public Class ConsoleJobTests
         Assert.True(oFTP.SendToFTP(sRoot & "/send.JFL", "/MobileSends/" & sJob & ".JFL", True))
 
         ' a mobile send lands in the inbox for the account's company and leaves the server
-        Run(sHome, "K-TEST | FullDownload | " & sRoot & " | " & sJob)
+        RunConsole(sHome, "K-TEST | FullDownload | " & sRoot & " | " & sJob)
         Dim sHeader As String = File.ReadAllLines(Path.Combine(sRoot, "TransferQueue", "Inbox", sJob & ".JFL"))(0)
         Assert.Equal({"TEST", "Other"}, {F("COMPANY", sHeader), F("OLDCOMPANY", sHeader)})
         Assert.DoesNotContain("/MobileSends/" & sJob & ".JFL", oFTP.GetFileList("/MobileSends"))
@@ -48,7 +27,7 @@ Public Class ConsoleJobTests
         ' an API assignment CSV (third column: the surveyor, lat/long points) becomes a job sent to the surveyor's FTP folder
         Directory.CreateDirectory(Path.Combine(sRoot, "Assignments"))
         File.WriteAllLines(Path.Combine(sRoot, "Assignments", sJob & ".csv"), {"foid,featclass,surveyor,note,a,b,geom", "F1,Gully," & sUser & ",blocked,,,POINT(51.5 -0.1)"})
-        Run(sHome, "K-TEST | PerformCSVAssignment | " & sRoot)
+        RunConsole(sHome, "K-TEST | PerformCSVAssignment | " & sRoot)
         Dim sSent() As String = File.ReadAllLines(Path.Combine(sRoot, "TransferQueue", "sent", sUser, sJob & ".JFL"))
         Assert.Equal("TEST", F("Company", sSent(0)))
         Assert.Equal({"F1", "Gully", "POINT(-0.1000000 51.5000000 0.000)", "blocked"}, {"_FOID", "_CLASS", "_GEOM", "note"}.Select(Function(s) F(s, sSent(1))))
@@ -58,7 +37,7 @@ Public Class ConsoleJobTests
         File.Delete(sHTTP)
 
         ' the users' FTP folders are pulled into the HTTP outbox
-        Run(sHome, "K-TEST | TransferOutbox | " & sRoot)
+        RunConsole(sHome, "K-TEST | TransferOutbox | " & sRoot)
         Assert.Equal(sSent, File.ReadAllLines(sHTTP))
         Assert.Empty(oFTP.GetFileList("/" & sUser))
         oFTP.connect(False)
@@ -76,17 +55,17 @@ Public Class ConsoleJobTests
             "{_FOID:""" & sAccount & "G1"",_CLASS:""Gully"",_GEOM:""POINT(-0.1 51.5 5)"",Depth:""1.5""},",
             "{_FOID:""" & sAccount & "K1"",_CLASS:""Kerb"",_GEOM:""LINESTRING(-0.1 51.5,-0.2 51.6)"",_STYLE:""Blue,1""},"})
 
-        Run(sHome, sAccount & " | PushAllAllNewFilesIntoPostGIS | " & sRoot)
+        RunConsole(sHome, sAccount & " | PushAllAllNewFilesIntoPostGIS | " & sRoot)
         Assert.True(File.Exists(Path.Combine(sRoot, "TransferQueue", "pushed", "Job1.JFL")))
 
-        Run(sHome, sAccount & " | AutoGenerateExportsFromDB | " & sRoot & " | GEOJSON | MOPUP")
+        RunConsole(sHome, sAccount & " | AutoGenerateExportsFromDB | " & sRoot & " | GEOJSON | MOPUP")
         Dim sRec As String = File.ReadAllLines(Path.Combine(sRoot, "Temp", "IISGEN.JFL"))(0)
         Assert.Equal({sAccount & "G1", "Gully", "bob", "Job1", "1.5"}, {"_FOID", "_CLASS", "fielduser", "jobname", "Depth"}.Select(Function(s) F(s, sRec)))
         Assert.Contains("""" & sAccount & "G1""", File.ReadAllText(Path.Combine(sRoot, "TransferQueue", "exports", "IISGEN.geoJSON")))
 
         ' a class's style from the style config, else the record's own
         File.WriteAllText(Path.Combine(sRoot, "Temp", "StyleConfig.TXT"), "Gully=Red,3" & vbCrLf)
-        Run(sHome, sAccount & " | BuildBackgroundMap | " & sRoot & " | Gullies")
+        RunConsole(sHome, sAccount & " | BuildBackgroundMap | " & sRoot & " | Gullies")
         Dim sZip As String = Path.Combine(sRoot, "TransferQueue", "HTTPoutbox", "GlobalSync", "Gullies-Gullies.zip")
         Assert.Equal({"Gullies.GRP", "Gullies.LAY"}, ZipEntries(sZip))
         Dim sMap As String = Path.Combine(sRoot, "Temp", "Backgrounds", "Gullies", "Gullies")
@@ -110,7 +89,7 @@ Public Class ConsoleJobTests
         Directory.CreateDirectory(Path.Combine(sRoot, "outbox", "Ann"))
         File.WriteAllText(Path.Combine(sRoot, "outbox", "Ann", "J2.ZMP"), "sent before")
 
-        Run(sHome, " | CheckOLEForNewJobs | " & sRoot & " | " & sDef)
+        RunConsole(sHome, " | CheckOLEForNewJobs | " & sRoot & " | " & sDef)
         Dim sZMP As String = Path.Combine(sRoot, "outbox", "Bob", "J1.ZMP")
         Assert.Equal({"400000_300000.jgw", "400000_300000.jpg", "J1.JFL"}, ZipEntries(sZMP))
         Using z As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(sZMP), ms As New MemoryStream
@@ -133,7 +112,7 @@ Public Class ConsoleJobTests
         File.WriteAllLines(Path.Combine(sRoot, "TransferQueue", "Inbox", "Site7.JFL"), sRecs)
 
         ' the hub inbox's job goes to its company's user inbox and is exported as its header asks
-        Run(sHome, " | ProcessAllNewFiles | " & sRoot)
+        RunConsole(sHome, " | ProcessAllNewFiles | " & sRoot)
         Dim sData As String = Path.Combine(sRoot, "Acme DaldaRix", "DesktopData")
         Assert.Equal(sRecs, File.ReadAllLines(Path.Combine(sData, "inbox", "bob", "Site7.JFL")))
         Assert.Equal({"Kerb.DBF", "Kerb.PRJ", "Kerb.SHP", "Kerb.SHX", "Manhole.DBF", "Manhole.PRJ", "Manhole.SHP", "Manhole.SHX"},
@@ -141,7 +120,7 @@ Public Class ConsoleJobTests
         Assert.Contains("British_National_Grid", File.ReadAllText(Path.Combine(sData, "Export", "Site7", "Manhole.PRJ")))
 
         ' a form per class, beside the job's folder
-        Run(sHome, "K-Acme | MakeForm | " & Path.Combine(sData, "inbox", "bob", "Site7.JFL") & " | MULTIPLE")
+        RunConsole(sHome, "K-Acme | MakeForm | " & Path.Combine(sData, "inbox", "bob", "Site7.JFL") & " | MULTIPLE")
         Assert.Equal({"{FeatureType:""Point"",FeatureStyling:""Red,3""},", "[", "{FieldName:""Depth"",FieldType:""Numeric""},", "{FieldName:""Note"",FieldType:""Text""},", "]"},
                      File.ReadAllLines(Path.Combine(sData, "inbox", "Forms", "Manhole.JSN")))
         Assert.StartsWith("{FeatureType:""Linear""", File.ReadAllLines(Path.Combine(sData, "inbox", "Forms", "Kerb.JSN"))(0))
@@ -155,7 +134,7 @@ Public Class ConsoleJobTests
         File.SetLastWriteTime(Path.Combine(sRoot, "Forms", "Old.JSN"), Date.Now.AddDays(-1))
         File.WriteAllLines(Path.Combine(sRoot, "Forms", "Kerb.JSN"), {"{FeatureType:""Linear"",FeatureStyling:""Red,3""},", "[", "]"})
 
-        Run(NewHome("css"), "K-Acme | RebuildLatestCSS | " & Path.Combine(sRoot, "Forms") & " | " & Path.Combine(sRoot, "Portal"))
+        RunConsole(NewHome("css"), "K-Acme | RebuildLatestCSS | " & Path.Combine(sRoot, "Forms") & " | " & Path.Combine(sRoot, "Portal"))
         Assert.Equal({"Kerb.CSS"}, Directory.GetFiles(Path.Combine(sRoot, "Portal", "Acme")).Select(AddressOf Path.GetFileName))
         Assert.Equal("#Kerb { line-color: Red; line-width: 3; }", File.ReadAllText(Path.Combine(sRoot, "Portal", "Acme", "Kerb.CSS")).Trim)
     End Sub

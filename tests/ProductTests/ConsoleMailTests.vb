@@ -22,7 +22,7 @@ Public Class ConsoleMailTests
         File.WriteAllLines(Path.Combine(sQueue, "b.email"), {"bob@site.example", "Report " & sU, "See attached", Path.Combine(sRoot, "report.csv")})
         File.WriteAllLines(Path.Combine(sQueue, "c.email"), {"cy@site.example", "Lost " & sU, "Gone", Path.Combine(sRoot, "missing.csv")})
 
-        ConsoleFileJobTests.RunLine(ConsoleFileJobTests.NewHome("mail"), "K-TEST | SendAllEmails | " & sRoot)
+        RunConsole(NewHome("mail"), "K-TEST | SendAllEmails | " & sRoot)
 
         Dim sPlain As String = Mail("Plain " & sU)
         Assert.Contains("To: ann@site.example", sPlain)

@@ -6,7 +6,7 @@
 Public Class ConsolePortalTests
 
     Private ReadOnly _sCo As String = "T" & Guid.NewGuid().ToString("N").Substring(0, 8).ToUpper
-    Private ReadOnly _sHome As String = ConsoleFileJobTests.NewHome("portal")
+    Private ReadOnly _sHome As String = NewHome("portal")
     Private ReadOnly _sRoot As String = Path.Combine(_sHome, "Daldarix", _sCo & " DaldaRix")
     Private ReadOnly _sOutbox As String = Path.Combine(_sRoot, "TransferQueue", "outbox")
 
@@ -16,7 +16,7 @@ Public Class ConsolePortalTests
     End Sub
 
     Private Sub Run(sVerb As String, ParamArray sFields() As String)
-        ConsoleFileJobTests.RunLine(_sHome, String.Join(" | ", {"K-" & _sCo, sVerb}.Concat(sFields)))
+        RunConsole(_sHome, String.Join(" | ", {"K-" & _sCo, sVerb}.Concat(sFields)))
     End Sub
 
     ''' <summary>The console pushes a job of these records into the store.</summary>
@@ -104,7 +104,7 @@ Public Class ConsolePortalTests
         Assert.Equal({"NL 123 F", "NL 456 M"}, Recs(Path.Combine(sAnn, "UpXML.JFL")).Select(Function(s) F("Tag", s) & " " & F("sex", s)))
         ' a picture becomes a plan job: a JobStatus record, the picture and its index zipped beside it
         Assert.Equal("JobStatus", F("_CLASS", Recs(Path.Combine(sAnn, "UpJPG.JFL")).Single))
-        Assert.Equal({"Index.INX", "plan.JPG"}, ConsoleFileJobTests.ZipEntries(Path.Combine(sAnn, "UpJPG-UpJPG.ZIP")))
+        Assert.Equal({"Index.INX", "plan.JPG"}, ZipEntries(Path.Combine(sAnn, "UpJPG-UpJPG.ZIP")))
         Assert.Equal("plan.JPG,740000,700046.78,740066.22,700000", File.ReadAllText(Dragdrop("Index.INX")).Trim)
         Assert.Equal({"J1", "J2"}, Recs(Path.Combine(sAnn, "UpJFL.JFL")).Select(Function(s) F("_FOID", s)))
         Assert.Equal({"Stop", "Slow"}, Recs(Path.Combine(sAnn, "UpZIP.JFL")).Select(Function(s) F("Text", s)).OrderByDescending(Function(s) s))
@@ -143,7 +143,7 @@ Public Class ConsolePortalTests
         Assert.Equal({_sCo & "A", _sCo & "B", _sCo & "M1", _sCo & "M2"}, s3D.Select(Function(s) F("_FOID", s)).OrderBy(Function(s) s, StringComparer.Ordinal))
         Assert.Equal({"-12.2", "-22.2", "-10", "-20"}, s3D.OrderBy(Function(s) F("_FOID", s), StringComparer.Ordinal).Select(Function(s) F("_GEOM", s).TrimEnd(")"c).Split(" "c).Last.TrimEnd("0"c).TrimEnd("."c)))
         ' the job's map: its records with their styles, zipped
-        Assert.Equal({"Roads.GRP", "Roads.LAY"}, ConsoleFileJobTests.ZipEntries(Path.Combine(_sRoot, "bg", "Roads.zip")))
+        Assert.Equal({"Roads.GRP", "Roads.LAY"}, ZipEntries(Path.Combine(_sRoot, "bg", "Roads.zip")))
         Using z As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(Path.Combine(_sRoot, "bg", "Roads.zip")), ms As New MemoryStream
             z("Roads.GRP").Extract(ms)
             Assert.Equal({"GRP,2,1,2,5,6", "Red,2,LINESTRING(1 2,3 4)", "Blue,1,POINT(5 6)"}, Text.Encoding.UTF8.GetString(ms.ToArray).Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries))

@@ -13,10 +13,6 @@ Public Class GivenCodeSlipTests
         Return sRoot
     End Function
 
-    Private Shared Sub Run(sRoot As String, sLine As String)
-        Assert.Equal(0, RunProgram(ProgramPath("008_selnoNia", "selnoNia"), sLine, sRoot))
-    End Sub
-
     <Fact>
     Public Sub GenerateEmails_AnEmailNeverSentIsSentOnItsFirstCycle()
         Dim sRoot As String = NewRoot("emails")
@@ -26,7 +22,7 @@ Public Class GivenCodeSlipTests
                                   "E2-Title=Weekly", "E2-Query=SELECT 2", "E2-Format=List|0", "E2-Recip=b@mail.example", "E2-Send=168"})
         Dim dtStart As Date = Date.Now.AddSeconds(-1)
 
-        Run(sRoot, "K-TEST | GenerateEmails | " & sRoot)
+        RunConsole(sRoot, "K-TEST | GenerateEmails | " & sRoot)
 
         ' each was sent in this cycle, and the cycle's time is kept as its last sending
         For Each sID In {"E1", "E2"}
@@ -44,7 +40,7 @@ Public Class GivenCodeSlipTests
             "{_FOID:""Z2"",_CLASS:""Zone"",ZoneID:""12"",zoneName:""South"",inspector:""amy"",NextInspection:""01-Feb-2021""},",
             "{_FOID:""Z3"",_CLASS:""Zone"",ZoneID:""13"",zoneName:""Later"",inspector:""bob"",NextInspection:""01-Jan-2099""},"})
 
-        Run(sRoot, "K-TEST | ProcessAutoAssignments | " & sRoot & " | NextInspection | user")
+        RunConsole(sRoot, "K-TEST | ProcessAutoAssignments | " & sRoot & " | NextInspection | user")
 
         Dim sOutbox As String = Path.Combine(sRoot, "TransferQueue", "HTTPoutbox")
         Dim sMonth As String = Date.Now.ToString("MMMyy")
@@ -62,11 +58,11 @@ Public Class GivenCodeSlipTests
         File.WriteAllLines(Path.Combine(sRoot, "TransferQueue", "Inbox", "Job1.JFL"), {"{NAME:""Job1"",USER:""bob"",PROJECT:""P1""},",
             "{_FOID:""" & sAccount & "M1"",_CLASS:""Manhole"",_GEOM:""POINT(-0.1 51.5 5)"",AssetID:""A1"",MHCoverLev:""9"",Depth:""1.9""},",
             "{_FOID:""" & sAccount & "M2"",_CLASS:""Manhole"",_GEOM:""POINT(-0.2 51.6 5)"",AssetID:""A2"",MHCoverLev:""8"",Depth:""2.8""},"})
-        Run(sRoot, sAccount & " | PushAllAllNewFilesIntoPostGIS | " & sRoot)
+        RunConsole(sRoot, sAccount & " | PushAllAllNewFilesIntoPostGIS | " & sRoot)
         Directory.CreateDirectory(Path.Combine(sRoot, "up"))
         File.WriteAllLines(Path.Combine(sRoot, "up", "Survey-Job1.CSV"), {"AssetID,-E/X-,-N/Y-,Z", "A1,530190.5,180200.25,12.5", "A2,520000,190000,8.75"})
 
-        Run(sRoot, sAccount & " | BatchCoordUpdate | " & Path.Combine(sRoot, "up") & " | " & sRoot)
+        RunConsole(sRoot, sAccount & " | BatchCoordUpdate | " & Path.Combine(sRoot, "up") & " | " & sRoot)
 
         ' the old cover levels "9" and "8" stay out of the new geometry and the depths
         Dim sJob() As String = File.ReadAllLines(Path.Combine(sRoot, "Temp", "BatchUpdate.JFL"))
@@ -85,7 +81,7 @@ Public Class GivenCodeSlipTests
             "<Faces><F>1 2 3</F><F>2 4 3</F><F>1 3 9</F></Faces></Definition></Surface></Surfaces></LandXML>")
         Dim sOutbox As String = Path.Combine(sRoot, "TransferQueue", "Outbox")
 
-        Run(sRoot, "K-TEST | PeformWebRequestTasks | " & sRoot & " | " & sOutbox & " | user")
+        RunConsole(sRoot, "K-TEST | PeformWebRequestTasks | " & sRoot & " | " & sOutbox & " | user")
 
         ' point 9 does not exist: its face gets no triangle
         Dim sJob() As String = File.ReadAllLines(Path.Combine(sOutbox, "bob", "Surf1.JFL"))

@@ -34,6 +34,30 @@ Public Module TestSupport
         Return pelritoUtils.ExtractJSONfield(sField, sRec)
     End Function
 
+    ''' <summary>A HOME of the test's own whose Daldarix\settings.txt holds the desktop settings given.</summary>
+    Public Function NewHome(sName As String, ParamArray sSettings() As String) As String
+        Dim sHome As String = NewFolder(sName & "_home")
+        Directory.CreateDirectory(Path.Combine(sHome, "Daldarix"))
+        File.WriteAllLines(Path.Combine(sHome, "Daldarix", "settings.txt"), sSettings)
+        Return sHome
+    End Function
+
+    ''' <summary>The built console run with one action line "K-Account | Verb | field | ...", as its user starts it.</summary>
+    Public Sub RunConsole(sHome As String, sLine As String)
+        Assert.Equal(0, RunProgram(ProgramPath("008_selnoNia", "selnoNia"), sLine, sHome))
+    End Sub
+
+    Public Function Unique(sPrefix As String) As String
+        Return sPrefix & Guid.NewGuid().ToString("N").Substring(0, 8).ToUpper
+    End Function
+
+    ''' <summary>The files of a ZIP, in order.</summary>
+    Public Function ZipEntries(sZip As String) As List(Of String)
+        Using z As Ionic.Zip.ZipFile = Ionic.Zip.ZipFile.Read(sZip)
+            Return z.Entries.Where(Function(e) Not e.IsDirectory).Select(Function(e) e.FileName).OrderBy(Function(s) s, StringComparer.Ordinal).ToList
+        End Using
+    End Function
+
     ''' <summary>
     ''' Runs a built program under Mono with one command-line argument; HOME is the given folder, so the
     ''' user's documents folder (and the Daldarix folder below it) belong to the test. Returns the exit code.

@@ -143,24 +143,9 @@ Namespace Global
             If sKey = "" Then Return ""
             Dim i As Integer = sText.IndexOf(sKey, StringComparison.Ordinal)
             While i >= 0
-                Dim k As Integer = i + sKey.Length
-                While k < sText.Length AndAlso Char.IsWhiteSpace(sText(k))
-                    k += 1
-                End While
-                Dim bStart As Boolean = sKey.StartsWith("""") OrElse i = 0 OrElse sText(i - 1) = "{"c OrElse sText(i - 1) = ","c
-                If bStart AndAlso k < sText.Length AndAlso sText(k) = ":"c Then
-                    k += 1
-                    While k < sText.Length AndAlso Char.IsWhiteSpace(sText(k))
-                        k += 1
-                    End While
-                    If k < sText.Length AndAlso sText(k) = """"c Then
-                        Dim iQuote As Integer = sText.IndexOf(""""c, k + 1)
-                        If iQuote < 0 Then iQuote = sText.Length
-                        Return sText.Substring(k + 1, iQuote - k - 1)
-                    End If
-                    Dim iEnd As Integer = sText.IndexOfAny(New Char() {","c, "}"c}, k)
-                    If iEnd < 0 Then iEnd = sText.Length
-                    Return sText.Substring(k, iEnd - k).Trim()
+                If sKey.StartsWith("""") OrElse i = 0 OrElse sText(i - 1) = "{"c OrElse sText(i - 1) = ","c Then
+                    Dim p As JPair = ParseJSONLine(sText.Substring(i)).FirstOrDefault()
+                    If p IsNot Nothing AndAlso p.Key = sKey.Trim(""""c) Then Return p.Value
                 End If
                 i = sText.IndexOf(sKey, i + 1, StringComparison.Ordinal)
             End While

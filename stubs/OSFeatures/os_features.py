@@ -36,8 +36,7 @@ def get_feature(query, areas_file):
         fminx, fminy, fmaxx, fmaxy = bounds(feature["geometry"])
         if fminx <= maxx and fmaxx >= minx and fminy <= maxy and fmaxy >= miny:
             matched.append(feature)
-    page = matched[start:start + count]
-    return {"type": "FeatureCollection", "numberMatched": len(matched), "numberReturned": len(page), "features": page}
+    return {"type": "FeatureCollection", "features": matched[start:start + count]}
 
 
 class FeaturesHandler(BaseHTTPRequestHandler):

@@ -84,7 +84,7 @@ Public Class clsJFLtoIceDOCX
     Dim myEncoderParameters As New System.Drawing.Imaging.EncoderParameters(1)
     Dim myEncoderParameter As New System.Drawing.Imaging.EncoderParameter(myEncoder, 50L)
     myEncoderParameters.Param(0) = myEncoderParameter
-    bmpMin.Save(sTarget, jgpEncoder, myEncoderParameters)
+    bmpMin.Save(Path.GetFullPath(sTarget), jgpEncoder, myEncoderParameters)
     bmpMin.Dispose()
     bmp.Dispose()
     bmpMin = Nothing

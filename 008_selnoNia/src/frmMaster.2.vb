@@ -364,7 +364,7 @@ Partial Public Class frmMaster
         oGraphic.DrawLine(New Pen(Color.Aqua), 0, Convert.ToInt32(oImg.Height / 2), oImg.Width, Convert.ToInt32(oImg.Height / 2))
 
         oGraphic.Dispose()
-        oImg.Save(sJPG, System.Drawing.Imaging.ImageFormat.Jpeg)
+        oImg.Save(Path.GetFullPath(sJPG), System.Drawing.Imaging.ImageFormat.Jpeg)
 
     End Sub
     Private Sub eRequestMap(sGEOM As String, iScale As Integer, sJPG As String)

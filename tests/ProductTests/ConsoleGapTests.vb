@@ -46,10 +46,12 @@ Public Class ConsoleGapTests
             Using fs As FileStream = File.OpenRead(Path.Combine(sFiles, sFOID & ".docx"))
                 Dim report As New XWPFDocument(fs)
                 Assert.Contains("Manhole " & If(sFOID = "M1", "North", "South"), report.Paragraphs(0).Text)
-                ' the stand-in's 1000 x 1000 picture of gray map squares
+                ' the stand-in's 1000 x 1000 picture of gray map squares, with an aqua cross at its centre
                 Using ms As New MemoryStream(report.AllPictures.Single.Data), bmp As New Bitmap(ms)
                     Assert.Equal({1000, 1000}, {bmp.Width, bmp.Height})
                     Assert.InRange(CInt(bmp.GetPixel(100, 100).R), 140, 200)
+                    Assert.InRange(CInt(bmp.GetPixel(500, 100).B) - bmp.GetPixel(500, 100).R, 60, 255)
+                    Assert.InRange(CInt(bmp.GetPixel(100, 500).B) - bmp.GetPixel(100, 500).R, 60, 255)
                 End Using
             End Using
         Next

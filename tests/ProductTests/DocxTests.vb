@@ -58,9 +58,14 @@ Public Class DocxTests
         Dim jfl As String = Path.Combine(home, "job.JFL")
         File.WriteAllLines(jfl, {"{NAME:""Job 1"",PROJECT:""""}",
             "{_FOID:""A1"",_CLASS:""Pole"",_GEOM:""POINT(1 2 3)"",Name:""P1"",Top:""5.5"",Base:""1.25"",Lit:""Yes"",Photo:""p1.JPG""}",
-            "{_FOID:""A2"",_CLASS:""Pole"",_GEOM:""POINT(10 20 30)"",Name:""P2|Pole two"",Lit:""No""}"})
+            "{_FOID:""A2"",_CLASS:""Pole"",_GEOM:""POINT(10 20 30)"",Name:""P2|Pole two"",Lit:""No"",Photo:""p2.JPG""}"})
 
-        Assert.Equal(0, RunProgram(Exe, "DOCSHEETS|" & jfl & "|" & Path.Combine(home, "out", "job.ZIP"), home))
+        ' p2.JPG is not in the image library: it comes from the online one, resampled to 800 wide
+        Using server As New LocalServer()
+            File.WriteAllLines(Path.Combine(home, "Daldarix", "settings.txt"), {"PHOTOONLINEURL=" & server.Url & "/photos"})
+            Assert.Equal(0, RunProgram(Exe, "DOCSHEETS|" & jfl & "|" & Path.Combine(home, "out", "job.ZIP"), home))
+            Assert.Equal({"/photos/p2.JPG"}, server.Requests)
+        End Using
 
         Using zip As New Ionic.Zip.ZipFile(Path.Combine(home, "out", "job.ZIP"))
             Assert.Equal({"A1.docx", "A2.docx"}, zip.EntryFileNames.OrderBy(Function(s) s).ToArray())
@@ -72,8 +77,11 @@ Public Class DocxTests
             Assert.Contains(sExpected, sText)
         Next
         Assert.DoesNotContain("{", sText)
-        ' A1: the photo and its map; A2: its map only (no photo field)
-        Assert.Equal(3, ReadDocx(Path.Combine(sFiles, "Complete.docx")).AllPictures.Count)
+        ' A1 and A2: the photo and its map
+        Assert.Equal(4, ReadDocx(Path.Combine(sFiles, "Complete.docx")).AllPictures.Count)
+        Using bmp As New Bitmap(Path.Combine(sLibrary, "small-p2.JPG"))
+            Assert.Equal(800, bmp.Width)
+        End Using
         Assert.True(File.Exists(Path.Combine(sLibrary, "A2-CartoMap.JPG")))
     End Sub
 

@@ -1,4 +1,6 @@
 Imports System.Diagnostics
+Imports System.Drawing
+Imports System.Net
 Imports System.Reflection
 Imports System.Windows.Forms
 
@@ -126,5 +128,52 @@ Public Module TestSupport
             Return ClickLink(f, sLink, sAnswers)
         End Using
     End Function
+
+    ''' <summary>A stand-in web server on 127.0.0.1: /photos/... gives a JPEG photo, any other path (the
+    ''' GeoServer WMS) a PNG map. The requests are recorded.</summary>
+    Public Class LocalServer
+        Implements IDisposable
+        Public ReadOnly Url As String
+        Public ReadOnly Requests As New List(Of String)
+        Private ReadOnly _listener As New HttpListener()
+
+        Public Sub New()
+            Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
+            probe.Start()
+            Url = "http://127.0.0.1:" & CType(probe.LocalEndpoint, IPEndPoint).Port
+            probe.Stop()
+            _listener.Prefixes.Add(Url & "/")
+            _listener.Start()
+            _listener.BeginGetContext(AddressOf Serve, Nothing)
+        End Sub
+
+        Private Sub Serve(ar As IAsyncResult)
+            Dim ctx As HttpListenerContext
+            Try
+                ctx = _listener.EndGetContext(ar)
+            Catch ex As Exception
+                Return
+            End Try
+            _listener.BeginGetContext(AddressOf Serve, Nothing)
+            SyncLock Requests
+                Requests.Add(ctx.Request.RawUrl)
+            End SyncLock
+            Dim rnd As New Random(1)
+            Using bmp As New Bitmap(320, 240), ms As New MemoryStream()
+                For x As Integer = 0 To 319 Step 2
+                    For y As Integer = 0 To 239 Step 2
+                        bmp.SetPixel(x, y, Color.FromArgb(rnd.Next(256), rnd.Next(256), rnd.Next(256)))
+                    Next
+                Next
+                bmp.Save(ms, If(ctx.Request.RawUrl.StartsWith("/photos/"), Imaging.ImageFormat.Jpeg, Imaging.ImageFormat.Png))
+                ctx.Response.OutputStream.Write(ms.ToArray(), 0, CInt(ms.Length))
+            End Using
+            ctx.Response.Close()
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            _listener.Close()
+        End Sub
+    End Class
 
 End Module

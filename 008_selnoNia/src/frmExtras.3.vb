@@ -37,7 +37,7 @@ Partial Public Class frmExtras
         For Each s As String In sIndexFile
             ' sSearchFolder has no trailing backslash, so only folders below a libs folder are
             ' skipped, not libs itself.
-            If sSearchFolder.Contains("\libs\") Then
+            If sSearchFolder.Replace("/", "\").Contains("\libs\") Then
             Else
                 Dim sIndexData As String = File.ReadAllText(s)
                 Dim smaxIntensity As String = Path.GetDirectoryName(s) & "\maxIntensity.txt"

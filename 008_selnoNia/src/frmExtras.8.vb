@@ -140,7 +140,7 @@ Partial Public Class frmExtras
 
     Private Function TransferAllFiles(sSourceFolder As String, sSourceRoot As String, sTargetRoot As String, sCopyMode As String) As Integer
         Dim iTransferCount As Integer = 0
-        Dim sTestFolder As String = sSourceFolder.ToLower
+        Dim sTestFolder As String = sSourceFolder.ToLower.Replace("/", "\")
         ' These are substring tests on the lowercased full path, so "\temp" also excludes folders
         ' such as "\templates". A match anywhere in the source root excludes everything.
         If sTestFolder.Contains("\archived") Then Return 0
@@ -192,11 +192,11 @@ Partial Public Class frmExtras
             End If
 
             If (sCopyMode = "Phase1") Then
-                If (Path.GetExtension(sFile).ToUpper = ".DOCX") And (sFile.ToLower.Contains("\exports\")) Then
+                If (Path.GetExtension(sFile).ToUpper = ".DOCX") And (sFile.ToLower.Replace("/", "\").Contains("\exports\")) Then
                     bSkip = True
                 End If
 
-                If (Path.GetExtension(sFile).ToUpper = ".XLSX") And (sFile.ToLower.Contains("\exports\")) Then
+                If (Path.GetExtension(sFile).ToUpper = ".XLSX") And (sFile.ToLower.Replace("/", "\").Contains("\exports\")) Then
                     bSkip = True
                 End If
             End If
@@ -347,7 +347,7 @@ Partial Public Class frmExtras
             Dim bSkipCopyAsFolderRemove As Boolean = False
             Dim bSkipOutright As Boolean = False
 
-            Dim sLC As String = sFName.ToLower
+            Dim sLC As String = sFName.ToLower.Replace("/", "\")
             If (sLC.Contains("archived")) Then
                 bSkipCopyAsFolderRemove = True
             End If

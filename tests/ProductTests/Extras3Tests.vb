@@ -44,19 +44,23 @@ Public Class Extras3Tests
     <Fact>
     Public Sub IntensityFilesFollowEachIndexPage()
         Dim sRoot As String = NewFolder("potree")
-        For Each sDir In {"a", "b", Path.Combine("c", "d")}
+        For Each sDir In {"a", "b", Path.Combine("c", "d"), Path.Combine("libs", "e")}
             Directory.CreateDirectory(Path.Combine(sRoot, sDir))
         Next
         File.WriteAllText(Path.Combine(sRoot, "a", "index.html"), "viewer.setIntensityMax(25000);")
         File.WriteAllText(Path.Combine(sRoot, "b", "index.html"), "viewer.start();")
         File.WriteAllText(Path.Combine(sRoot, "b", "maxIntensity.txt"), "1")
         File.WriteAllText(Path.Combine(sRoot, "c", "d", "index.html"), "setIntensityMax")
+        ' a page below a libs folder is left alone
+        File.WriteAllText(Path.Combine(sRoot, "libs", "e", "index.html"), "viewer.start();")
+        File.WriteAllText(Path.Combine(sRoot, "libs", "e", "maxIntensity.txt"), "1")
 
         Assert.Equal({"Done 2v1"}, ClickExtras("LinkLabel6", sRoot))
 
         Assert.Equal("25000", File.ReadAllText(Path.Combine(sRoot, "a", "maxIntensity.txt")))
         Assert.Equal("25000", File.ReadAllText(Path.Combine(sRoot, "c", "d", "maxIntensity.txt")))
         Assert.False(File.Exists(Path.Combine(sRoot, "b", "maxIntensity.txt")))
+        Assert.Equal("1", File.ReadAllText(Path.Combine(sRoot, "libs", "e", "maxIntensity.txt")))
     End Sub
 
     <Fact>

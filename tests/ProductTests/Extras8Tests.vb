@@ -38,11 +38,12 @@ Public Class Extras8Tests
     <Fact>
     Public Sub LinkLabel63_Transfer_CopiesMissingFilesButNotErrorsLogsImagesOrImageLibrary()
         Dim sSource As String = NewFolder("x63_src"), sTarget As String = NewFolder("x63_to")
-        Write(sSource, "a.txt", "b.ERR", "c.JPG", "d.LOG", "e.call", "CoA/job.JFL", "CoA/sub/f.txt", "CoA/ImageLibrary/i.txt")
+        Write(sSource, "a.txt", "b.ERR", "c.JPG", "d.LOG", "e.call", "CoA/job.JFL", "CoA/sub/f.txt", "CoA/ImageLibrary/i.txt",
+              "Archived/h.txt", "Temp/t.txt", "CoA/Pushed/p.txt", "CoA/Exports/r.DOCX", "CoA/Exports/r.txt")
         File.WriteAllText(sTarget & "/g.txt", "keep")
         Write(sSource, "g.txt")
         Assert.Equal({"Done (1Updates)"}, ClickExtras("LinkLabel63", sSource, sTarget, "Phase1"))
-        Assert.Equal({"CoA/job.JFL", "CoA/sub/f.txt", "a.txt", "g.txt"}, Files(sTarget))
+        Assert.Equal({"CoA/Exports/r.txt", "CoA/job.JFL", "CoA/sub/f.txt", "a.txt", "g.txt"}, Files(sTarget))
         Assert.Equal({"CoA/sub/f.txt", "keep"}, {File.ReadAllText(sTarget & "/CoA/sub/f.txt"), File.ReadAllText(sTarget & "/g.txt")})
     End Sub
 
@@ -71,14 +72,18 @@ Public Class Extras8Tests
 
         Dim sMC As String = NewFolder("x66"), sMCBak As String = NewFolder("x66_bak")
         Write(sMC, "CoA/ImageLibrary/list.txt", "CoA/Digitiser/j.call", "CoA/job.err", "CoA/keep.JFL")
-        Directory.CreateDirectory(sMC & "/CoA/Archives")
-        Directory.CreateDirectory(sMCBak & "/CoA/Archives")
+        For Each sDir As String In {"/CoA/Archives", "/CoA/Cache/Completed", "/CoA/TransferQueue/Sent"}
+            Directory.CreateDirectory(sMC & sDir)
+            Directory.CreateDirectory(sMCBak & sDir)
+        Next
         Directory.CreateDirectory(sMCBak & "/CoA/ImageLibrary")
         File.WriteAllBytes(sMC & "/CoA/Archives/x.txt", New Byte(1999) {})
         File.WriteAllBytes(sMC & "/CoA/ImageLibrary/p.jpg", New Byte(2999) {})
-        Assert.Equal({"Total Clean:4 BackupSize:0.005"}, ClickExtras("LinkLabel66", sMC, sMCBak))
+        File.WriteAllBytes(sMC & "/CoA/Cache/Completed/c.JFL", New Byte(999) {})
+        File.WriteAllBytes(sMC & "/CoA/TransferQueue/Sent/s.JFL", New Byte(999) {})
+        Assert.Equal({"Total Clean:6 BackupSize:0.007"}, ClickExtras("LinkLabel66", sMC, sMCBak))
         Assert.Equal({"CoA/ImageLibrary/list.txt", "CoA/keep.JFL"}, Files(sMC))
-        Assert.Equal({"CoA/Archives/x.txt", "CoA/ImageLibrary/p.jpg"}, Files(sMCBak))
+        Assert.Equal({"CoA/Archives/x.txt", "CoA/Cache/Completed/c.JFL", "CoA/ImageLibrary/p.jpg", "CoA/TransferQueue/Sent/s.JFL"}, Files(sMCBak))
     End Sub
 
     <Fact>

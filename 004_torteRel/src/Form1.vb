@@ -563,7 +563,7 @@ Public Class Form1
                 pauseForSecs(1)
                 If CommitJFLSingleFeatureType(src, sJFL) Then nCountSuccess += 1
             Next
-            DeleteFile(sJFL)
+            If nCountSuccess = ssSources.Count Then DeleteFile(sJFL)
             Return nCountSuccess
         End If
         Return 0

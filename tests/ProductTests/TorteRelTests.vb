@@ -28,7 +28,7 @@ Public Class TorteRelTests
     End Sub
 
     <Fact>
-    Public Sub Start_CommitsTheInboxRecordsAndRemovesTheJFL()
+    Public Sub Start_CommitsTheInboxRecordsAndRemovesTheJFL_KeepsItWhenARowFails()
         _db.SimpleQuery("CREATE TABLE Trees (FOID TEXT, Species TEXT, [Crown Width] TEXT, geom BLOB)")
         Commit({"Trees=AsText(geom)"},
                "{NAME:""Job 1"",USER:""ann""},",
@@ -38,6 +38,10 @@ Public Class TorteRelTests
         Assert.Equal("FOID:T1" & vbTab & "Species:OAK" & vbTab & "Crown Width:12" & vbTab & "g:POINT(100.5 200.25)",
                      _db.Query("SELECT FOID, Species, [Crown Width], AsText(geom) AS g FROM Trees"))
         Assert.False(File.Exists(_sJFL))
+
+        ' A row that fails to commit (Trees has no column Height) keeps the JFL for the next run.
+        Commit({"Trees=AsText(geom)"}, "{_FOID:""T2"",_CLASS:""Trees"",_EDITTED:""Y"",Height:""3""},")
+        Assert.True(File.Exists(_sJFL))
     End Sub
 
     <Fact>

@@ -712,7 +712,7 @@ Public Class Form1
     Private Function FixSingleCrossRef(sWrongRef As String) As String
         If sWrongRef.Length < 4 Then Return ""
         Dim sPrefix As String = pelritoUtils.getCSVField(0, sWrongRef, "0")
-        Dim sBad As String = sWrongRef.Substring(sWrongRef.Length - 6)
+        Dim sBad As String = sWrongRef.Substring(If(sWrongRef.Length < 6, sPrefix.Length, sWrongRef.Length - 6))
         If sPrefix = "" Or sBad = "" Then MsgBox("Realy Wrong") : Return ""
         Dim nNum As Integer = ToInt(sBad)
         Dim sOut As String = sPrefix & nNum.ToString("0000000")

@@ -1127,7 +1127,7 @@ Public Class Form1
         End If
 
         Dim sComboFunction As String = pelritoUtils.GetDataSourceExtentedSetting(myExternalDB.sClass, "CALCULATIONFIELD")
-        If Not sComboFunction = "" Then InsertComboFieldIntoData(sJFL, sComboFunction)
+        If Not sComboFunction = "" And Not sJFL = "" Then InsertComboFieldIntoData(sJFL, sComboFunction)
 
 
         Return nCountSuccess

@@ -403,8 +403,10 @@ Public Class Form1
         For Each sFieldName In lsFields
             ' Keep Base JLD fields
             Dim sValue As String = ExtractJSONfield(sFieldName, sLine)
-            If Not sFieldName.StartsWith("_") Then sFieldName = sPrefix & "!" & sFieldName
-            If sSuffix <> "" Then sFieldName = sFieldName & "-" & sSuffix
+            If Not sFieldName.StartsWith("_") Then
+                sFieldName = sPrefix & "!" & sFieldName
+                If sSuffix <> "" Then sFieldName = sFieldName & "-" & sSuffix
+            End If
             sTempString = sTempString & mkJSONpair(sFieldName, sValue) & ","
         Next
         Return sTempString

@@ -496,7 +496,7 @@ Public Class clsJFLtoIceXLSX
                 If sCellValue Is Nothing Then Continue For
                 If (sCellValue.StartsWith("{") And sCellValue.EndsWith("}")) Then
                     Debug.Print(sCellValue)
-                    specialCells.Add(New clsSpecialCell(sCellValue, mySheet.SheetId, irow, iCol))
+                    specialCells.Add(New clsSpecialCell(sCellValue, mySheet.Index, irow, iCol))
                 End If
             Next
             If irow > 250 Then Exit For

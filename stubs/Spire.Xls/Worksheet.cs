@@ -8,6 +8,7 @@ using System.IO;
 using System.Linq;
 using NPOI.SS.UserModel;
 using NPOI.SS.Util;
+using NPOI.XSSF.UserModel;
 using Spire.Xls.Collections;
 
 namespace Spire.Xls
@@ -26,8 +27,10 @@ namespace Spire.Xls
         }
 
         public string Name => Sheet.SheetName;
-        /// <summary>The sheet's position in the workbook, from 0 (the callers use it as an index).</summary>
-        public int SheetId => Owner.Book.GetSheetIndex(Sheet);
+        /// <summary>The sheet's position in the workbook, from 0.</summary>
+        public int Index => Owner.Book.GetSheetIndex(Sheet);
+        /// <summary>The sheet's id as the workbook file keeps it (sheetId, from 1), which is not its position.</summary>
+        public int SheetId => Owner.Book is XSSFWorkbook x ? (int)x.GetCTWorkbook().sheets.sheet[Index].sheetId : Index + 1;
         public Workbook Workbook => Owner;
         public HyperLinksCollection HyperLinks { get; }
         public PicturesCollection Pictures { get; }

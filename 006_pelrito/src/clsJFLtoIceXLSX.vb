@@ -394,6 +394,7 @@ Public Class clsJFLtoIceXLSX
                 Dim jobsummaryCols As Spire.Xls.CellRange() = wpsheet.Columns
                 For Each jobsummaryCol In jobsummaryCols
                     Dim sHeader As String = wpsheet.Range(1, iCol).Text
+                    If sHeader Is Nothing Then sHeader = ""
                     Dim sIncomingValue As String = ConvertSingleLineJSONtoSingleCell(JSONline, sHeader)
                     ' A "multiphotos_N" column takes the Nth comma-separated photo. With the
                     ' header "multiphotos_2" and the value "a.jpg,b.jpg", the cell gets "b.jpg".

@@ -78,7 +78,7 @@ Public Class XlsxTests
     Public Sub FullDump_WithTemplate_FillsClassSheetAndCsvCopy()
         Dim home As String = NewFolder("fulldump")
         WriteLines(Dal(home, "settings.txt"), "PHOTOONLINEURL=http://127.0.0.1/lib/")
-        WriteBook(Dal(home, "Forms", "templates", "Poles.xlsx"), {"Pole", "_FOID" & vbTab & "X" & vbTab & "Y" & vbTab & "Photo" & vbTab & "multiphotos_2"})
+        WriteBook(Dal(home, "Forms", "templates", "Poles.xlsx"), {"Pole", "_FOID" & vbTab & "X" & vbTab & "Y" & vbTab & "Photo" & vbTab & "multiphotos_2" & vbTab & vbTab & "Z"})
         WriteLines(Dal(home, "Temp", "FullDump.JFL"),
                    "{Name:""Job 7"",Project:""Lines""},",
                    "{_FOID:""P1"",_CLASS:""Pole"",_GEOM:""POINT(100.5 200.25 3)"",Photo:""IMG_1.JPG"",multiphotos:""a.jpg,b.jpg""},",
@@ -87,10 +87,10 @@ Public Class XlsxTests
         Assert.Equal(0, RunProgram(Exe, "FULLDUMP-Poles", home))
 
         Dim ws As ISheet = ReadBook(Dal(home, "Temp", "Poles.XLSX")).GetSheet("Pole")
-        Assert.Equal({"P1", "100.500", "200.250", "IMG_1.JPG", "b.jpg"}, {"A2", "B2", "C2", "D2", "E2"}.Select(Function(r) Cell(ws, r)))
+        Assert.Equal({"P1", "100.500", "200.250", "IMG_1.JPG", "b.jpg", "", "3.000"}, {"A2", "B2", "C2", "D2", "E2", "F2", "G2"}.Select(Function(r) Cell(ws, r)))
         Assert.Equal("http://127.0.0.1/lib/IMG_1.JPG", Link(ws, "D2"))
         Assert.Equal(1, ws.LastRowNum)                                    ' the Stay has no sheet
-        Assert.Equal({"P1,100.500,200.250,IMG_1.JPG,b.jpg"}, File.ReadAllLines(Dal(home, "Temp", "Poles.TMP")))
+        Assert.Equal({"P1,100.500,200.250,IMG_1.JPG,b.jpg,,3.000"}, File.ReadAllLines(Dal(home, "Temp", "Poles.TMP")))   ' column F has no header
     End Sub
 
     <Fact>

@@ -1622,7 +1622,7 @@ Public Class clsJFLtoIceXLSX
         For iline As Integer = 2 To iMinCellRow
             Dim FOID As String = wpsheet.Range(iline, 1).Text
             If FOID Is Nothing Or FOID = "" Then Continue For
-            Dim sClass As String = wpsheet.Range(iline, 2).Text.Replace(" ", "")
+            Dim sClass As String = If(wpsheet.Range(iline, 2).Text, "").Replace(" ", "")
             Dim sJSON As String = "{"
             Dim iMinCellCol As Integer = wpsheet.Columns.Count
             For iCol As Integer = 5 To iMinCellCol

@@ -205,11 +205,12 @@ Public Class XlsxTests
         WriteBook(Path.Combine(home, "qa", "Manhole.xlsx"),
                   {"Manhole", "_FOID" & vbTab & "_CLASS" & vbTab & "Map" & vbTab & "MX" & vbTab & "Checked" & vbTab & vbTab & "Cover",
                               "M2" & vbTab & "Man hole" & vbTab & "MapView" & vbTab & "MXimage" & vbTab & "12:30" & vbTab & vbTab & "Iron",
-                              vbTab & "Man hole" & vbTab & vbTab & vbTab & "lost"})
+                              vbTab & "Man hole" & vbTab & vbTab & vbTab & "lost",
+                              "M3" & vbTab & vbTab & vbTab & vbTab & "13:00" & vbTab & vbTab & "Stone"})
 
         Assert.Equal(0, RunProgram(Exe, "ManualXLSToSQL|" & Path.Combine(home, "qa"), home))
 
-        Assert.Equal({"M2" & vbTab & "Manhole" & vbTab & "{Checked:""12-30"",Cover:""Iron""}"},
+        Assert.Equal({"M2" & vbTab & "Manhole" & vbTab & "{Checked:""12-30"",Cover:""Iron""}", "M3" & vbTab & vbTab & "{Checked:""13-00"",Cover:""Stone""}"},
                      File.ReadAllLines(Path.Combine(home, "qa", "Manhole.CSV")))
     End Sub
 

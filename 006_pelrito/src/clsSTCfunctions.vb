@@ -289,14 +289,15 @@ Public Class clsSTCfunctions
     End Function
 
     ''' <summary>
-    ''' True when the point lies within 1.0 coordinate unit of either end of the line. The line must
-    ''' yield at least one point, since First and Last throw on an empty list.
+    ''' True when the point lies within 1.0 coordinate unit of either end of the line. A line that
+    ''' yields no point, such as an empty geometry, does not match.
     ''' </summary>
     Private Function MatchingGeom(ByVal sPointGEOM As String, ByVal sLineGeom As String) As Boolean
         Dim oPoint As New dPT3d(sPointGEOM)
 
         Dim oPoints As New List(Of dPT3d)
         WKTtoPTS(sLineGeom, oPoints)
+        If oPoints.Count = 0 Then Return False
 
         If GetDist(oPoint.X, oPoint.Y, oPoints.First.X, oPoints.First.Y) < 1.0 Then
             Return True

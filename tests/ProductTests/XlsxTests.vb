@@ -248,14 +248,16 @@ Public Class XlsxTests
         WriteLines(sJFL, "{Name:""Drains""},",
                    "{_FOID:""M1"",_CLASS:""Manhole"",_GEOM:""POINT(100 100 0)"",RPSSRID:""MH1""},",
                    "{_FOID:""P1"",_CLASS:""Pipe"",_GEOM:""LINESTRING(100 100 0,100 150 0)"",UpRef:""MH1"",DnRef:""MH2"",Size:""150"",Primary:""Y""},",
-                   "{_FOID:""P2"",_CLASS:""Pipe"",_GEOM:""LINESTRING(150 100 0,100.5 100 0)"",UpRef:""MH3"",DnRef:""MH1"",Size:""225""},")
+                   "{_FOID:""P2"",_CLASS:""Pipe"",_GEOM:""LINESTRING(150 100 0,100.5 100 0)"",UpRef:""MH3"",DnRef:""MH1"",Size:""225""},",
+                   "{_FOID:""P3"",_CLASS:""Pipe"",UpRef:""MH1"",DnRef:""MH5"",Size:""300""},")
 
         Assert.Equal(0, RunProgram(Exe, "XLSSHEETS|" & sJFL & "|" & Path.Combine(home, "out"), home))
 
         Dim ws As ISheet = ReadBook(Path.Combine(home, "out", "M1.xlsx")).GetSheetAt(0)
         Assert.Equal({"M1", "150", "225"}, {"A1", "B1", "C1"}.Select(Function(r) Cell(ws, r)))
         Dim merged() As String = File.ReadAllLines(Dal(home, "Temp", "TMP-drains.JFL"))
-        Assert.Equal(3, merged.Length)                                     ' the class-less header is dropped
+        Assert.Equal(4, merged.Length)                                     ' the class-less header is dropped
+        Assert.DoesNotContain("300", merged(0))                            ' P3 has no geometry to meet the manhole
         Using sketch As New Bitmap(Dal(home, "DesktopData", "ImageLibrary", "M1-AutoSketch.PNG"))
             Assert.Equal(640, sketch.Width)
             Assert.Equal(Color.LightGray.ToArgb(), sketch.GetPixel(320, 320).ToArgb())   ' the manhole

@@ -1866,9 +1866,9 @@ Public Class clsJFLtoIceXLSX
                 If CheckInTol(sLine) Then iIntol = iIntol + 1
                 Dim sEDITTED As String = pelritoUtils.ExtractJSONfield("EDITTED", sLine)
                 ' ParseExact throws on any EDITTED value not in "dd/MM/yyyy HH:mm:ss". The window
-                ' test below uses CDate, which parses with the current culture.
+                ' test below uses that day-first date, whatever the current culture.
                 Dim dtEdit As DateTime = DateTime.ParseExact(sEDITTED, "dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
-                If CDate(sEDITTED) < dtStart And CDate(sEDITTED) > dtStart.AddDays(-1) Then
+                If dtEdit < dtStart And dtEdit > dtStart.AddDays(-1) Then
                     iObs24Ago = iObs24Ago + 1
                     If CheckInTol(sLine) Then iInTolin24Ago = iInTolin24Ago + 1
                 End If

@@ -1042,14 +1042,13 @@ Public Class clsJFLtoIceXLSX
     End Function
     ''' <summary>
     ''' The bytes are read first, so the file is not held open by the image and can be overwritten
-    ''' afterwards.
+    ''' afterwards. The memory stream stays open, as the image reads from it while it lives.
     ''' </summary>
     Public Shared Function LoadImageFromFileNoLocking(path As String) As Image
         Dim bytes As Byte() = File.ReadAllBytes(path)
-        Using ms = New MemoryStream(bytes)
-            Dim image As Image = Image.FromStream(ms)
-            Return image
-        End Using
+        Dim ms = New MemoryStream(bytes)
+        Dim image As Image = Image.FromStream(ms)
+        Return image
     End Function
     ''' <summary>
     ''' This draws a 2-pixel red ellipse and saves over the same file. The radius is a fifteenth of

@@ -782,11 +782,10 @@ Public Class clsJFLtoIceXLSX
                 ' The comment author is "Grid Square" plus the InTol text. The body is Notes
                 ' followed by each QA item on its own line.
                 Dim sAuthor As String = "Grid Square " & sInTol
-                ' "/" is floating division, and assigning to Integer rounds half to even. Tile 1
-                ' puts the comment on the start cell (0.5 rounds to 0), tile 3 puts it 2 cells in
-                ' (1.5 to 2), and tile 5 puts it 2 cells in (2.5 to 2).
-                Dim xComment As Integer = iRow + (iTileSize / 2)
-                Dim yComment As Integer = iCol + (iTileSize / 2)
+                ' "\" is whole-number division. Tile 1 puts the comment on the start cell, tile 3
+                ' puts it 1 cell in and tile 5 2 cells in, the centre of the tile.
+                Dim xComment As Integer = iRow + (iTileSize \ 2)
+                Dim yComment As Integer = iCol + (iTileSize \ 2)
                 CreateComment(mySheet.Range(xComment, yComment), sComment, sAuthor)
             End If
         Next
@@ -1058,7 +1057,7 @@ Public Class clsJFLtoIceXLSX
         Dim asBitMap As Bitmap = LoadImageFromFileNoLocking(sLocalJPG)
         Dim g As Graphics = Graphics.FromImage(asBitMap)
         Dim iRadius As Integer = iCenX / 15
-        g.DrawEllipse(New Pen(Color.Red, 2), New Rectangle(iCenX - iRadius, iCenY - iRadius, iRadius, iRadius))
+        g.DrawEllipse(New Pen(Color.Red, 2), New Rectangle(iCenX - iRadius, iCenY - iRadius, iRadius * 2, iRadius * 2))
         g.Dispose()
         asBitMap.Save(Path.GetFullPath(sLocalJPG))
     End Sub

@@ -55,11 +55,11 @@ Public Class clsJFLtoIceDOCX
   End Function
   Private Function LoadImageFromFileNoLocking(ByVal path As String) As System.Drawing.Image
     Dim bytes = File.ReadAllBytes(path)
-    Using ms = New MemoryStream(bytes)
+    ' The memory stream stays open, as the image reads from it while it lives.
+    Dim ms = New MemoryStream(bytes)
 
-      Dim img = System.Drawing.Image.FromStream(ms)
-      Return img
-    End Using
+    Dim img = System.Drawing.Image.FromStream(ms)
+    Return img
 
   End Function
   Private Function GetEncoder(ByVal format As System.Drawing.Imaging.ImageFormat) As System.Drawing.Imaging.ImageCodecInfo
@@ -76,7 +76,7 @@ Public Class clsJFLtoIceDOCX
     If Not File.Exists(sSource) Then Return False
     Directory.CreateDirectory(Path.GetDirectoryName(sTarget))
     DeleteFile(sTarget)
-    Dim bmp As New Bitmap(LoadImageFromFileNoLocking(sSource))
+    Dim bmp As Bitmap = LoadImageFromFileNoLocking(sSource)
     Dim ratio As Double = CDbl(iNewWidth) / CDbl(bmp.Width)
     Dim bmpMin As New Bitmap(bmp, New Size(CInt(bmp.Width * ratio), CInt(bmp.Height * ratio)))
     Dim jgpEncoder As System.Drawing.Imaging.ImageCodecInfo = GetEncoder(System.Drawing.Imaging.ImageFormat.Jpeg)
@@ -284,7 +284,7 @@ Public Class clsJFLtoIceDOCX
         Dim byPhoto() As Byte = File.ReadAllBytes(sLocalJPG)
         If dResize <> 1 Then
           Dim bBigFirst As Boolean = False
-          Dim bmSource As New Bitmap(LoadImageFromFileNoLocking(sLocalJPG))
+          Dim bmSource As Bitmap = LoadImageFromFileNoLocking(sLocalJPG)
           If dResize > 1 Then
             dResize /= 100
             bBigFirst = True
@@ -304,6 +304,7 @@ Public Class clsJFLtoIceDOCX
           Dim ms As New MemoryStream()
           bmSource.Save(ms, System.Drawing.Imaging.ImageFormat.Jpeg)
           byPhoto = ms.ToArray()
+          ms.Dispose() : bmSource.Dispose() : bmDestination.Dispose()
 
         End If
         If sHYPERTarget = "" Then

@@ -394,6 +394,7 @@ Public Class clsJFLtoIceXLSX
                 Dim jobsummaryCols As Spire.Xls.CellRange() = wpsheet.Columns
                 For Each jobsummaryCol In jobsummaryCols
                     Dim sHeader As String = wpsheet.Range(1, iCol).Text
+                    If sHeader Is Nothing Then sHeader = ""
                     Dim sIncomingValue As String = ConvertSingleLineJSONtoSingleCell(JSONline, sHeader)
                     ' A "multiphotos_N" column takes the Nth comma-separated photo. With the
                     ' header "multiphotos_2" and the value "a.jpg,b.jpg", the cell gets "b.jpg".
@@ -496,7 +497,7 @@ Public Class clsJFLtoIceXLSX
                 If sCellValue Is Nothing Then Continue For
                 If (sCellValue.StartsWith("{") And sCellValue.EndsWith("}")) Then
                     Debug.Print(sCellValue)
-                    specialCells.Add(New clsSpecialCell(sCellValue, mySheet.SheetId, irow, iCol))
+                    specialCells.Add(New clsSpecialCell(sCellValue, mySheet.Index, irow, iCol))
                 End If
             Next
             If irow > 250 Then Exit For
@@ -781,11 +782,10 @@ Public Class clsJFLtoIceXLSX
                 ' The comment author is "Grid Square" plus the InTol text. The body is Notes
                 ' followed by each QA item on its own line.
                 Dim sAuthor As String = "Grid Square " & sInTol
-                ' "/" is floating division, and assigning to Integer rounds half to even. Tile 1
-                ' puts the comment on the start cell (0.5 rounds to 0), tile 3 puts it 2 cells in
-                ' (1.5 to 2), and tile 5 puts it 2 cells in (2.5 to 2).
-                Dim xComment As Integer = iRow + (iTileSize / 2)
-                Dim yComment As Integer = iCol + (iTileSize / 2)
+                ' "\" is whole-number division. Tile 1 puts the comment on the start cell, tile 3
+                ' puts it 1 cell in and tile 5 2 cells in, the centre of the tile.
+                Dim xComment As Integer = iRow + (iTileSize \ 2)
+                Dim yComment As Integer = iCol + (iTileSize \ 2)
                 CreateComment(mySheet.Range(xComment, yComment), sComment, sAuthor)
             End If
         Next
@@ -1041,14 +1041,13 @@ Public Class clsJFLtoIceXLSX
     End Function
     ''' <summary>
     ''' The bytes are read first, so the file is not held open by the image and can be overwritten
-    ''' afterwards.
+    ''' afterwards. The memory stream stays open, as the image reads from it while it lives.
     ''' </summary>
     Public Shared Function LoadImageFromFileNoLocking(path As String) As Image
         Dim bytes As Byte() = File.ReadAllBytes(path)
-        Using ms = New MemoryStream(bytes)
-            Dim image As Image = Image.FromStream(ms)
-            Return image
-        End Using
+        Dim ms = New MemoryStream(bytes)
+        Dim image As Image = Image.FromStream(ms)
+        Return image
     End Function
     ''' <summary>
     ''' This draws a 2-pixel red ellipse and saves over the same file. The radius is a fifteenth of
@@ -1058,7 +1057,7 @@ Public Class clsJFLtoIceXLSX
         Dim asBitMap As Bitmap = LoadImageFromFileNoLocking(sLocalJPG)
         Dim g As Graphics = Graphics.FromImage(asBitMap)
         Dim iRadius As Integer = iCenX / 15
-        g.DrawEllipse(New Pen(Color.Red, 2), New Rectangle(iCenX - iRadius, iCenY - iRadius, iRadius, iRadius))
+        g.DrawEllipse(New Pen(Color.Red, 2), New Rectangle(iCenX - iRadius, iCenY - iRadius, iRadius * 2, iRadius * 2))
         g.Dispose()
         asBitMap.Save(Path.GetFullPath(sLocalJPG))
     End Sub
@@ -1621,7 +1620,7 @@ Public Class clsJFLtoIceXLSX
         For iline As Integer = 2 To iMinCellRow
             Dim FOID As String = wpsheet.Range(iline, 1).Text
             If FOID Is Nothing Or FOID = "" Then Continue For
-            Dim sClass As String = wpsheet.Range(iline, 2).Text.Replace(" ", "")
+            Dim sClass As String = If(wpsheet.Range(iline, 2).Text, "").Replace(" ", "")
             Dim sJSON As String = "{"
             Dim iMinCellCol As Integer = wpsheet.Columns.Count
             For iCol As Integer = 5 To iMinCellCol
@@ -1865,9 +1864,9 @@ Public Class clsJFLtoIceXLSX
                 If CheckInTol(sLine) Then iIntol = iIntol + 1
                 Dim sEDITTED As String = pelritoUtils.ExtractJSONfield("EDITTED", sLine)
                 ' ParseExact throws on any EDITTED value not in "dd/MM/yyyy HH:mm:ss". The window
-                ' test below uses CDate, which parses with the current culture.
+                ' test below uses that day-first date, whatever the current culture.
                 Dim dtEdit As DateTime = DateTime.ParseExact(sEDITTED, "dd/MM/yyyy HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
-                If CDate(sEDITTED) < dtStart And CDate(sEDITTED) > dtStart.AddDays(-1) Then
+                If dtEdit < dtStart And dtEdit > dtStart.AddDays(-1) Then
                     iObs24Ago = iObs24Ago + 1
                     If CheckInTol(sLine) Then iInTolin24Ago = iInTolin24Ago + 1
                 End If

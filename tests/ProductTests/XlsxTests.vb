@@ -78,7 +78,7 @@ Public Class XlsxTests
     Public Sub FullDump_WithTemplate_FillsClassSheetAndCsvCopy()
         Dim home As String = NewFolder("fulldump")
         WriteLines(Dal(home, "settings.txt"), "PHOTOONLINEURL=http://127.0.0.1/lib/")
-        WriteBook(Dal(home, "Forms", "templates", "Poles.xlsx"), {"Pole", "_FOID" & vbTab & "X" & vbTab & "Y" & vbTab & "Photo" & vbTab & "multiphotos_2"})
+        WriteBook(Dal(home, "Forms", "templates", "Poles.xlsx"), {"Pole", "_FOID" & vbTab & "X" & vbTab & "Y" & vbTab & "Photo" & vbTab & "multiphotos_2" & vbTab & vbTab & "Z"})
         WriteLines(Dal(home, "Temp", "FullDump.JFL"),
                    "{Name:""Job 7"",Project:""Lines""},",
                    "{_FOID:""P1"",_CLASS:""Pole"",_GEOM:""POINT(100.5 200.25 3)"",Photo:""IMG_1.JPG"",multiphotos:""a.jpg,b.jpg""},",
@@ -87,10 +87,10 @@ Public Class XlsxTests
         Assert.Equal(0, RunProgram(Exe, "FULLDUMP-Poles", home))
 
         Dim ws As ISheet = ReadBook(Dal(home, "Temp", "Poles.XLSX")).GetSheet("Pole")
-        Assert.Equal({"P1", "100.500", "200.250", "IMG_1.JPG", "b.jpg"}, {"A2", "B2", "C2", "D2", "E2"}.Select(Function(r) Cell(ws, r)))
+        Assert.Equal({"P1", "100.500", "200.250", "IMG_1.JPG", "b.jpg", "", "3.000"}, {"A2", "B2", "C2", "D2", "E2", "F2", "G2"}.Select(Function(r) Cell(ws, r)))
         Assert.Equal("http://127.0.0.1/lib/IMG_1.JPG", Link(ws, "D2"))
         Assert.Equal(1, ws.LastRowNum)                                    ' the Stay has no sheet
-        Assert.Equal({"P1,100.500,200.250,IMG_1.JPG,b.jpg"}, File.ReadAllLines(Dal(home, "Temp", "Poles.TMP")))
+        Assert.Equal({"P1,100.500,200.250,IMG_1.JPG,b.jpg,,3.000"}, File.ReadAllLines(Dal(home, "Temp", "Poles.TMP")))   ' column F has no header
     End Sub
 
     <Fact>
@@ -205,11 +205,12 @@ Public Class XlsxTests
         WriteBook(Path.Combine(home, "qa", "Manhole.xlsx"),
                   {"Manhole", "_FOID" & vbTab & "_CLASS" & vbTab & "Map" & vbTab & "MX" & vbTab & "Checked" & vbTab & vbTab & "Cover",
                               "M2" & vbTab & "Man hole" & vbTab & "MapView" & vbTab & "MXimage" & vbTab & "12:30" & vbTab & vbTab & "Iron",
-                              vbTab & "Man hole" & vbTab & vbTab & vbTab & "lost"})
+                              vbTab & "Man hole" & vbTab & vbTab & vbTab & "lost",
+                              "M3" & vbTab & vbTab & vbTab & vbTab & "13:00" & vbTab & vbTab & "Stone"})
 
         Assert.Equal(0, RunProgram(Exe, "ManualXLSToSQL|" & Path.Combine(home, "qa"), home))
 
-        Assert.Equal({"M2" & vbTab & "Manhole" & vbTab & "{Checked:""12-30"",Cover:""Iron""}"},
+        Assert.Equal({"M2" & vbTab & "Manhole" & vbTab & "{Checked:""12-30"",Cover:""Iron""}", "M3" & vbTab & vbTab & "{Checked:""13-00"",Cover:""Stone""}"},
                      File.ReadAllLines(Path.Combine(home, "qa", "Manhole.CSV")))
     End Sub
 
@@ -247,14 +248,16 @@ Public Class XlsxTests
         WriteLines(sJFL, "{Name:""Drains""},",
                    "{_FOID:""M1"",_CLASS:""Manhole"",_GEOM:""POINT(100 100 0)"",RPSSRID:""MH1""},",
                    "{_FOID:""P1"",_CLASS:""Pipe"",_GEOM:""LINESTRING(100 100 0,100 150 0)"",UpRef:""MH1"",DnRef:""MH2"",Size:""150"",Primary:""Y""},",
-                   "{_FOID:""P2"",_CLASS:""Pipe"",_GEOM:""LINESTRING(150 100 0,100.5 100 0)"",UpRef:""MH3"",DnRef:""MH1"",Size:""225""},")
+                   "{_FOID:""P2"",_CLASS:""Pipe"",_GEOM:""LINESTRING(150 100 0,100.5 100 0)"",UpRef:""MH3"",DnRef:""MH1"",Size:""225""},",
+                   "{_FOID:""P3"",_CLASS:""Pipe"",UpRef:""MH1"",DnRef:""MH5"",Size:""300""},")
 
         Assert.Equal(0, RunProgram(Exe, "XLSSHEETS|" & sJFL & "|" & Path.Combine(home, "out"), home))
 
         Dim ws As ISheet = ReadBook(Path.Combine(home, "out", "M1.xlsx")).GetSheetAt(0)
         Assert.Equal({"M1", "150", "225"}, {"A1", "B1", "C1"}.Select(Function(r) Cell(ws, r)))
         Dim merged() As String = File.ReadAllLines(Dal(home, "Temp", "TMP-drains.JFL"))
-        Assert.Equal(3, merged.Length)                                     ' the class-less header is dropped
+        Assert.Equal(4, merged.Length)                                     ' the class-less header is dropped
+        Assert.DoesNotContain("300", merged(0))                            ' P3 has no geometry to meet the manhole
         Using sketch As New Bitmap(Dal(home, "DesktopData", "ImageLibrary", "M1-AutoSketch.PNG"))
             Assert.Equal(640, sketch.Width)
             Assert.Equal(Color.LightGray.ToArgb(), sketch.GetPixel(320, 320).ToArgb())   ' the manhole

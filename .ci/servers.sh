@@ -4,7 +4,10 @@
 # account K-TEST / pass), the WMS stand-in (stubs/WmsServer, port 8090), the OS features stand-in (stubs/OSFeatures,
 # port 8091, its areas in /tmp/os_features_areas.geojson, which the tests write) and an SMTP sink (aiosmtpd, port 587,
 # the console's mail port; its mails kept in the Maildir $TMPDIR/selnoNia-mail), with the console's mail host
-# mail.tracking.example resolving to 127.0.0.1 (an /etc/hosts line, where it may be written). Prints the PIDs/dirs to stop them.
+# mail.tracking.example resolving to 127.0.0.1 (an /etc/hosts line, where it may be written). The sink takes mail only
+# after STARTTLS, with a self-signed certificate for mail.tracking.example made here and added to Mono's machine store
+# as a root (cert-sync, with the system's roots); as Mono's SmtpClient offers only TLS 1.0, the sink's OpenSSL is let
+# take it. Prints the PIDs/dirs to stop them.
 set -euo pipefail
 cd "$(dirname "$0")/.."
 up() { (exec 3<>"/dev/tcp/127.0.0.1/$1") 2>/dev/null; }
@@ -32,7 +35,15 @@ if ! up 8091; then
 fi
 grep -q " mail.tracking.example" /etc/hosts || { [ -w /etc/hosts ] && echo "127.0.0.1 mail.tracking.example" >> /etc/hosts; } || true
 if ! up 587; then
-  /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:587 -c aiosmtpd.handlers.Mailbox "${TMPDIR:-/tmp}/selnoNia-mail" >/dev/null 2>&1 &
+  TLSDIR=$(mktemp -d /tmp/mailtls.XXXXXX)
+  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=mail.tracking.example" \
+    -addext "subjectAltName=DNS:mail.tracking.example" -keyout "$TLSDIR/key.pem" -out "$TLSDIR/cert.pem" 2>/dev/null
+  cat /etc/ssl/certs/ca-certificates.crt "$TLSDIR/cert.pem" > "$TLSDIR/roots.pem"
+  cert-sync --quiet "$TLSDIR/roots.pem" >/dev/null
+  printf '%s\n' "openssl_conf = c" "[c]" "ssl_conf = s" "[s]" "system_default = d" "[d]" "MinProtocol = TLSv1" \
+    "CipherString = DEFAULT@SECLEVEL=0" > "$TLSDIR/openssl.cnf"
+  PYTHONPATH="$PWD/.ci" OPENSSL_CONF="$TLSDIR/openssl.cnf" /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:587 \
+    --tlscert "$TLSDIR/cert.pem" --tlskey "$TLSDIR/key.pem" -c mail_sink.TlsMailbox "${TMPDIR:-/tmp}/selnoNia-mail" >/dev/null 2>&1 &
   echo "kill $!"
 fi
 sleep 1

@@ -67,10 +67,10 @@ Partial Public Class frmMaster
             End If
 
             Dim SMTP As New System.Net.Mail.SmtpClient("mail.tracking.example", 587)
-            SMTP.EnableSsl = False
+            SMTP.EnableSsl = True
 
             SMTP.UseDefaultCredentials = False
-            SMTP.Credentials = New Net.NetworkCredential("info@tracking.example", "YOUR_SMTP_PASSWORD")
+            SMTP.Credentials = New Net.NetworkCredential("info@tracking.example", GetConfigSetting("SMTPPASSWORD"))
             SMTP.DeliveryMethod = Net.Mail.SmtpDeliveryMethod.Network
 
             SMTP.Send(Mail)

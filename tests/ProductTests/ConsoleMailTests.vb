@@ -1,7 +1,7 @@
 ''' <summary>
 ''' 008's mail job, run by the built console from an action line: the queued .email files go to the console's mail
-''' host, which resolves to the SMTP sink .ci/servers.sh starts on 127.0.0.1:587; the sink keeps each mail in the
-''' Maildir &lt;temp&gt;/selnoNia-mail.
+''' host, which resolves to the SMTP sink .ci/servers.sh starts on 127.0.0.1:587; the sink takes mail only after
+''' STARTTLS, keeps each mail in the Maildir &lt;temp&gt;/selnoNia-mail and notes the TLS version in its X-TLS header.
 ''' </summary>
 Public Class ConsoleMailTests
 
@@ -22,10 +22,11 @@ Public Class ConsoleMailTests
         File.WriteAllLines(Path.Combine(sQueue, "b.email"), {"bob@site.example", "Report " & sU, "See attached", Path.Combine(sRoot, "report.csv")})
         File.WriteAllLines(Path.Combine(sQueue, "c.email"), {"cy@site.example", "Lost " & sU, "Gone", Path.Combine(sRoot, "missing.csv")})
 
-        RunConsole(NewHome("mail"), "K-TEST | SendAllEmails | " & sRoot)
+        RunConsole(NewHome("mail", "SMTPPASSWORD=pass"), "K-TEST | SendAllEmails | " & sRoot)
 
         Dim sPlain As String = Mail("Plain " & sU)
         Assert.Contains("To: ann@site.example", sPlain)
+        Assert.Contains("X-TLS: TLSv", sPlain)
         Assert.Contains("Line one" & vbLf & "Line two", sPlain)
         Dim sReport As String = Mail("Report " & sU)
         Assert.Contains("To: bob@site.example", sReport)

@@ -500,7 +500,7 @@ Partial Public Class frmMaster
 
     Private Sub SendEmailViaPortal(sTo As String, sTitle As String, sBody As String)
         Dim sGUID As String = DateTime.Now.Ticks.ToString
-        Dim sEmailRequest As String = _sPortalURL & "/Tracker/kmobileEmail?msgId=" & sGUID & "&sRecipient=" & sTo & "&sTitle=" & sTitle & "&sBody=" & sBody
+        Dim sEmailRequest As String = _sPortalURL & "/Tracker/kmobileEmail?msgId=" & sGUID & "&sRecipient=" & Uri.EscapeDataString(sTo) & "&sTitle=" & Uri.EscapeDataString(sTitle) & "&sBody=" & Uri.EscapeDataString(sBody)
         Dim oWeb As New Net.WebClient()
         oWeb.DownloadString(sEmailRequest)
     End Sub

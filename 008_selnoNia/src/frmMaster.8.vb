@@ -292,16 +292,16 @@ Partial Public Class frmMaster
         Else
             sEndDate = sStartDate
         End If
-        sCallURL = sCallURL & "company=" & sCompany
-        sCallURL = sCallURL & "&fieldUser=" & sFieldUser
-        sCallURL = sCallURL & "&taskName=" & sTaskName
-        sCallURL = sCallURL & "&startdate=" & sStartDate
-        sCallURL = sCallURL & "&enddate=" & sEndDate
+        sCallURL = sCallURL & "company=" & Uri.EscapeDataString(sCompany)
+        sCallURL = sCallURL & "&fieldUser=" & Uri.EscapeDataString(sFieldUser)
+        sCallURL = sCallURL & "&taskName=" & Uri.EscapeDataString(sTaskName)
+        sCallURL = sCallURL & "&startdate=" & Uri.EscapeDataString(sStartDate)
+        sCallURL = sCallURL & "&enddate=" & Uri.EscapeDataString(sEndDate)
         sCallURL = sCallURL & "&colour=" & "%237bd148"
         sCallURL = sCallURL & "&taskfilter=" & "NA"
 
 
-        sCallURL = sCallURL & "&comments=" & sJobSettings.Replace("+", "%2B")
+        sCallURL = sCallURL & "&comments=" & Uri.EscapeDataString(sJobSettings)
 
         LogToFile(sCallURL)
         Dim oCLient As New System.Net.WebClient
@@ -319,9 +319,9 @@ Partial Public Class frmMaster
 
         Dim sCallURL As String = "https://portal.example/development-mvclocation/Tracker/CreateOrUpdateTaskSchedule?"
 
-        sCallURL = sCallURL & "company=" & sCompany
+        sCallURL = sCallURL & "company=" & Uri.EscapeDataString(sCompany)
         sCallURL = sCallURL & "&fieldUser=" & "REMOVE"
-        sCallURL = sCallURL & "&taskName=" & sTaskNumber
+        sCallURL = sCallURL & "&taskName=" & Uri.EscapeDataString(sTaskNumber)
 
         LogToFile(sCallURL)
         Dim oCLient As New System.Net.WebClient

@@ -150,8 +150,7 @@ Partial Public Class frmMaster
         Dim sError As String = ""
         Directory.CreateDirectory(Path.GetDirectoryName(sCSV))
         oConvert.SetConversionSetting("EXPORTTOFORMSPEC", "True")
-        oConvert.ConvertJFLtoCSV(sJFL, sCSV, False, False, False, sError)
-        Return True
+        Return oConvert.ConvertJFLtoCSV(sJFL, sCSV, False, False, False, sError)
     End Function
 
     Private Function UpdateDownloadsInfoFile(sKDownloadsTXT As String, sJobName As String, sCSV As String) As String

@@ -38,6 +38,7 @@ Partial Public Class frmMaster
         If oFTP.connect(True) = False Then Return False
         Dim sFiles As List(Of String) = oFTP.GetFileList(sKRoot)
         If sFiles Is Nothing Then
+            oFTP.connect(False)
             Return False
         End If
         Dim sJFLfn As String = ReplaceFirst(sAccount, "K-", "")
@@ -62,6 +63,7 @@ Partial Public Class frmMaster
         Dim iCount As Integer = sFiles.Count
         If iCount = 0 Then
             AddProgress("No Data to download")
+            oFTP.connect(False)
             Return True
         End If
         AddProgress(iCount.ToString & " Files to download")
@@ -71,6 +73,7 @@ Partial Public Class frmMaster
             Dim sFTPfn As String = Path.ChangeExtension(sLocalName, ".ftp")
 
             If oFTP.RetrieveFromFTP(sFile, sFTPfn, True) = False Then
+                oFTP.connect(False)
                 Return False
             End If
             pauseForSecs(0.1)
@@ -106,6 +109,7 @@ Partial Public Class frmMaster
         If oFTP.connect(True) = False Then Return False
         Dim sFiles As New List(Of String)
         If Not oFTP.GetRecursiveFileList(sKRoot, sFiles) Then
+            oFTP.connect(False)
             Return False
         End If
         Dim iCount As Integer = 0
@@ -128,6 +132,7 @@ Partial Public Class frmMaster
                 Directory.CreateDirectory(sLocalFolder & "\" & sUser)
 
                 If oFTP.RetrieveFromFTP(sFile, sLocalName, True) = False Then
+                    oFTP.connect(False)
                     Return False
                 End If
                 pauseForSecs(0.1)

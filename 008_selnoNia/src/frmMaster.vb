@@ -163,7 +163,7 @@ Partial Public Class frmMaster
                     pelritoUtils.ShowError("Problem extracting Photo:" & entry.FileName.ToUpper)
                 End Try
             Next
-            objZip = Nothing
+            objZip.Dispose()
             Return iCount
         Catch
 
@@ -279,6 +279,7 @@ Partial Public Class frmMaster
             ' Files sent before a failure are already deleted, and the rest stay in the outbox for
             ' the next run.
             If Not ooIFTP.SendToFTP(sLocalFile, sRemoteFile, False) Then
+                ooIFTP.connect(False)
                 Return -1
             End If
             iCountUploaded += 1
@@ -319,6 +320,7 @@ Partial Public Class frmMaster
         Dim sRemoteFile As String = sRemoteFolder & "/" & Path.GetFileName(sLocalFile)
 
         If Not ooIFTP.SendToFTP(sLocalFile, sRemoteFile, False) Then
+            ooIFTP.connect(False)
             Return -1
         End If
         AddProgress("Uploaded OK")
@@ -407,6 +409,7 @@ Partial Public Class frmMaster
             Dim sRemoteFile As String = sRemoteFolder & "/" & Path.GetFileName(sLocalFile)
 
             If Not ooIFTP.SendToFTP(sLocalFile, sRemoteFile, False) Then
+                ooIFTP.connect(False)
                 Return -1
             End If
             iCountUploaded += 1
@@ -415,7 +418,7 @@ Partial Public Class frmMaster
         ' The checksum goes up only after every form has been sent. The local Audit.TXT is written
         ' only after that send, so a failure at any step makes the next check upload again.
         WriteCompleteFile(sFormFolder & "\Audit.TMP", iCheckSum.ToString)
-        If Not ooIFTP.SendToFTP(sFormFolder & "\Audit.TMP", "/Forms/Audit.TXT", True) Then Return -1
+        If Not ooIFTP.SendToFTP(sFormFolder & "\Audit.TMP", "/Forms/Audit.TXT", True) Then ooIFTP.connect(False) : Return -1
         WriteCompleteFile(sFormFolder & "\Audit.TXT", iCheckSum.ToString)
         ooIFTP.connect(False)
         RemoveHandler ooIFTP.eProgressMessage, AddressOf AddProgress
@@ -555,7 +558,7 @@ Partial Public Class frmMaster
         End If
         Dim lstFiles As List(Of String)
         lstFiles = ooIFTP.GetFileList(sRemoteFolder)
-        If lstFiles Is Nothing Then Return -1
+        If lstFiles Is Nothing Then ooIFTP.connect(False) : Return -1
         'filter to image types
         Dim j As Integer = 0
         ' After RemoveAt, j is stepped back so the item that shifted into slot j is not skipped.
@@ -578,6 +581,7 @@ Partial Public Class frmMaster
             Dim sLocalFile As String = sFinalFolder & "\" & System.IO.Path.GetFileName(sRemoteFile)
 
             If Not ooIFTP.RetrieveFromFTP(sRemoteFile, sLocalFile, True) Then
+                ooIFTP.connect(False)
                 Return -1
             End If
             If System.IO.Path.GetExtension(sLocalFile).ToUpper = ".ZIP" Then
@@ -605,7 +609,7 @@ Partial Public Class frmMaster
         End If
         Dim lstFiles As List(Of String)
         lstFiles = ooIFTP.GetFileList("\MobilePPSends")
-        If lstFiles Is Nothing Then Return -1
+        If lstFiles Is Nothing Then ooIFTP.connect(False) : Return -1
         Dim iCountRemote As Integer = lstFiles.Count()
         AddProgress(iCountRemote.ToString & " Files to download")
         Dim iCount As Integer = 0
@@ -615,6 +619,7 @@ Partial Public Class frmMaster
             If System.IO.Path.GetExtension(sRemoteFile).ToUpper = ".SSF" Then
                 Dim sLocalFile As String = sFinalDesktopDataFolder & "\PostProLibrary\" & System.IO.Path.GetFileName(sRemoteFile)
                 If Not ooIFTP.RetrieveFromFTP(sRemoteFile, sLocalFile, True) Then
+                    ooIFTP.connect(False)
                     Return -1
                 End If
                 pauseForSecs(0.1)
@@ -629,6 +634,7 @@ Partial Public Class frmMaster
                 & "\" & System.IO.Path.GetFileNameWithoutExtension(sRemoteFile) & ".JFL"
 
                 If Not ooIFTP.RetrieveFromFTP(sRemoteFile, sLocalFile, True) Then
+                    ooIFTP.connect(False)
                     Return -1
                 End If
                 pauseForSecs(0.1)

@@ -554,6 +554,9 @@ Partial Public Class frmMaster
                 CreateEmailTask(sRecip, sTitle, sBody, sAttachment)
                 'For next cycle
                 Dim dtNextTime As Date = dtLastSent.AddHours(ToDouble(sPeriodHours))
+                While ToDouble(sPeriodHours) > 0 And dtThisCycle.Subtract(dtNextTime).TotalHours >= ToDouble(sPeriodHours)
+                    dtNextTime = dtNextTime.AddHours(ToDouble(sPeriodHours))
+                End While
                 If isMETesting() Then
                     dtNextTime = dtLastSent
                 End If

@@ -314,6 +314,10 @@ Partial Public Class frmMaster
                 Dim sDesiredComment As String = ""
                 Dim bRes As Boolean = False
 
+                If Not IsWithinFolder(pelritoUtils.GetMyDaldarixFolder & "\..\dragdrop", pelritoUtils.GetMyDaldarixFolder & "\..\dragdrop\" & sDiggerName) Then
+                    AddProgress("Invalid upload path:" & sDiggerName)
+                    Continue For
+                End If
 
                 If (sDiggerName <> "") Then
                     If (System.IO.Path.GetExtension(sDiggerName).ToUpper = ".ZIP") Then
@@ -528,6 +532,11 @@ Partial Public Class frmMaster
 
                 Dim fName As String = pelritoUtils.getCSVField(1, sReq, ",")
                 Dim sUploadFile As String = pelritoUtils.GetMyDaldarixFolder & "\..\dragdrop\" & fName
+
+                If Not IsWithinFolder(pelritoUtils.GetMyDaldarixFolder & "\..\dragdrop", sUploadFile) Then
+                    AddProgress("Invalid upload path:" & sUploadFile)
+                    Continue For
+                End If
 
                 If (IO.File.Exists(sUploadFile) = False) Then Continue For
 

@@ -65,7 +65,7 @@ Partial Public Class frmMaster
         Dim sJop As String = "{"
         sJop += pelritoUtils.mkJSONpair("_CLASS", "JobStatus") & ","
         sJop += pelritoUtils.mkJSONpair("_GEOM", "POINT(740000 700000)") & ","
-        sJop += pelritoUtils.mkJSONpair("_FOID", sJobID & "-" & DateTime.Now.ToString("yyyyDDmm")) & ","
+        sJop += pelritoUtils.mkJSONpair("_FOID", sJobID & "-" & DateTime.Now.ToString("yyyyMMdd")) & ","
         sJop += pelritoUtils.mkJSONpair("_STYLE", "Blue,4") & ","
         sJop += pelritoUtils.mkJSONpair("TaskStatus", "Assigned") & ","
         sJop += "},"

@@ -42,7 +42,7 @@ Partial Public Class frmMaster
         Dim sA As String = "{"
         sA = sA & pelritoUtils.mkJSONpair("_CLASS", "JobAssignment") & ","
         sA = sA & pelritoUtils.mkJSONpair("_GEOM", lltc.asWKT) & ","
-        sA = sA & pelritoUtils.mkJSONpair("_FOID", sFOID & (DateTime.Now.ToString("yyyyDDmm"))) & ","
+        sA = sA & pelritoUtils.mkJSONpair("_FOID", sFOID & (DateTime.Now.ToString("yyyyMMdd"))) & ","
         sA = sA & pelritoUtils.mkJSONpair("Summary", sSummary) & "},"
 
         Dim SW As New System.IO.StreamWriter(sQJFL)

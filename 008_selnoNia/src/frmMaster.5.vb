@@ -283,6 +283,7 @@ Partial Public Class frmMaster
 
         If sFilter.StartsWith("ADHOC|") Then
             'if it is ADHOC then we have both datasource and pre-built sql (filter) already..
+            sSQL = sFilter.Substring(6)
         Else
             'if WAYLEAVE then get the ROUTE FEATURE NAME
             Dim sDirectQuerySetting As String = GetDirectQuerySetting(sCompany, sFeatclass, "DATASOURCE")

@@ -20,7 +20,7 @@ Partial Public Class frmMaster
             End If
         End If
         If GetConfigSettingMasterConsole(sCompany, "SRID") = "4326" Then
-            sGeometryField = "ST_AsText(geom,4326)"
+            sGeometryField = "ST_AsText(ST_Transform(geom,4326))"
         End If
         Dim bGreyExport As Boolean = False
 

@@ -139,6 +139,10 @@ Partial Public Class frmMaster
 
                 End If
 
+            Else
+
+                Return ""
+
             End If
 
         End If

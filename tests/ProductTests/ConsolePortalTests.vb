@@ -49,6 +49,17 @@ Public Class ConsolePortalTests
         File.WriteAllLines(Dragdrop("levels.CSV"), {"_FOID,_CLASS,X,Y,Z,Note", "L1,Level,10,20,3,a", "L2,Level,30,40,5,b"})
         Task("b", "ANALUPLOAD,levels.CSV")
         Task("c", "ANALUPLOAD,missing.CSV")
+        ' a lat/long company: a valve the store holds in grid numbers, an ad hoc query, a plan task with no uploads
+        File.WriteAllText(Path.Combine(_sRoot, "settings.txt"), "SRID=4326")
+        Using c As New Npgsql.NpgsqlConnection("Host=127.0.0.1;Port=5433;Database=kportal;Username=postgres"), cmd As New Npgsql.NpgsqlCommand(
+            "INSERT INTO kglobal.tblasset (foid, company, featclass, geom, json) VALUES (@co || 'V1', @co, 'Valve', ST_GeomFromText('POINT(530000 180000)', 27700), '{}')", c)
+            cmd.Parameters.AddWithValue("co", _sCo)
+            c.Open()
+            cmd.ExecuteNonQuery()
+        End Using
+        Task("d", "ASSIGNMENTBYQUERY,Valves,Valve,,cy,,,,,,")
+        Task("e", "ASSIGNMENTBYQUERY,Adhoc," & _sCo & "/Gully/ALIGNMENT:Route,ADHOC|SELECT foid FROM <TABLE> WHERE company='" & _sCo & "' AND featclass='Gully' ORDER BY foid,cy,,,,,,")
+        Task("f", "ASSIGNMENTBYQUERY,Plans,PDFs,,cy,,,,,,")
 
         Run("PeformWebRequestTasks", _sRoot, _sOutbox, "PortalUser=cy")
 
@@ -68,6 +79,9 @@ Public Class ConsolePortalTests
         Dim sSummary As String = File.ReadAllText(Path.Combine(_sOutbox, "Analyser", "levels.TXT"))
         Assert.Contains("L2", sSummary)
         Assert.Equal(2, Directory.GetFiles(Path.Combine(_sOutbox, "Analyser")).Length)
+        Assert.StartsWith("POINT(-0.12835394", F("_GEOM", Recs(Path.Combine(_sOutbox, "cy", "Valves.JFL")).Single))
+        Assert.Equal({_sCo & "G1", _sCo & "G2"}, Recs(Path.Combine(_sOutbox, "cy", "Adhoc.JFL")).Select(Function(s) F("_FOID", s)))
+        Assert.True(File.Exists(Path.Combine(_sRoot, "Cache", "Completed", "f.TSK")))
     End Sub
 
     <Fact>

@@ -400,6 +400,7 @@ Partial Public Class frmMaster
 
                     If (sGroup.ToUpper = "PORTAL") Then
                         pelritoUtils.MoveFile(sThisJFL, "C:\k-matic\Digitiser\JFLqueue")
+                        sThisJFL = "C:\k-matic\Digitiser\JFLqueue\" & System.IO.Path.GetFileName(sThisJFL)
                     End If
 
                 ElseIf sFilter.StartsWith("LL|") Then

@@ -236,11 +236,11 @@ Partial Public Class frmMaster
             Dim sCSVFilename As String = sMyFolder & "\" & xClassType.sClass & ".CSV"
             Dim sFormDef As String = _sMasterConsoleDataFolder & "\" & sRootFolder & " K-matic\Forms\" & xClassType.sClass & ".JSN"
 
-            Dim sFile2 As New System.IO.StreamWriter(sCSVFilename)
-
             If xClassType.sClass = "GeneralDefect" Then
                 Continue For
             End If
+
+            Dim sFile2 As New System.IO.StreamWriter(sCSVFilename)
 
             Dim lFormFields As List(Of ExportHelper.FieldDefEntry)
             If System.IO.File.Exists(sFormDef) Then
@@ -617,6 +617,7 @@ Partial Public Class frmMaster
         Next
 
         xWriter.Close()
+        Return True
 
     End Function
 

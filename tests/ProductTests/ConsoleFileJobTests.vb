@@ -61,7 +61,7 @@ Public Class ConsoleFileJobTests
         File.WriteAllLines(Path.Combine(sRoot, "clean", "job.JFL"), {"{NAME:""Job1""},",
             "{_FOID:""M1"",_CLASS:""Manhole"",_GEOM:""POINT(1 2 3)"",Depth:""1.5""},",
             "{_FOID:""M2"",_CLASS:""Manhole"",_GEOM:""POINT(4 5 6)"",Depth:""2"",Note:""a, b""},",
-            "{_FOID:""K1"",_CLASS:""Kerb"",_GEOM:""LINESTRING(0 0,1 1)"",Type:""Drop""},"})
+            "{_FOID:""K1"",_CLASS:""Kerb"",_GEOM:""LINESTRING(0 0,1 1)"",Type:""Drop""},", "{_FOID:""D1"",_CLASS:""GeneralDefect"",_GEOM:""POINT(1 1)""},"})
         Directory.CreateDirectory(Path.Combine(sRoot, "Temp"))
         File.WriteAllLines(Path.Combine(sRoot, "Temp", "IISGEN.JFL"), {"{NAME:""Export""},",
             "{_FOID:""M1"",_CLASS:""Manhole"",_GEOM:""POINT(1 2 3)"",llgeom:""POINT(0 0)"",company:""TEST"",Prog:""""},",

@@ -192,7 +192,7 @@ Partial Public Class frmMaster
     Private Function RenamePDF(ByVal sOldName As String, ByVal sOldTaskJobName As String) As String
         Dim sNewName As String = Path.GetDirectoryName(sOldName) & "\" & sOldTaskJobName & "__" & Path.GetFileName(sOldName).Replace("-", "_")
         If sNewName = sOldName Then Return sNewName
-        If sOldName.Contains("__") Then Return sNewName
+        If sOldName.Contains("__") Then Return sOldName
         pauseForSecs(2)
         RenameFile(sOldName, sNewName)
         pauseForSecs(2)
@@ -201,7 +201,7 @@ Partial Public Class frmMaster
     Private Function RenameLibraryPDF(ByVal sOldName As String, ByVal sOldTaskJobName As String) As String
         Dim sNewName As String = Path.GetDirectoryName(sOldName) & "\" & "LIBRARYPDF_" & sOldTaskJobName & "__" & Path.GetFileName(sOldName).Replace("-", "_")
         If sNewName = sOldName Then Return sNewName
-        If sOldName.Contains("__") Then Return sNewName
+        If sOldName.Contains("__") Then Return sOldName
         RenameFile(sOldName, sNewName)
         Return sNewName
     End Function

@@ -511,7 +511,7 @@ Partial Public Class frmMaster
 
                 If oFieldUsers.Count > 1 Then
 
-                    oFieldUsers = oFieldUsers.Where(Function(sUser) IsWithinFolder(sOutbox, sThisJFL.Replace(sGroup, sUser))).ToList
+                    oFieldUsers = oFieldUsers.Where(Function(sUser) IsWithinFolder(sOutbox, IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(sThisJFL)) & "\" & sUser & "\" & IO.Path.GetFileName(sThisJFL))).ToList
 
                     DuplicateAssignment(sAccType, sThisJFL, oFieldUsers, sGroup, sComment)
 
@@ -629,7 +629,7 @@ Partial Public Class frmMaster
 
             Dim sModJFL As String = sJFL
 
-            sModJFL = sModJFL.Replace(sPrimaryFieldUser, sFieldUser)
+            sModJFL = IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(sModJFL)) & "\" & sFieldUser & "\" & IO.Path.GetFileName(sModJFL)
 
 
             System.IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(sModJFL))

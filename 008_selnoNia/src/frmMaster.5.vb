@@ -65,7 +65,7 @@ Partial Public Class frmMaster
         Dim sJop As String = "{"
         sJop += pelritoUtils.mkJSONpair("_CLASS", "JobStatus") & ","
         sJop += pelritoUtils.mkJSONpair("_GEOM", "POINT(740000 700000)") & ","
-        sJop += pelritoUtils.mkJSONpair("_FOID", sJobID & "-" & DateTime.Now.ToString("yyyyDDmm")) & ","
+        sJop += pelritoUtils.mkJSONpair("_FOID", sJobID & "-" & DateTime.Now.ToString("yyyyMMdd")) & ","
         sJop += pelritoUtils.mkJSONpair("_STYLE", "Blue,4") & ","
         sJop += pelritoUtils.mkJSONpair("TaskStatus", "Assigned") & ","
         sJop += "},"
@@ -283,6 +283,7 @@ Partial Public Class frmMaster
 
         If sFilter.StartsWith("ADHOC|") Then
             'if it is ADHOC then we have both datasource and pre-built sql (filter) already..
+            sSQL = sFilter.Substring(6)
         Else
             'if WAYLEAVE then get the ROUTE FEATURE NAME
             Dim sDirectQuerySetting As String = GetDirectQuerySetting(sCompany, sFeatclass, "DATASOURCE")

@@ -42,7 +42,7 @@ Partial Public Class frmMaster
         Dim sA As String = "{"
         sA = sA & pelritoUtils.mkJSONpair("_CLASS", "JobAssignment") & ","
         sA = sA & pelritoUtils.mkJSONpair("_GEOM", lltc.asWKT) & ","
-        sA = sA & pelritoUtils.mkJSONpair("_FOID", sFOID & (DateTime.Now.ToString("yyyyDDmm"))) & ","
+        sA = sA & pelritoUtils.mkJSONpair("_FOID", sFOID & (DateTime.Now.ToString("yyyyMMdd"))) & ","
         sA = sA & pelritoUtils.mkJSONpair("Summary", sSummary) & "},"
 
         Dim SW As New System.IO.StreamWriter(sQJFL)
@@ -138,6 +138,10 @@ Partial Public Class frmMaster
                     Return ""
 
                 End If
+
+            Else
+
+                Return ""
 
             End If
 
@@ -314,6 +318,10 @@ Partial Public Class frmMaster
                 Dim sDesiredComment As String = ""
                 Dim bRes As Boolean = False
 
+                If Not IsWithinFolder(pelritoUtils.GetMyDaldarixFolder & "\..\dragdrop", pelritoUtils.GetMyDaldarixFolder & "\..\dragdrop\" & sDiggerName) Then
+                    AddProgress("Invalid upload path:" & sDiggerName)
+                    Continue For
+                End If
 
                 If (sDiggerName <> "") Then
                     If (System.IO.Path.GetExtension(sDiggerName).ToUpper = ".ZIP") Then
@@ -392,6 +400,7 @@ Partial Public Class frmMaster
 
                     If (sGroup.ToUpper = "PORTAL") Then
                         pelritoUtils.MoveFile(sThisJFL, "C:\k-matic\Digitiser\JFLqueue")
+                        sThisJFL = "C:\k-matic\Digitiser\JFLqueue\" & System.IO.Path.GetFileName(sThisJFL)
                     End If
 
                 ElseIf sFilter.StartsWith("LL|") Then
@@ -502,7 +511,7 @@ Partial Public Class frmMaster
 
                 If oFieldUsers.Count > 1 Then
 
-                    oFieldUsers = oFieldUsers.Where(Function(sUser) IsWithinFolder(sOutbox, sThisJFL.Replace(sGroup, sUser))).ToList
+                    oFieldUsers = oFieldUsers.Where(Function(sUser) IsWithinFolder(sOutbox, IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(sThisJFL)) & "\" & sUser & "\" & IO.Path.GetFileName(sThisJFL))).ToList
 
                     DuplicateAssignment(sAccType, sThisJFL, oFieldUsers, sGroup, sComment)
 
@@ -528,6 +537,11 @@ Partial Public Class frmMaster
 
                 Dim fName As String = pelritoUtils.getCSVField(1, sReq, ",")
                 Dim sUploadFile As String = pelritoUtils.GetMyDaldarixFolder & "\..\dragdrop\" & fName
+
+                If Not IsWithinFolder(pelritoUtils.GetMyDaldarixFolder & "\..\dragdrop", sUploadFile) Then
+                    AddProgress("Invalid upload path:" & sUploadFile)
+                    Continue For
+                End If
 
                 If (IO.File.Exists(sUploadFile) = False) Then Continue For
 
@@ -615,7 +629,7 @@ Partial Public Class frmMaster
 
             Dim sModJFL As String = sJFL
 
-            sModJFL = sModJFL.Replace(sPrimaryFieldUser, sFieldUser)
+            sModJFL = IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(sModJFL)) & "\" & sFieldUser & "\" & IO.Path.GetFileName(sModJFL)
 
 
             System.IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(sModJFL))

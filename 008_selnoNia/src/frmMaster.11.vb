@@ -470,11 +470,13 @@ Partial Public Class frmMaster
                 Try
                     sFileName = entry.FileName
                     sWritePath = sTargetFolder & "\" & sFileName
+                    If Not IsInsideFolder(sTargetFolder, sWritePath) Then Throw New IOException("Outside the target folder")
                     sDirectory = Path.GetDirectoryName(sWritePath)
                     Directory.CreateDirectory(sDirectory)
                     entry.Extract(sTargetFolder, Ionic.Zip.ExtractExistingFileAction.OverwriteSilently)
                 Catch
                     ShowError("Problem extracting Photo:" & entry.FileName.ToUpper)
+                    UnZipFolder = False
                 End Try
 
             Next

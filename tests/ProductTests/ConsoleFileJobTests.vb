@@ -33,6 +33,7 @@ Public Class ConsoleFileJobTests
         WriteZip(Path.Combine(sRoot, "zips", "Road", "b.zip"), "b1.txt")
         WriteZip(Path.Combine(sRoot, "upload", "r1.ZIP"), "R1.docx")
         WriteZip(Path.Combine(sRoot, "upload", "r2.ZIP"), "R2.docx")
+        WriteZip(Path.Combine(sRoot, "upload", "r3.ZIP"), "R3.docx", "../Old/R3.docx")
         File.WriteAllText(Path.Combine(sRoot, "tool.sh"), "#!/bin/sh" & vbLf & "echo ""ran $1"" > ""$(dirname ""$0"")/out.txt""" & vbLf)
         Process.Start("chmod", "+x " & Path.Combine(sRoot, "tool.sh")).WaitForExit()
 
@@ -48,7 +49,10 @@ Public Class ConsoleFileJobTests
         Assert.False(Directory.Exists(Path.Combine(sRoot, "unzipped2")))
         ' corrected reports go to the exports, their ZIPs kept as .bakZIP
         Assert.Equal("in r2.ZIP", File.ReadAllText(Path.Combine(sRoot, "TransferQueue", "Exports", "R2.docx")))
-        Assert.Equal({"r1.bakZIP", "r2.bakZIP"}, Directory.GetFiles(Path.Combine(sRoot, "upload")).Select(AddressOf Path.GetFileName).OrderBy(Function(s) s))
+        ' an entry that would land outside the exports is not unpacked, and its ZIP stays to be looked at
+        Assert.Equal("in r3.ZIP", File.ReadAllText(Path.Combine(sRoot, "TransferQueue", "Exports", "R3.docx")))
+        Assert.False(Directory.Exists(Path.Combine(sRoot, "TransferQueue", "Old")))
+        Assert.Equal({"r1.bakZIP", "r2.bakZIP", "r3.ZIP"}, Directory.GetFiles(Path.Combine(sRoot, "upload")).Select(AddressOf Path.GetFileName).OrderBy(Function(s) s))
         Assert.Equal("ran job7", File.ReadAllText(Path.Combine(sRoot, "out.txt")).Trim)
     End Sub
 

@@ -572,7 +572,7 @@ Partial Public Class frmMaster
             nRes = UploadSingleFile("K-" & sCompany, sZIP, "/GlobalSync")
             If nRes <= 0 Then Return False
 
-            Return False
+            Return True
 
         Else
             Return True

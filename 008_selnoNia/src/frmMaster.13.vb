@@ -61,7 +61,10 @@ Partial Public Class frmMaster
         sAction = sAction.Trim
         If sAction = "" Then Return
         AddProgress("*" & sAction)
-        If Not ProcessSingleTask(sAction) Then Return
+        If sAction.StartsWith("BKGNDPUBLISH") Then
+            AddProgress(If(ProcessSingleTask(sAction), "Done", "Failed") & " BKGNDPUBLISH")
+            Return
+        End If
         Dim sFields As List(Of String) = sAction.Split("|"c).Select(Function(s) s.Trim).ToList
         Try
             Dim oMethod As MethodInfo = Me.GetType.GetMethod(sFields(1), BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.IgnoreCase)

@@ -51,7 +51,7 @@ Partial Public Class frmMaster
             swTempJFL.WriteLine(sText)
         Next
         swTempJFL.Close()
-
+        Return nRes
 
     End Function
 
@@ -77,10 +77,10 @@ Partial Public Class frmMaster
             osf.DownloadAllOSFeatures(sJFL, sNewJFL, sFeatures)
 
             osf.ApplySurfaceTypes(sCompany, sJFL, sNewJFL, sFeatures, bAssets)
-            osf.Close()
-
-            If bImportedProjectData Then DeleteFile(sJFL)
         End If
+        osf.Close()
+
+        If bImportedProjectData Then DeleteFile(sJFL)
     End Sub
 
 

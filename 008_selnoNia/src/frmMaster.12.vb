@@ -22,7 +22,7 @@ Partial Public Class frmMaster
             ' It restarts only if automation is still checked.
             TimerAutomate.Enabled = False
             Dim iIndex As Integer = lstActions.SelectedIndex
-            If iIndex < 0 Then iIndex = 0
+            If iIndex < 0 Then iIndex = 0 : lstActions.SelectedIndex = 0
             Dim sAction As String = CStr(lstActions.Items(iIndex))
             PerformSingleAction(sAction)
             If _bCloseAfterTask Then

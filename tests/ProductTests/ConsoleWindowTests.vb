@@ -47,6 +47,15 @@ Public Class ConsoleWindowTests
                 Assert.Equal(0, lst.SelectedIndex)
                 chk.Checked = False
 
+                ' with no line selected the first runs, then the next is selected
+                Directory.Delete(Path.Combine(sFolder, "t1"), True)
+                File.Delete(Path.Combine(sFolder, "z1", "z1.mrk"))
+                lst.SelectedIndex = -1
+                chk.Checked = True
+                WaitFor(Function() File.Exists(Path.Combine(sFolder, "t1", "z1.txt")))
+                Assert.Equal(1, lst.SelectedIndex)
+                chk.Checked = False
+
                 File.WriteAllLines(sList, {"K-TEST | A", "K-TEST | B", "K-TEST | C"})
                 ClickLink(f, "lblRefresh")
                 Assert.Equal({"K-TEST | A", "K-TEST | B", "K-TEST | C"}, lst.Items.Cast(Of String))

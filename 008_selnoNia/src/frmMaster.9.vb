@@ -13,7 +13,7 @@ Partial Public Class frmMaster
         Dim sBackupXLS As String = sExportFolder & "\" & sExportTempate & "-" & Date.Now.ToString("ddMMMHH") & ".XLSX"
         pelritoUtils.CopyFile(sSourceXLS, sBackupXLS)
         Dim sBackupJFL As String = System.IO.Path.GetDirectoryName(sJFL) & "\Legacy\IISGEN-" & Date.Now.ToString("ddMMMHH") & ".JFL"
-        System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(sBackupXLS))
+        System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(sBackupJFL))
         pelritoUtils.CopyFile(sJFL, sBackupJFL)
 
         'auto email it
@@ -201,6 +201,7 @@ Partial Public Class frmMaster
                 sNumString = sNumString & s
             End If
         Next
+        If sNumString = "" Then Return ""
         Dim iNumV3 = pelritoUtils.ToInt(sNumString)
         iNumV3 += iDir
         If (iNumV3 < 0) Then Return ""
@@ -281,7 +282,7 @@ Partial Public Class frmMaster
                 'write new JFL Line
                 Dim sJFLnode As String = "{"
                 sJFLnode = sJFLnode & "_CLASS:""TotalStationReading"","
-                sJFLnode = sJFLnode & pelritoUtils.mkJSONpair("_FOID", station & "-" & Date.Now.ToString("yyyyDDmm")) & ","
+                sJFLnode = sJFLnode & pelritoUtils.mkJSONpair("_FOID", station & "-" & Date.Now.ToString("yyyyMMdd")) & ","
                 sJFLnode = sJFLnode & pelritoUtils.mkJSONpair("m_StationName", station) & ","
                 sJFLnode = sJFLnode & pelritoUtils.mkJSONpair("X", pelritoUtils.getCSVField(1, sCSVline, ",")) & ","
                 sJFLnode = sJFLnode & pelritoUtils.mkJSONpair("Y", pelritoUtils.getCSVField(2, sCSVline, ",")) & ","
@@ -310,7 +311,7 @@ Partial Public Class frmMaster
                 'write new JFL Line
                 Dim sJFLnode As String = "{"
                 sJFLnode = sJFLnode & "_CLASS:""TotalStationReading"","
-                sJFLnode = sJFLnode & pelritoUtils.mkJSONpair("_FOID", station & "-" & Date.Now.ToString("yyyyDDmm")) & ","
+                sJFLnode = sJFLnode & pelritoUtils.mkJSONpair("_FOID", station & "-" & Date.Now.ToString("yyyyMMdd")) & ","
                 sJFLnode = sJFLnode & pelritoUtils.mkJSONpair("m_StationName", station) & ","
                 sJFLnode = sJFLnode & pelritoUtils.mkJSONpair("X", pelritoUtils.getCSVField(1, sCSVline, ",")) & ","
                 sJFLnode = sJFLnode & pelritoUtils.mkJSONpair("Y", pelritoUtils.getCSVField(2, sCSVline, ",")) & ","

@@ -71,6 +71,17 @@ Public Class ConsoleJobTests
         Dim sMap As String = Path.Combine(sRoot, "Temp", "Backgrounds", "Gullies", "Gullies")
         Assert.Equal({"GRP,2,-0.2,51.5,-0.1,51.6", "Red,3,POINT Z (-0.1 51.5 5)", "Blue,1,LINESTRING(-0.1 51.5,-0.2 51.6)"}, File.ReadAllLines(sMap & ".GRP"))
         Assert.Equal("***,128,_CLASS,_FOID,llgeom,company,fielduser,project,jobname,Depth".PadRight(126), File.ReadAllLines(sMap & ".LAY")(0))
+
+        ' K4D's known stations: BASE, missing from the records, is added; the Excel export keeps the job in Temp\Legacy
+        Directory.CreateDirectory(Path.Combine(sRoot, "Forms", "Templates"))
+        File.WriteAllText(Path.Combine(sRoot, "Forms", "Templates", "Manual.csv"), "")
+        File.WriteAllLines(Path.Combine(sRoot, "Forms", "Templates", "KnownData.csv"), {"ST1,100,200,5.2", "BASE,110,210,6"})
+        File.WriteAllLines(Path.Combine(sRoot, "TransferQueue", "Inbox", "Job2.JFL"), {"{NAME:""Job2"",USER:""bob""},",
+            "{_FOID:""" & sAccount & "S1"",_CLASS:""TotalStationReading"",_GEOM:""POINT(-0.1 51.5 5)"",m_StationName:""ST1"",Z:""5"",dH:""0.1""},"})
+        RunConsole(sHome, "K-K4D | PushAllAllNewFilesIntoPostGIS | " & sRoot)
+        RunConsole(sHome, "K-K4D | AutoGenerateExportsFromDB | " & sRoot & " | XLS,Tpl | ")
+        Dim sLegacy() As String = File.ReadAllLines(Directory.GetFiles(Path.Combine(sRoot, "Temp", "Legacy"), "IISGEN-*.JFL").Single)
+        Assert.Equal({"110", "210", "0.000", "6"}, {"X", "Y", "dH", "Z"}.Select(Function(s) F(s, sLegacy.Single(Function(r) F("m_StationName", r) = "BASE"))))
     End Sub
 
     <Fact>

@@ -104,9 +104,9 @@ Public Class JFLtoXML
             Exit Sub
         End If
 
-        ' Every ampersand is replaced, including any that begin an entity reference. The source
-        ' file is rewritten on disk.
-        sAllText = sAllText.Replace("&", "and")
+        ' A bare ampersand is replaced; one that begins an entity reference such as &lt; stays. The
+        ' source file is rewritten on disk.
+        sAllText = System.Text.RegularExpressions.Regex.Replace(sAllText, "&(?!#?\w+;)", "and")
         File.WriteAllText(sXML, sAllText)
 
     End Sub
@@ -501,7 +501,7 @@ Public Class JFLtoXML
         End If
         outTheFarm.Close()
         inTheJFL.Close()
-
+        Return True
     End Function
 
     ''' <summary>

@@ -76,7 +76,7 @@ Public Class ConsolePortalTests
         Dim sSiteJFL As String = Path.Combine(NewFolder("upl"), "Site.JFL"), sErr As String = ""
         File.WriteAllLines(sSiteJFL, {"{_FOID:""K1"",_CLASS:""Kerb"",_GEOM:""LINESTRING(100 200 1,110 200 1)""},", "{_FOID:""K2"",_CLASS:""Wall"",_GEOM:""LINESTRING(0 0 0,5 5 0,9 9 0)""},"})
         Assert.True(New pelrito.JFLtoASCII().ConvertJFLtoDXF(sSiteJFL, Dragdrop("site.DXF"), sErr))
-        File.WriteAllText(Dragdrop("H1-T2.XML"), "<HPXML><Animals><animal-tag-no>NL123</animal-tag-no><sex>F</sex></Animals>" &
+        File.WriteAllText(Dragdrop("H1-T2.XML"), "<HPXML><Animals><animal-tag-no>NL123</animal-tag-no><sex>F</sex><breed>Angus &amp; Hereford</breed></Animals>" &
                           "<Animals><animal-tag-no>NL456</animal-tag-no><sex>M</sex></Animals></HPXML>")
         Using bmp As New Drawing.Bitmap(40, 20)
             bmp.Save(Dragdrop("plan.JPG"), Drawing.Imaging.ImageFormat.Jpeg)
@@ -102,6 +102,7 @@ Public Class ConsolePortalTests
         Assert.Equal({"C1 Post POINT(1 2 0) a", "C2 Post POINT(3 4 0) b"}, Recs(Path.Combine(sAnn, "UpCSV.JFL")).Select(Function(s) F("_FOID", s) & " " & F("_CLASS", s) & " " & F("_GEOM", s) & " " & F("Note", s)))
         Assert.Equal({"LINESTRING(100 200 1,110 200 1)", "LINESTRING(0 0 0,5 5 0,9 9 0)"}, Recs(Path.Combine(sAnn, "UpDXF.JFL")).Select(Function(s) F("_GEOM", s)))
         Assert.Equal({"NL 123 F", "NL 456 M"}, Recs(Path.Combine(sAnn, "UpXML.JFL")).Select(Function(s) F("Tag", s) & " " & F("sex", s)))
+        Assert.Equal("Angus & Hereford", F("breed", Recs(Path.Combine(sAnn, "UpXML.JFL"))(0)))
         ' a picture becomes a plan job: a JobStatus record, the picture and its index zipped beside it
         Assert.Equal("JobStatus", F("_CLASS", Recs(Path.Combine(sAnn, "UpJPG.JFL")).Single))
         Assert.Equal({"Index.INX", "plan.JPG"}, ZipEntries(Path.Combine(sAnn, "UpJPG-UpJPG.ZIP")))

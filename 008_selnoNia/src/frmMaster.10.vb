@@ -236,7 +236,7 @@ Partial Public Class frmMaster
             ' closing brace after the field.
             iListIndex = sContent.IndexOf("}", iSchemeIndex)
             If iListIndex = -1 Then Exit Sub
-            sNewContent = sContent.Substring(0, iListIndex) & ",""" & sListName & """:""" & sNewVals & """" & sContent.Substring(iListIndex)
+            sNewContent = sContent.Substring(0, iListIndex) & ",""" & sListName.Trim(""""c) & """:""" & sNewVals & """" & sContent.Substring(iListIndex)
         Else
             ' The old value runs from the first :" after the list name up to the next double
             ' quote, so it must not contain a quote itself.

@@ -51,7 +51,7 @@ Partial Public Class frmMaster
             swTempJFL.WriteLine(sText)
         Next
         swTempJFL.Close()
-
+        Return nRes
 
     End Function
 
@@ -77,10 +77,10 @@ Partial Public Class frmMaster
             osf.DownloadAllOSFeatures(sJFL, sNewJFL, sFeatures)
 
             osf.ApplySurfaceTypes(sCompany, sJFL, sNewJFL, sFeatures, bAssets)
-            osf.Close()
-
-            If bImportedProjectData Then DeleteFile(sJFL)
         End If
+        osf.Close()
+
+        If bImportedProjectData Then DeleteFile(sJFL)
     End Sub
 
 
@@ -470,11 +470,13 @@ Partial Public Class frmMaster
                 Try
                     sFileName = entry.FileName
                     sWritePath = sTargetFolder & "\" & sFileName
+                    If Not IsInsideFolder(sTargetFolder, sWritePath) Then Throw New IOException("Outside the target folder")
                     sDirectory = Path.GetDirectoryName(sWritePath)
                     Directory.CreateDirectory(sDirectory)
                     entry.Extract(sTargetFolder, Ionic.Zip.ExtractExistingFileAction.OverwriteSilently)
                 Catch
                     ShowError("Problem extracting Photo:" & entry.FileName.ToUpper)
+                    UnZipFolder = False
                 End Try
 
             Next
@@ -570,7 +572,7 @@ Partial Public Class frmMaster
             nRes = UploadSingleFile("K-" & sCompany, sZIP, "/GlobalSync")
             If nRes <= 0 Then Return False
 
-            Return False
+            Return True
 
         Else
             Return True

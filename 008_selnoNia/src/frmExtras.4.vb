@@ -89,7 +89,7 @@ Partial Public Class frmExtras
         Dim sSource As String = InputBox("Source CondInfo", "", "D:\rubbish\RenbeRia\Condition Data.txt")
         Dim sSourceJFL As String = InputBox("Source Asset JFL", "", "D:\rubbish\RenbeRia\AssetSHP\RawAll.jfl")
         Dim sTarget As String = InputBox("target", "", "D:\rubbish\RenbeRia\Condition Geom.txt")
-        If sSourceJFL = "" Or sTarget = "" Then Exit Sub
+        If sSource = "" Or sSourceJFL = "" Or sTarget = "" Then Exit Sub
         ReGenConnectConditions(sSource, sSourceJFL, sTarget)
         MessageBox.Show("done")
     End Sub
@@ -232,6 +232,7 @@ Partial Public Class frmExtras
 
     Private Sub LinkLabel21_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel21.LinkClicked
         Dim sGRI As String = InputBox("Source CSV", "", "C:\temp\CoordSystems\OSGM15_Malin.gri")
+        If sGRI = "" Then Exit Sub
         FormatProjectonData(sGRI)
     End Sub
 
@@ -391,6 +392,7 @@ Partial Public Class frmExtras
 
     Private Sub LinkLabel22_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel22.LinkClicked
         Dim sJFL As String = InputBox("Source JFL", "", "D:\rubbish\RenbeRia\sourceJFLS\FullTest1.jfl")
+        If sJFL = "" Then Exit Sub
         Dim sXY As String = InputBox("Source JFL", "", "522202.2419462,209680.9563715")
         ' X and Y come from the comma-separated input, and Z is set to 0.
         Dim dPT As New pelritoMaths.dPT3d(pelritoUtils.getCSVFieldN(0, sXY, ","), pelritoUtils.getCSVFieldN(1, sXY, ","), 0)

@@ -31,6 +31,9 @@ Public Class Extras4Tests
 
         Assert.Equal({"Main" & vbTab & "LINESTRING(10.000 0.000 0.000,30.000 0.000 0.000)", "Side" & vbTab & "LINESTRING(0.000 0.000 0.000,0.000 5.000 0.000)"},
                      File.ReadAllLines(sOut))
+        ' Cancelling the condition source stops the job, and the target keeps its rows.
+        Assert.Empty(ClickExtras("LinkLabel19", Nothing, sJFL, sOut))
+        Assert.Equal(2, File.ReadAllLines(sOut).Length)
     End Sub
 
     <Fact>
@@ -58,6 +61,7 @@ Public Class Extras4Tests
         ClickExtras("LinkLabel21", sGRI)
 
         Assert.Equal({"offsets,100,100.5,101,", "55.0000000,1,2,3,", "54.9800000,4,5,6,7,8,9,10,11,12,"}, File.ReadAllLines(Path.Combine(sFolder, "grid.CSV")))
+        ClickExtras("LinkLabel21") ' a cancelled prompt stops the job
     End Sub
 
     <Fact>
@@ -77,6 +81,7 @@ Public Class Extras4Tests
         Assert.Equal({"A1", "CL", "3", "Pothole"}, {"AssetID", "XSP", "Condition", "Defects"}.Select(Function(k) F(k, sTab(0))))
         Assert.Equal({"B1", "L", "NoCondition", "NoDefect"}, {"AssetID", "XSP", "Condition", "Defects"}.Select(Function(k) F(k, sTab(1))))
         Assert.Equal(2, sTab.Length)
+        ClickExtras("LinkLabel22") ' a cancelled prompt stops the job
     End Sub
 
     <Fact>

@@ -282,9 +282,14 @@ Partial Public Class frmExtras
     Private Sub ConvertSingleLASFile(ByVal sSourceLAS As String, ByVal sTargetFolder As String)
 
         Dim sTpl As String = "PotreeConverter.exe ""{LAS}"" -o ""{TARGET}"" -p index -a INTENSITY --intensity-range 0 65535 --overwrite --material INTENSITY --title K-Cloud --show-skybox --edl-enabled"
-        ' The .bat name comes from the LAS base name alone. A same-named LAS file in another ward
-        ' or road writes the same .bat, and the later one wins.
+        ' The .bat name comes from the LAS base name. A same-named LAS file in another ward or
+        ' road takes the next free numbered name, so no batch file of this run is overwritten.
         Dim sBatFile As String = _sPotreeAppFolder + "\" + Path.GetFileNameWithoutExtension(sSourceLAS) + ".bat"
+        Dim iCount As Integer = 1
+        While File.Exists(sBatFile)
+            iCount += 1
+            sBatFile = _sPotreeAppFolder + "\" + Path.GetFileNameWithoutExtension(sSourceLAS) + "_" + iCount.ToString + ".bat"
+        End While
         sTpl = sTpl.Replace("{LAS}", sSourceLAS)
         sTpl = sTpl.Replace("{TARGET}", sTargetFolder)
         ' The target folder is created when the batch file is written, before any conversion has

@@ -80,6 +80,15 @@ Public Class ConsoleGapTests
         Assert.StartsWith("PotreeConverter.exe """ & sWards, sBat)
         Assert.Contains("mr1.las"" -o """ & sWWW & "\acme\South\Mill Rd"" -p index", sBat)
         Assert.True(Directory.Exists(Path.Combine(sWWW, "acme", "North", "High St")))
+
+        ' an hs1.las on another road gets a batch file of its own
+        File.WriteAllText(Path.Combine(sWards, "South", "Mill Rd", "hs1.las"), "LAS")
+        Using f As New frmExtras
+            f.Show()
+            ClickLink(f, "LinkLabel1", sWards, "acme", sWWW, sApp)
+        End Using
+        Dim sCalls As String() = File.ReadAllLines(Path.Combine(sApp, "GoAll.bat"))
+        Assert.Equal(2, sCalls.Select(Function(s) File.ReadAllText(Path.Combine(sApp, s.Substring(5)))).Count(Function(s) s.Contains("hs1.las")))
     End Sub
 
     <Fact>

@@ -678,10 +678,10 @@ Partial Public Class frmExtras
             For Each sCSV In sCSVs
                 Dim sLines As String() = File.ReadAllLines(sCSV)
                 For Each sline As String In sLines
-                    ' Only the first matching line across all CSVs is used. With neither prefix,
-                    ' the programme name is empty, and Contains("") matches any line that holds
-                    ' the number.
-                    If sline.Contains(sNumber) And sline.Contains(sUsedProgrammeName) Then
+                    ' Only the first line across all CSVs that holds the number as a whole field
+                    ' is used. With neither prefix, the programme name is empty, and Contains("")
+                    ' matches any such line.
+                    If sline.Split(","c).Contains(sNumber) And sline.Contains(sUsedProgrammeName) Then
                         sProgramme = sUsedProgrammeName
                         sBlockName = sNumber
                         sMO = getCSVField(4, sline, ",")

@@ -49,10 +49,10 @@ Partial Public Class frmExtras
         Dim sBaseName As String
         Dim I As Integer
 
-        ' ChangeExtension with "" keeps the trailing period, so Trim removes it:
+        ' ChangeExtension with "" keeps the trailing period, so TrimEnd removes it:
         ' "C:\x\data.fileextension" becomes "C:\x\data." and then "C:\x\data", ready for
         ' "(n).exported" to be appended.
-        sBaseName = IO.Path.ChangeExtension(sRootFile, "").Trim("."c)
+        sBaseName = IO.Path.ChangeExtension(sRootFile, "").TrimEnd("."c)
         'Arbitrary allow up to 100 segments
         For I = 1 To 100
             Dim sTestName As String = sBaseName & "(" & I.ToString & ").exported"

@@ -145,9 +145,9 @@ Partial Public Class frmExtras
 
     Private Sub ProcessGullyAssets(ByVal sGullyJFL As String, ByVal sHistoryJFL As String, ByVal sGullyPlusJFL As String)
 
+        Dim sLines As String() = File.ReadAllLines(sGullyJFL)
         Dim sw As New StreamWriter(sHistoryJFL)
         Dim swPlus As New StreamWriter(sGullyPlusJFL)
-        Dim sLines As String() = File.ReadAllLines(sGullyJFL)
         Dim iCount As Integer = 0
         For Each sLine As String In sLines
             Dim sID As String = ExtractJSONfield("_FOID", sLine)
@@ -513,30 +513,32 @@ Partial Public Class frmExtras
 
 
         Dim sr As New StreamReader(sSource)
+        Try
+            While True
 
-        While True
+                Dim sline As String = sr.ReadLine()
+                If sline Is Nothing Then
+                    Exit While
+                End If
 
-            Dim sline As String = sr.ReadLine()
-            If sline Is Nothing Then
-                Exit While
-            End If
+                If sline.Contains("366000,344000") Then MessageBox.Show("Home")
+                ' CSV fields 3, 4 and 5 carry the east, north and height corrections. Each axis has
+                ' its own origin, and a reader must subtract the same origins after dividing by 1000.
+                de = (CompressdShort(getCSVFieldN(3, sline, ","), -100))
+                dn = (CompressdShort(getCSVFieldN(4, sline, ","), 60))
+                dh = (CompressdShort(getCSVFieldN(5, sline, ","), -50))
 
-            If sline.Contains("366000,344000") Then MessageBox.Show("Home")
-            ' CSV fields 3, 4 and 5 carry the east, north and height corrections. Each axis has
-            ' its own origin, and a reader must subtract the same origins after dividing by 1000.
-            de = (CompressdShort(getCSVFieldN(3, sline, ","), -100))
-            dn = (CompressdShort(getCSVFieldN(4, sline, ","), 60))
-            dh = (CompressdShort(getCSVFieldN(5, sline, ","), -50))
-
-            binWriter.Write(de)
-            binWriter.Write(dn)
-            binWriter.Write(dh)
+                binWriter.Write(de)
+                binWriter.Write(dn)
+                binWriter.Write(dh)
 
 
-            Dim b As Boolean = True
-        End While
-        sr.Close()
-        binWriter.Close()
+                Dim b As Boolean = True
+            End While
+        Finally
+            sr.Close()
+            binWriter.Close()
+        End Try
 
     End Sub
 

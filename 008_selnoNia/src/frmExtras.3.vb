@@ -262,14 +262,14 @@ Partial Public Class frmExtras
             ' Parts are appended line by line, so parts left over from an earlier run of the same
             ' file are added to rather than replaced.
             File.AppendAllText(sNewFile, sl & Environment.NewLine)
-            ' The check runs after the write and the counter is advanced after the check. With
-            ' iLen = 3, the first part gets 5 lines and each later part gets 4.
-            If iLinsing > iLen Then
+            ' The counter is advanced after the write, and a part is closed once it holds iLen
+            ' lines.
+            iLinsing += 1
+            If iLinsing >= iLen Then
                 iLinsing = 0
                 iFileNum += 1
                 sNewFile = sFolder & "\" & sName & "_" & iFileNum.ToString("00000") & ".JFL"
             End If
-            iLinsing += 1
         Next
         ' The source is deleted once it is split, and only the numbered parts remain.
         pelritoUtils.DeleteFile(sJFL)
@@ -380,6 +380,7 @@ Partial Public Class frmExtras
     Private Sub LinkLabel11_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel11.LinkClicked
         Dim sFolder As String = InputBox("JPG Folder", , "D:\My MX Exports\Valrano\Session 1")
         Dim sCompany As String = InputBox("Company", , "Valrano")
+        If sFolder = "" Then Exit Sub
 
         ResizeAndUpload(sFolder, sCompany)
     End Sub
@@ -447,10 +448,12 @@ Partial Public Class frmExtras
                 sLastBridgeId = sThisBridgeId
             End If
         Next
-        ' The last group has no following id to trigger its write, so it is written here.
+        ' The last group has no following id to trigger its write, so it is written and
+        ' counted here.
         If sNewLine <> "" Then
             sLastLine &= sNewLine & Environment.NewLine
         End If
+        If iExcessthis > iMaxExcess Then iMaxExcess = iExcessthis
 
         WriteCompleteFile(sNewFile, sLastLine)
 
@@ -461,6 +464,7 @@ Partial Public Class frmExtras
 
     Private Sub LinkLabel12_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel12.LinkClicked
         Dim sSource As String = InputBox("CSV", , "C:\rubbish\brarorex\TotalWork.csv")
+        If sSource = "" Then Exit Sub
         Dim iExcess As Integer = BridgeWorkRejog(sSource)
         MessageBox.Show("DONE! MaxJoins " & iExcess)
     End Sub

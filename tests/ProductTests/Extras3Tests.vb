@@ -89,11 +89,12 @@ Public Class Extras3Tests
         File.WriteAllLines(Path.Combine(sFolder, "a.JFL"), {"1", "2", "3", "4", "5"})
         File.WriteAllLines(Path.Combine(sFolder, "b.JFL"), {"x", "y"})
 
-        Assert.Equal({"Done)"}, ClickExtras("LinkLabel9", sFolder, "1"))
+        Assert.Equal({"Done)"}, ClickExtras("LinkLabel9", sFolder, "2"))
 
-        Assert.Equal({"a_00001.JFL", "a_00002.JFL", "b_00001.JFL"}, Directory.GetFiles(sFolder).Select(Function(s) Path.GetFileName(s)).OrderBy(Function(s) s))
-        Assert.Equal({"1", "2", "3"}, File.ReadAllLines(Path.Combine(sFolder, "a_00001.JFL")))
-        Assert.Equal({"4", "5"}, File.ReadAllLines(Path.Combine(sFolder, "a_00002.JFL")))
+        Assert.Equal({"a_00001.JFL", "a_00002.JFL", "a_00003.JFL", "b_00001.JFL"}, Directory.GetFiles(sFolder).Select(Function(s) Path.GetFileName(s)).OrderBy(Function(s) s))
+        Assert.Equal({"1", "2"}, File.ReadAllLines(Path.Combine(sFolder, "a_00001.JFL")))
+        Assert.Equal({"3", "4"}, File.ReadAllLines(Path.Combine(sFolder, "a_00002.JFL")))
+        Assert.Equal({"5"}, File.ReadAllLines(Path.Combine(sFolder, "a_00003.JFL")))
         Assert.Equal({"x", "y"}, File.ReadAllLines(Path.Combine(sFolder, "b_00001.JFL")))
     End Sub
 
@@ -113,6 +114,7 @@ Public Class Extras3Tests
             Assert.True(b.RawFormat.Equals(Imaging.ImageFormat.Jpeg))
             Assert.Equal(New Size(100, 80), s.Size)
         End Using
+        ClickExtras("LinkLabel11") ' a cancelled prompt stops the job
     End Sub
 
     <Fact>
@@ -128,6 +130,7 @@ Public Class Extras3Tests
 
         Assert.Equal({"H1" & vbTab & "H2", "B1" & vbTab & sRow1 & vbTab & String.Join(vbTab, {"n2", "n3", "k4", "s5", "b6", "q7", "e11"}),
                       "B2" & vbTab & "B2" & vbTab & "C" & vbTab & "p2"}, File.ReadAllLines(Path.Combine(sFolder, "work-merged.CSV")))
+        Assert.Empty(ClickExtras("LinkLabel12")) ' a cancelled prompt stops the job
     End Sub
 
     <Fact>

@@ -145,9 +145,9 @@ Partial Public Class frmExtras
 
     Private Sub ProcessGullyAssets(ByVal sGullyJFL As String, ByVal sHistoryJFL As String, ByVal sGullyPlusJFL As String)
 
+        Dim sLines As String() = File.ReadAllLines(sGullyJFL)
         Dim sw As New StreamWriter(sHistoryJFL)
         Dim swPlus As New StreamWriter(sGullyPlusJFL)
-        Dim sLines As String() = File.ReadAllLines(sGullyJFL)
         Dim iCount As Integer = 0
         For Each sLine As String In sLines
             Dim sID As String = ExtractJSONfield("_FOID", sLine)
@@ -282,9 +282,14 @@ Partial Public Class frmExtras
     Private Sub ConvertSingleLASFile(ByVal sSourceLAS As String, ByVal sTargetFolder As String)
 
         Dim sTpl As String = "PotreeConverter.exe ""{LAS}"" -o ""{TARGET}"" -p index -a INTENSITY --intensity-range 0 65535 --overwrite --material INTENSITY --title K-Cloud --show-skybox --edl-enabled"
-        ' The .bat name comes from the LAS base name alone. A same-named LAS file in another ward
-        ' or road writes the same .bat, and the later one wins.
+        ' The .bat name comes from the LAS base name. A same-named LAS file in another ward or
+        ' road takes the next free numbered name, so no batch file of this run is overwritten.
         Dim sBatFile As String = _sPotreeAppFolder + "\" + Path.GetFileNameWithoutExtension(sSourceLAS) + ".bat"
+        Dim iCount As Integer = 1
+        While File.Exists(sBatFile)
+            iCount += 1
+            sBatFile = _sPotreeAppFolder + "\" + Path.GetFileNameWithoutExtension(sSourceLAS) + "_" + iCount.ToString + ".bat"
+        End While
         sTpl = sTpl.Replace("{LAS}", sSourceLAS)
         sTpl = sTpl.Replace("{TARGET}", sTargetFolder)
         ' The target folder is created when the batch file is written, before any conversion has
@@ -508,30 +513,32 @@ Partial Public Class frmExtras
 
 
         Dim sr As New StreamReader(sSource)
+        Try
+            While True
 
-        While True
+                Dim sline As String = sr.ReadLine()
+                If sline Is Nothing Then
+                    Exit While
+                End If
 
-            Dim sline As String = sr.ReadLine()
-            If sline Is Nothing Then
-                Exit While
-            End If
+                If sline.Contains("366000,344000") Then MessageBox.Show("Home")
+                ' CSV fields 3, 4 and 5 carry the east, north and height corrections. Each axis has
+                ' its own origin, and a reader must subtract the same origins after dividing by 1000.
+                de = (CompressdShort(getCSVFieldN(3, sline, ","), -100))
+                dn = (CompressdShort(getCSVFieldN(4, sline, ","), 60))
+                dh = (CompressdShort(getCSVFieldN(5, sline, ","), -50))
 
-            If sline.Contains("366000,344000") Then MessageBox.Show("Home")
-            ' CSV fields 3, 4 and 5 carry the east, north and height corrections. Each axis has
-            ' its own origin, and a reader must subtract the same origins after dividing by 1000.
-            de = (CompressdShort(getCSVFieldN(3, sline, ","), -100))
-            dn = (CompressdShort(getCSVFieldN(4, sline, ","), 60))
-            dh = (CompressdShort(getCSVFieldN(5, sline, ","), -50))
-
-            binWriter.Write(de)
-            binWriter.Write(dn)
-            binWriter.Write(dh)
+                binWriter.Write(de)
+                binWriter.Write(dn)
+                binWriter.Write(dh)
 
 
-            Dim b As Boolean = True
-        End While
-        sr.Close()
-        binWriter.Close()
+                Dim b As Boolean = True
+            End While
+        Finally
+            sr.Close()
+            binWriter.Close()
+        End Try
 
     End Sub
 
@@ -673,10 +680,10 @@ Partial Public Class frmExtras
             For Each sCSV In sCSVs
                 Dim sLines As String() = File.ReadAllLines(sCSV)
                 For Each sline As String In sLines
-                    ' Only the first matching line across all CSVs is used. With neither prefix,
-                    ' the programme name is empty, and Contains("") matches any line that holds
-                    ' the number.
-                    If sline.Contains(sNumber) And sline.Contains(sUsedProgrammeName) Then
+                    ' Only the first line across all CSVs that holds the number as a whole field
+                    ' is used. With neither prefix, the programme name is empty, and Contains("")
+                    ' matches any such line.
+                    If sline.Split(","c).Contains(sNumber) And sline.Contains(sUsedProgrammeName) Then
                         sProgramme = sUsedProgrammeName
                         sBlockName = sNumber
                         sMO = getCSVField(4, sline, ",")

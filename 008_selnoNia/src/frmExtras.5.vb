@@ -542,11 +542,11 @@ Partial Public Class frmExtras
     Private Sub GenChainageMarks(ByVal sSource As String, ByVal sTarget As String, ByVal dSpacing As Double)
         Dim sSourceLines() As String = File.ReadAllLines(sSource)
         Dim w As New StreamWriter(sTarget)
+        ' The FOID base comes from the clock once for the file and is incremented for each
+        ' marker, so markers on different lines never share a FOID.
+        Dim newFoid As Long = Date.Now.Ticks
         For Each sThisLine As String In sSourceLines
             Dim geom As String = pelritoUtils.ExtractJSONfield("_GEOM", sThisLine)
-            ' The FOID base comes from the clock for each source line and is incremented for each
-            ' marker on that line.
-            Dim newFoid As Long = Date.Now.Ticks
             If geom.StartsWith("LINESTRING") Then
                 Dim Lst_Points As New List(Of pelritoMaths.dPT3d)
                 pelritoMaths.WKTtoPTS(geom, Lst_Points)

@@ -157,7 +157,7 @@ Partial Public Class frmExtras
 
         Dim aSubDirs() As String = Directory.GetDirectories(sSourceFolder)
         For Each sGD In aSubDirs
-            TransferAllFiles(sGD, sSourceRoot, sTargetRoot, sCopyMode)
+            iTransferCount += TransferAllFiles(sGD, sSourceRoot, sTargetRoot, sCopyMode)
             ' The label is updated only for top-level folders. Refresh repaints it because the
             ' copy runs on the UI thread.
             If (sSourceFolder = sSourceRoot) Then
@@ -221,6 +221,8 @@ Partial Public Class frmExtras
         Dim sSourceRoot = InputBox("Enter Source", , "C:\DaldaRix\masterconsoledata")
         Dim sTargetRoot = InputBox("Enter Target", , "C:\DaldaRixNew\masterconsoledata")
         Dim sCopyMode = InputBox("Enter Copy Mode", , "Phase1")
+        If (sSourceRoot = "") Then Exit Sub
+        If (sTargetRoot = "") Then Exit Sub
         Dim iCount As Integer = TransferAllFiles(sSourceRoot, sSourceRoot, sTargetRoot, sCopyMode)
         MessageBox.Show("Done (" & iCount.ToString & "Updates)")
     End Sub
@@ -259,10 +261,10 @@ Partial Public Class frmExtras
         If (sWKT = "") Then Return 99999
         Dim aNetworkPts As New List(Of pelritoMaths.dPT3d)
         pelritoMaths.WKTtoPTS(sWKT, aNetworkPts)
+        If (aNetworkPts.Count = 0) Then Return 99999
 
 
-        ' First and Last throw if the WKT yields no points. Only the two ends of the line are
-        ' compared, never its interior vertices.
+        ' Only the two ends of the line are compared, never its interior vertices.
         Dim dFirstNetwork As pelritoMaths.dPT3d = aNetworkPts.First
         Dim dLastNetwork As pelritoMaths.dPT3d = aNetworkPts.Last
 
@@ -463,6 +465,7 @@ Partial Public Class frmExtras
                     If (pelritoUtils.CopyFile(sFName, sTargetCopy)) Then
                         pelritoUtils.DeleteFile(sFName)
                         iDelCount += 1
+                        dTotMoveSize += Convert.ToDouble(pelritoUtils.GetFileLength(sTargetCopy)) / 1000.0 / 1000.0
                     End If
                 End If
             End If

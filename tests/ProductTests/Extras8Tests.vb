@@ -42,9 +42,12 @@ Public Class Extras8Tests
               "Archived/h.txt", "Temp/t.txt", "CoA/Pushed/p.txt", "CoA/Exports/r.DOCX", "CoA/Exports/r.txt")
         File.WriteAllText(sTarget & "/g.txt", "keep")
         Write(sSource, "g.txt")
-        Assert.Equal({"Done (1Updates)"}, ClickExtras("LinkLabel63", sSource, sTarget, "Phase1"))
+        Assert.Equal({"Done (4Updates)"}, ClickExtras("LinkLabel63", sSource, sTarget, "Phase1"))
         Assert.Equal({"CoA/Exports/r.txt", "CoA/job.JFL", "CoA/sub/f.txt", "a.txt", "g.txt"}, Files(sTarget))
         Assert.Equal({"CoA/sub/f.txt", "keep"}, {File.ReadAllText(sTarget & "/CoA/sub/f.txt"), File.ReadAllText(sTarget & "/g.txt")})
+        ' a cancelled source or target prompt ends the tool with nothing transferred
+        Assert.Empty(ClickExtras("LinkLabel63"))
+        Assert.Empty(ClickExtras("LinkLabel63", NewFolder("x63_cancel")))
     End Sub
 
     <Fact>
@@ -66,7 +69,7 @@ Public Class Extras8Tests
         ' the backup roots hold the folders already: the move's copy makes none
         Directory.CreateDirectory(sWebBak & "/CoA/archived")
         Directory.CreateDirectory(sWebBak & "/CoB/K-Uploads")
-        Assert.Equal({"Total Clean:3 BackupSize:0"}, ClickExtras("LinkLabel65", sWeb, sWebBak))
+        Assert.Equal({"Total Clean:3 BackupSize:3.7E-05"}, ClickExtras("LinkLabel65", sWeb, sWebBak))
         Assert.Equal({"CoA/keep.txt"}, Files(sWeb))
         Assert.Equal({"CoA/archived/a.txt", "CoB/K-Uploads/u.txt"}, Files(sWebBak))
 

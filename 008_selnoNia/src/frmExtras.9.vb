@@ -397,6 +397,8 @@ Partial Public Class frmExtras
             fOutFile.Close()
             Return True
         Catch exp As Exception
+            If fInFile1 IsNot Nothing Then fInFile1.Close()
+            If fOutFile IsNot Nothing Then fOutFile.Close()
             Return False
         End Try
 
@@ -414,7 +416,7 @@ Partial Public Class frmExtras
         Dim sJFLfiles() As String = Directory.GetFiles(sAssetSourceFolder, "*.JFL")
         pelritoUtils.DeleteFile(sJFL)
         For Each sJf In sJFLfiles
-            JoinFiles(sJf, sJFL)
+            If Not JoinFiles(sJf, sJFL) Then MessageBox.Show("Could not join " & sJf)
 
         Next
 

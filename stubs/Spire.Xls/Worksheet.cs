@@ -8,7 +8,6 @@ using System.IO;
 using System.Linq;
 using NPOI.SS.UserModel;
 using NPOI.SS.Util;
-using NPOI.XSSF.UserModel;
 using Spire.Xls.Collections;
 
 namespace Spire.Xls
@@ -29,8 +28,6 @@ namespace Spire.Xls
         public string Name => Sheet.SheetName;
         /// <summary>The sheet's position in the workbook, from 0.</summary>
         public int Index => Owner.Book.GetSheetIndex(Sheet);
-        /// <summary>The sheet's id as the workbook file keeps it (sheetId, from 1), which is not its position.</summary>
-        public int SheetId => Owner.Book is XSSFWorkbook x ? (int)x.GetCTWorkbook().sheets.sheet[Index].sheetId : Index + 1;
         public Workbook Workbook => Owner;
         public HyperLinksCollection HyperLinks { get; }
         public PicturesCollection Pictures { get; }

@@ -49,6 +49,8 @@ Public Class ConsolePortalTests
         File.WriteAllLines(Dragdrop("levels.CSV"), {"_FOID,_CLASS,X,Y,Z,Note", "L1,Level,10,20,3,a", "L2,Level,30,40,5,b"})
         Task("b", "ANALUPLOAD,levels.CSV")
         Task("c", "ANALUPLOAD,missing.CSV")
+        File.WriteAllLines(Path.Combine(_sHome, "outside.CSV"), {"_FOID,_CLASS,X,Y,Z,Note", "O1,Level,1,2,3,o"})
+        Task("g", "ANALUPLOAD,..\outside.CSV")
         ' a lat/long company: a valve the store holds in grid numbers, an ad hoc query, a plan task with no uploads
         File.WriteAllText(Path.Combine(_sRoot, "settings.txt"), "SRID=4326")
         Using c As New Npgsql.NpgsqlConnection("Host=127.0.0.1;Port=5433;Database=kportal;Username=postgres"), cmd As New Npgsql.NpgsqlCommand(
@@ -78,7 +80,7 @@ Public Class ConsolePortalTests
         Assert.Equal({"L1", "POINT(10 20 3)", "b"}, {F("_FOID", sAnal(0)), F("_GEOM", sAnal(0)), F("Note", sAnal(1))})
         Dim sSummary As String = File.ReadAllText(Path.Combine(_sOutbox, "Analyser", "levels.TXT"))
         Assert.Contains("L2", sSummary)
-        Assert.Equal(2, Directory.GetFiles(Path.Combine(_sOutbox, "Analyser")).Length)
+        Assert.Equal(2, Directory.GetFiles(Path.Combine(_sOutbox, "Analyser")).Length)   ' a name leading out of the drop folder is not read
         Assert.StartsWith("POINT(-0.12835394", F("_GEOM", Recs(Path.Combine(_sOutbox, "cy", "Valves.JFL")).Single))
         Assert.Equal({_sCo & "G1", _sCo & "G2"}, Recs(Path.Combine(_sOutbox, "cy", "Adhoc.JFL")).Select(Function(s) F("_FOID", s)))
         Assert.True(File.Exists(Path.Combine(_sRoot, "Cache", "Completed", "f.TSK")))

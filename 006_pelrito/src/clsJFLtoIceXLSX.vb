@@ -756,6 +756,7 @@ Public Class clsJFLtoIceXLSX
             Dim sName As String = mySheet.Name
             Dim iCol As Integer
             If sName.ToLower = "layout" Then
+                bFound = True
                 iCol = pelritoUtils.ToInt(sGridCol)
                 Dim iRow As Integer = pelritoUtils.ToInt(iGridRow)
                 For y As Integer = iRow To iRow + iTileSize - 1

@@ -6,7 +6,8 @@
 # the console's mail port; its mails kept in the Maildir $TMPDIR/selnoNia-mail), with the console's mail host
 # mail.tracking.example resolving to 127.0.0.1 (an /etc/hosts line, where it may be written). The sink takes mail only
 # after STARTTLS, with a self-signed certificate for mail.tracking.example made here and added to Mono's machine store
-# as a root (cert-sync, with the system's roots); as Mono's SmtpClient offers only TLS 1.0, the sink's OpenSSL is let
+# as a root (cert-sync, with the system's roots; the subject names the run's folder, so an earlier run's certificate,
+# which cert-sync drops, is never the same file); as Mono's SmtpClient offers only TLS 1.0, the sink's OpenSSL is let
 # take it. Prints the PIDs/dirs to stop them.
 set -euo pipefail
 cd "$(dirname "$0")/.."
@@ -36,7 +37,7 @@ fi
 grep -q " mail.tracking.example" /etc/hosts || { [ -w /etc/hosts ] && echo "127.0.0.1 mail.tracking.example" >> /etc/hosts; } || true
 if ! up 587; then
   TLSDIR=$(mktemp -d /tmp/mailtls.XXXXXX)
-  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=mail.tracking.example" \
+  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=mail.tracking.example/OU=${TLSDIR##*/}" \
     -addext "subjectAltName=DNS:mail.tracking.example" -keyout "$TLSDIR/key.pem" -out "$TLSDIR/cert.pem" 2>/dev/null
   cat /etc/ssl/certs/ca-certificates.crt "$TLSDIR/cert.pem" > "$TLSDIR/roots.pem"
   cert-sync --quiet "$TLSDIR/roots.pem" >/dev/null

@@ -36,10 +36,7 @@ Public Class AddedCodeFaultTests
         ' already in place: left alone
         File.WriteAllText(Path.Combine(sSource, "b.dac"), sHead & """Lat"":-15.79,""Lng"":-47.88,""EastNorth"":""0 0"",""Text"":""{%22OrigLATITUDE%22:%221%22,%22OrigLONGITUDE%22:%222%22}""}]}")
 
-        Using f As New selnoNia.frmExtras
-            f.Show()
-            Assert.Equal({"2 fixed"}, ClickLink(f, "LinkLabel67", sSource, sTarget))
-        End Using
+        Assert.Equal({"2 fixed"}, ClickExtras("LinkLabel67", sSource, sTarget))
         Assert.Equal({"a.dac", "c.dac"}, Directory.GetFiles(sTarget).Select(AddressOf Path.GetFileName).OrderBy(Function(s) s))
         Assert.StartsWith(sHead & """Lat"":-23.5505,""Lng"":-46.6333,""EastNorth"":", File.ReadAllText(Path.Combine(sTarget, "a.dac")))
         Assert.StartsWith(sHead & """Lat"":-22.9068,""Lng"":-43.1729,""EastNorth"":", File.ReadAllText(Path.Combine(sTarget, "c.dac")))

@@ -1,7 +1,5 @@
 Imports System.Drawing
-Imports System.Windows.Forms
 Imports NPOI.XWPF.UserModel
-Imports selnoNia
 
 ''' <summary>
 ''' Console jobs that stopped short, each from its start: the action lines Pause and ProcessAllNewFiles (a Word export
@@ -69,10 +67,7 @@ Public Class ConsoleGapTests
         Dim sWWW As String = Path.Combine(sRoot, "www"), sApp As String = Path.Combine(sRoot, "PotreeConverter")
         Directory.CreateDirectory(sApp)
 
-        Using f As New frmExtras
-            f.Show()
-            ClickLink(f, "LinkLabel1", sWards, "acme", sWWW, sApp)
-        End Using
+        ClickExtras("LinkLabel1", sWards, "acme", sWWW, sApp)
 
         Assert.Equal({"GoAll.bat", "hs1.bat", "hs2.bat", "mr1.bat"}, Directory.GetFiles(sApp).Select(AddressOf Path.GetFileName).OrderBy(Function(s) s, StringComparer.Ordinal))
         Assert.Equal({"call hs1.bat", "call hs2.bat", "call mr1.bat"}, File.ReadAllLines(Path.Combine(sApp, "GoAll.bat")).OrderBy(Function(s) s, StringComparer.Ordinal))
@@ -83,10 +78,7 @@ Public Class ConsoleGapTests
 
         ' an hs1.las on another road gets a batch file of its own
         File.WriteAllText(Path.Combine(sWards, "South", "Mill Rd", "hs1.las"), "LAS")
-        Using f As New frmExtras
-            f.Show()
-            ClickLink(f, "LinkLabel1", sWards, "acme", sWWW, sApp)
-        End Using
+        ClickExtras("LinkLabel1", sWards, "acme", sWWW, sApp)
         Dim sCalls As String() = File.ReadAllLines(Path.Combine(sApp, "GoAll.bat"))
         Assert.Equal(2, sCalls.Select(Function(s) File.ReadAllText(Path.Combine(sApp, s.Substring(5)))).Count(Function(s) s.Contains("hs1.las")))
     End Sub
@@ -101,10 +93,7 @@ Public Class ConsoleGapTests
             b.Save(Path.Combine(sSource, "FB.BMP"), Imaging.ImageFormat.Bmp)
         End Using
 
-        Using f As New frmExtras
-            f.Show()
-            ClickLink(f, "LinkLabel7", sSource, sTarget, "0.5", "YES")
-        End Using
+        ClickExtras("LinkLabel7", sSource, sTarget, "0.5", "YES")
 
         Assert.Equal({"FA.JPG", "FB.JPG"}, Directory.GetFiles(sTarget).Select(AddressOf Path.GetFileName).OrderBy(Function(s) s, StringComparer.Ordinal))
         Dim sSizes As New List(Of String)

@@ -1,18 +1,9 @@
 Imports System.Globalization
-Imports System.Windows.Forms
-Imports selnoNia
 
 ''' <summary>
 ''' frmExtras tools that gave wrong results (issue 20), each started by its link click on records made here.
 ''' </summary>
 Public Class ExtrasSlipTests
-
-    Private Function Click(sLink As String, ParamArray sAnswers() As String) As List(Of String)
-        Using f As New frmExtras
-            f.Show()
-            Return ClickLink(f, sLink, sAnswers)
-        End Using
-    End Function
 
     <Fact>
     Public Sub CountrySidePolyCheckRenamesTheOldIDAndSetsTheFieldItLiesIn()
@@ -25,7 +16,7 @@ Public Class ExtrasSlipTests
             "{_FOID:""W1"",_CLASS:""W"",_GEOM:""POLYGON(1 1 0,3 1 0,3 3 0,1 3 0)"",ID:""OLD1""},",
             "{_FOID:""W2"",_CLASS:""W"",_GEOM:""POLYGON(21 1 0,23 1 0,23 3 0,21 3 0)"",ID:""OLD2""},"})
 
-        Click("LinkLabel17", sSource, sTarget)
+        ClickExtras("LinkLabel17", sSource, sTarget)
 
         Dim sLines() As String = File.ReadAllLines(sTarget)
         Assert.Equal({"W1", "W2"}, sLines.Select(Function(s) F("_FOID", s)))
@@ -42,7 +33,7 @@ Public Class ExtrasSlipTests
             "P2,U2,2100,,3700,,1,12.000,,,350.1234,,98.5000,,,,,,,1010,2010,51",
             "P3,U3,2100,,3800,,1,14.000,,,20.0000,,99.0000,,,,,,,1020,2020,52"})
 
-        Click("LinkLabel31", sFolder)
+        ClickExtras("LinkLabel31", sFolder)
 
         Dim sLines() As String = File.ReadAllLines(Path.Combine(sFolder, "fixed", "a.gka"))
         Assert.Equal(5, sLines.Length)
@@ -62,7 +53,7 @@ Public Class ExtrasSlipTests
             "C3,120,220",
             ",Total number of assets: 3,"})
 
-        Click("LinkLabel33", sFolder)
+        ClickExtras("LinkLabel33", sFolder)
 
         Dim sLines() As String = File.ReadAllLines(Path.Combine(sFolder, "fixed", "Area1.CSV"))
         Assert.Equal("_FOID,_CLASS,AreaName,AssetID,AssetType,Asset_No,X,Y", sLines(0))
@@ -81,7 +72,7 @@ Public Class ExtrasSlipTests
             "{_FOID:""OK"",_CLASS:""Pole"",_GEOM:""POINT(523500 273500 50)"",X_ETRF89:""52.326"",Y_ETRF89:""-0.231""},",
             "{_FOID:""B2"",_CLASS:""Pole"",_GEOM:""POINT(530000 280000 50)"",X_ETRF89:""52.1"",Y_ETRF89:""-0.2"",jobname:""coodfix""},"})
 
-        Click("LinkLabel45", sJFL)
+        ClickExtras("LinkLabel45", sJFL)
 
         Dim sLines() As String = File.ReadAllLines(Path.Combine(sFolder, "Redone.JFL"))
         Assert.Equal({"B1", "B2"}, sLines.Select(Function(s) F("_FOID", s)))
@@ -106,7 +97,7 @@ Public Class ExtrasSlipTests
             File.WriteAllText(s, "{Name:""OnSiteDay1"",Version:""1""}")
         Next
 
-        Dim lstMessages As List(Of String) = Click("LinkLabel54", sForm, sRoot, "Yes", "Yes")
+        Dim lstMessages As List(Of String) = ClickExtras("LinkLabel54", sForm, sRoot, "Yes", "Yes")
 
         Assert.Equal(2, lstMessages.Count)
         For Each s As String In sCopies
@@ -125,7 +116,7 @@ Public Class ExtrasSlipTests
             "{_FOID:""G2"",_CLASS:""gullyplus_1"",_GEOM:""POINT(-1.50002 54.90001 0)"",capturedat:""2022-02-01""},",
             "{_FOID:""G3"",_CLASS:""gullyplus_1"",_GEOM:""POINT(-1.6 54.95 0)"",capturedat:""2022-03-01""},"})
 
-        Click("LinkLabel55", sJFL, "gullyplus_1", "capturedat")
+        ClickExtras("LinkLabel55", sJFL, "gullyplus_1", "capturedat")
 
         Dim sSource() As String = File.ReadAllLines(sJFL)
         Assert.Equal(sHeader, sSource(0))
@@ -145,7 +136,7 @@ Public Class ExtrasSlipTests
             "{_FOID:""ESRI-1"",_CLASS:""zones"",_GEOM:""POLYGON(0 0 0,10 0 0,10 10 0,0 0 0)"",tree_zone_:""Z1"",north_sout:""N"",frequency:""2"",survey_mon:""FEB""},",
             "{_FOID:""ESRI-2"",_CLASS:""zones"",_GEOM:""POLYGON(20 0 0,30 0 0,30 10 0,20 0 0)"",tree_zone_:""Z2"",north_sout:""S"",frequency:""3"",survey_mon:""MAR""},"})
 
-        Click("LinkLabel69", "NorthvaleDC", sZones, sUpload)
+        ClickExtras("LinkLabel69", "NorthvaleDC", sZones, sUpload)
 
         Dim sLines() As String = File.ReadAllLines(sUpload)
         Assert.Equal({"February", "March"}, sLines.Skip(1).Select(Function(s) F("inspMonth", s)))

@@ -758,7 +758,7 @@ Public Class clsJFLtoIceXLSX
             If sName.ToLower = "layout" Then
                 bFound = True
                 iCol = pelritoUtils.ToInt(sGridCol)
-                Dim iRow As Integer = pelritoUtils.ToInt(iGridRow)
+                Dim iRow As Integer = iGridRow
                 For y As Integer = iRow To iRow + iTileSize - 1
                     For X As Integer = iCol To iCol + iTileSize - 1
                         Dim bColorCell As Boolean = True
@@ -1019,7 +1019,7 @@ Public Class clsJFLtoIceXLSX
         Try
             myWebclient.DownloadFile(reqIMG, sLocalJPGname)
         Catch ex As Exception
-            pelritoUtils.logtofile("REQ FAILED " & ex.Message.ToString)
+            pelritoUtils.logtofile("REQ FAILED " & ex.Message)
             pelritoUtils.DeleteFile(sLocalJPGname)
         End Try
         If pelritoUtils.GetFileLength(sLocalJPGname) < 5000 Then pelritoUtils.DeleteFile(sLocalJPGname)
@@ -1199,7 +1199,7 @@ Public Class clsJFLtoIceXLSX
         Dim sCompany As String = pelritoUtils.GetConfigSetting("COMPANY")
         Dim sLocalImageLibrary As String = pelritoUtils.GetMyDaldarixDesktopImageLibraryFolder()
         Dim sRemoteImageLibrary As String = pelritoUtils.GetConfigSetting("PHOTOONLINEURL")
-        Dim sMasterCompanyName As Object = pelritoUtils.ExtractMasterCompanyName(sJFL)
+        Dim sMasterCompanyName As String = pelritoUtils.ExtractMasterCompanyName(sJFL)
         Dim sEMAIL As String = ""
         If sMasterCompanyName <> "" Then
             sCompany = sMasterCompanyName
@@ -1431,9 +1431,9 @@ Public Class clsJFLtoIceXLSX
                                     ' and are recoloured from their value. lastColor survives
                                     ' across cells, so a cell with green font but no green fill
                                     ' takes the colour worked out for the previous marked cell.
-                                    If CType(mySheet.Range(irow, iCol), CellRange).Style.Color = Drawing.Color.FromArgb(0, 255, 0) Then
+                                    If mySheet.Range(irow, iCol).Style.Color = Drawing.Color.FromArgb(0, 255, 0) Then
                                         lastColor = TrafficLightColor(sConstructedValue)
-                                        CType(mySheet.Range(irow, iCol), CellRange).Style.Color = lastColor
+                                        mySheet.Range(irow, iCol).Style.Color = lastColor
                                         If sConstructedValue.ToUpper = "NA" Then mySheet.Range(irow, iCol).Text = "N/A"
                                     End If
                                     If mySheet.Range(irow, iCol).Style.Font.Color = Drawing.Color.FromArgb(0, 255, 0) Then
@@ -1821,7 +1821,7 @@ Public Class clsJFLtoIceXLSX
                 While iCol <= 7
                     Dim sCellValue As String = wpsheet.Range(ii, iCol).Text
                     If sCellValue Is Nothing Then
-                        sCellValue = wpsheet.Range(ii, iCol).Value.ToString
+                        sCellValue = wpsheet.Range(ii, iCol).Value
                     End If
                     If iCol = 1 And sCellValue.ToUpper.Contains("ENVIRONMENT") Then sCellValue = sCellValue
                     If iCol = 5 Then
@@ -2003,25 +2003,25 @@ Public Class clsJFLtoIceXLSX
             sClass = pelritoUtils.ExtractJSONfield("_CLASS", sline)
             If sClass = "GRIDSQUARE" Then
                 sCellRef = pelritoUtils.ExtractJSONfield("EXCELREF", sline)
-                sCurrentColor = CType(worksheet.Range(sCellRef).Style, CellStyleObject).Color
+                sCurrentColor = worksheet.Range(sCellRef).Style.Color
 
                 sInTol = pelritoUtils.ExtractJSONfield("InTol", sline)
                 If sInTol = "True" Then
                     If sCurrentColor.Name = "ffff0000" Then
-                        CType(worksheet.Range(sCellRef).Style, CellStyleObject).Color = Drawing.Color.Purple
+                        worksheet.Range(sCellRef).Style.Color = Drawing.Color.Purple
                     Else
-                        CType(worksheet.Range(sCellRef).Style, CellStyleObject).Color = Drawing.Color.Green
+                        worksheet.Range(sCellRef).Style.Color = Drawing.Color.Green
                     End If
                 ElseIf sInTol = "False" Then
                     If sCurrentColor.Name = "ff008000" Then
-                        CType(worksheet.Range(sCellRef).Style, CellStyleObject).Color = Drawing.Color.Purple
+                        worksheet.Range(sCellRef).Style.Color = Drawing.Color.Purple
                     Else
-                        CType(worksheet.Range(sCellRef).Style, CellStyleObject).Color = Drawing.Color.Red
+                        worksheet.Range(sCellRef).Style.Color = Drawing.Color.Red
                     End If
                     sComment = pelritoUtils.ExtractJSONfield("Notes", sline)
                     CreateComment(worksheet.Range(sCellRef), sComment)
                 Else
-                    CType(worksheet.Range(sCellRef).Style, CellStyleObject).Color = Drawing.Color.Yellow
+                    worksheet.Range(sCellRef).Style.Color = Drawing.Color.Yellow
                 End If
             End If
         Next
@@ -2037,11 +2037,11 @@ Public Class clsJFLtoIceXLSX
         worksheet.Range(lineCount, 7).Text = pelritoUtils.ExtractJSONfield("DeltaNorth", sJsonLine)
         worksheet.Range(lineCount, 8).Text = CheckInTol(sJsonLine).ToString
         If worksheet.Range(lineCount, 8).Text = "True" Then
-            CType(worksheet.Range(lineCount, 8).Style, CellStyleObject).Color = Drawing.Color.Green
+            worksheet.Range(lineCount, 8).Style.Color = Drawing.Color.Green
         ElseIf worksheet.Range(lineCount, 8).Text = "False" Then
-            CType(worksheet.Range(lineCount, 8).Style, CellStyleObject).Color = Drawing.Color.Red
+            worksheet.Range(lineCount, 8).Style.Color = Drawing.Color.Red
         Else
-            CType(worksheet.Range(lineCount, 8).Style, CellStyleObject).Color = Drawing.Color.Yellow
+            worksheet.Range(lineCount, 8).Style.Color = Drawing.Color.Yellow
         End If
         Return True
     End Function

@@ -525,8 +525,7 @@ Public Class clsJFLtoIceXLSX
         For Each sline As String In alLines
             Dim sUSerName As String = pelritoUtils.ExtractJSONfield("UserName", sline).ToLower
             If sUSerName = sFindUSer Then
-                Dim sGPXnum As String = pelritoUtils.ExtractJSONfield("GPXnum", sline)
-                Return sGPXnum
+                Return pelritoUtils.ExtractJSONfield("GPXnum", sline)
             End If
         Next
         Return ""
@@ -1047,8 +1046,7 @@ Public Class clsJFLtoIceXLSX
     Public Shared Function LoadImageFromFileNoLocking(path As String) As Image
         Dim bytes As Byte() = File.ReadAllBytes(path)
         Dim ms = New MemoryStream(bytes)
-        Dim image As Image = Image.FromStream(ms)
-        Return image
+        Return Image.FromStream(ms)
     End Function
     ''' <summary>
     ''' This draws a 2-pixel red ellipse and saves over the same file. The radius is a fifteenth of
@@ -1176,8 +1174,7 @@ Public Class clsJFLtoIceXLSX
     Private Function fixdp(s As String, iDP As Integer) As String
         Dim dval As Double = pelritoUtils.ToDouble(s)
         Dim sForm As String = "0." & New String("0"c, iDP)
-        Dim sRes As String = dval.ToString(sForm)
-        Return sRes
+        Return dval.ToString(sForm)
     End Function
     ''' <summary>
     ''' This fills every placeholder in every cell of the template from one feature. Values are

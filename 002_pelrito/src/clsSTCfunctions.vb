@@ -72,8 +72,6 @@ Public Class clsSTCfunctions
         Dim sPath As String = GetFormFilePath(sChildClass)
         sParentClass = sParentClass.ToUpper
 
-        Dim sResults As String = ""
-
         If File.Exists(sPath) = False Then Return ""
         Dim lsLines() As String = File.ReadAllLines(sPath)
         For Each sline As String In lsLines
@@ -82,8 +80,7 @@ Public Class clsSTCfunctions
             If sDefaultField.Contains(".TXT") = False Then Continue For
             sForm = sDefaultField.Replace(".TXT", "")
             If sForm = sParentClass Or sDefaultField = "LASTPARENTID.TXT" Then
-                sResults = ExtractJSONfield("FieldName", sline)
-                Return sResults
+                Return ExtractJSONfield("FieldName", sline)
             End If
 
         Next
@@ -97,7 +94,6 @@ Public Class clsSTCfunctions
     Private Function FindParentIDFieldName(ByVal sChildClass As String, ByVal sParentClass As String) As String
         Dim sPath As String = GetFormFilePath(sChildClass)
         sParentClass = sParentClass.ToUpper
-        Dim sResults As String = ""
 
         If File.Exists(sPath) = False Then Return ""
         Dim lsLines() As String = File.ReadAllLines(sPath)
@@ -107,8 +103,7 @@ Public Class clsSTCfunctions
             If sDefaultField.Contains(".TXT") = False Then Continue For
             sForm = sDefaultField.Replace(".TXT", "")
             If sForm = sParentClass Then
-                sResults = ExtractJSONfield("FieldName", sline)
-                Return sResults
+                Return ExtractJSONfield("FieldName", sline)
             End If
 
         Next
@@ -282,9 +277,7 @@ Public Class clsSTCfunctions
         Dim iCnt As Integer = CalcDownStreamNumber(sMHNum, sFOID, sAllPipes, sPrimaryPipeGEOM)
 
 
-        Dim sIndex As String = Convert.ToChar(65 + iCnt).ToString()
-
-        Return sIndex
+        Return Convert.ToChar(65 + iCnt).ToString()
 
     End Function
 

@@ -146,17 +146,17 @@ Public Class clsSTCfunctions
 
         sChildLine = sChildLine.Replace("{", "")
 
-        Dim sFOIDname As String = ""
+        Dim sKeyTag As String = ""
 
         If sPrefix <> "" Then
-            sFOIDname = sFOIDname & "." & sPrefix
+            sKeyTag = sKeyTag & "." & sPrefix
         End If
 
         If sSuffix <> "" Then
-            sFOIDname = sFOIDname & "-" & sSuffix
+            sKeyTag = sKeyTag & "-" & sSuffix
         End If
 
-        sChildLine = sChildLine.Replace(":""", sFOIDname & ":""")
+        sChildLine = sChildLine.Replace(":""", sKeyTag & ":""")
 
         sResults = sResults & "," & sChildLine
 
@@ -369,9 +369,9 @@ Public Class clsSTCfunctions
         End If
         Dim oMHCenter As New dPT3d(myBMP.Width / 2, myBMP.Height / 2, 0)
 
-        Dim dLongerPipeLength As Double = myBMP.Width / 10
+        Dim dPipeStartDist As Double = myBMP.Width / 10
 
-        Dim dShortPipeLength As Double = myBMP.Width / 3
+        Dim dPipeEndDist As Double = myBMP.Width / 3
 
         Dim dBreakLength As Double = (myBMP.Width / 2.5)
 
@@ -384,10 +384,10 @@ Public Class clsSTCfunctions
         Dim dX3 As Double
         Dim dY3 As Double
 
-        BrgDistCalc2D(oMHCenter.X, oMHCenter.Y, dBrg, dLongerPipeLength, dX, dY)
+        BrgDistCalc2D(oMHCenter.X, oMHCenter.Y, dBrg, dPipeStartDist, dX, dY)
         ' Bitmap rows grow downward, so each computed Y is mirrored about the centre.
         dY = (myBMP.Height / 2) - (dY - (myBMP.Height / 2))
-        BrgDistCalc2D(oMHCenter.X, oMHCenter.Y, dBrg, dShortPipeLength, dX2, dY2)
+        BrgDistCalc2D(oMHCenter.X, oMHCenter.Y, dBrg, dPipeEndDist, dX2, dY2)
         dY2 = (myBMP.Height / 2) - (dY2 - (myBMP.Height / 2))
 
         BrgDistCalc2D(oMHCenter.X, oMHCenter.Y, dBrg, dBreakLength, dX3, dY3)
@@ -590,7 +590,7 @@ Public Class clsSTCfunctions
         Dim myLines() As String = File.ReadAllLines(sJFL)
         Dim myWriter As New StreamWriter(sTMPRN)
 
-        Dim sLastForm As String = ""
+        Dim sJobCardLine As String = ""
 
         For Each sLine As String In myLines
             Dim bAttsApplied As Boolean = False
@@ -600,7 +600,7 @@ Public Class clsSTCfunctions
             End If
             ' Set once from the first non-blank line and never changed, so that line is appended
             ' under the JobCard tag to every record, itself included.
-            If sLastForm = "" Then sLastForm = sLine
+            If sJobCardLine = "" Then sJobCardLine = sLine
             Dim sForm As String = ExtractJSONfield("_CLASS", sLine)
             If sForm <> "" Then
                 If iCombineParentAndChilds = 1 Or iCombineParentAndChilds = 3 Then
@@ -631,7 +631,7 @@ Public Class clsSTCfunctions
 
                                         ' JobCard is appended again after each merge, and
                                         ' bAttsApplied stops the final append from adding another.
-                                        sLine = ConsumeChild(sLine, sLastForm, "JobCard", "")
+                                        sLine = ConsumeChild(sLine, sJobCardLine, "JobCard", "")
 
                                         bAttsApplied = True
                                         lCnt += 1
@@ -674,7 +674,7 @@ Public Class clsSTCfunctions
                                         If sFOIDTest = sParentFOID Then
                                             LogToFile("consume" & sParentFOID)
                                             sLine = ConsumeChild(sLine, sTestLine, sParentForm, "")
-                                            sLine = ConsumeChild(sLine, sLastForm, "JobCard", "")
+                                            sLine = ConsumeChild(sLine, sJobCardLine, "JobCard", "")
                                             bAttsApplied = True
                                             LogToFile("sLine" & sLine)
                                         End If
@@ -689,7 +689,7 @@ Public Class clsSTCfunctions
 
             End If
             If bAttsApplied = False Then
-                sLine = ConsumeChild(sLine, sLastForm, "JobCard", "")
+                sLine = ConsumeChild(sLine, sJobCardLine, "JobCard", "")
             End If
             myWriter.WriteLine(sLine)
 

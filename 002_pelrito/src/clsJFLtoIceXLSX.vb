@@ -255,8 +255,8 @@ Public Class clsJFLtoIceXLSX
         Next
         Dim iCurRow As Integer = 2
         If iSheetNum > -1 Then iCurRow = workbook.Worksheets(iSheetNum).LastRow + 1
-        Dim newClassSummary As New clsSheetProgress(sClass, iSheetNum, iCurRow)
-        clsSheets.Add(newClassSummary)
+        Dim newSheetProgress As New clsSheetProgress(sClass, iSheetNum, iCurRow)
+        clsSheets.Add(newSheetProgress)
         Return clsSheets(clsSheets.Count - 1)
     End Function
     '
@@ -391,8 +391,8 @@ Public Class clsJFLtoIceXLSX
             If mysheetPortion.iSheetNum > -1 Then
                 Dim iCol As Integer = 1
                 Dim wpsheet As Worksheet = workbook.Worksheets(mysheetPortion.iSheetNum)
-                Dim jobsummaryCols As Spire.Xls.CellRange() = wpsheet.Columns
-                For Each jobsummaryCol In jobsummaryCols
+                Dim sheetColumns As Spire.Xls.CellRange() = wpsheet.Columns
+                For Each sheetColumn In sheetColumns
                     Dim sHeader As String = wpsheet.Range(1, iCol).Text
                     If sHeader Is Nothing Then sHeader = ""
                     Dim sIncomingValue As String = ConvertSingleLineJSONtoSingleCell(JSONline, sHeader)
@@ -488,11 +488,11 @@ Public Class clsJFLtoIceXLSX
     ''' after row 251, so placeholders below that row are never found.
     ''' </summary>
     Private Sub FindSpecialCells(mySheet As Worksheet, specialCells As List(Of clsSpecialCell))
-        Dim iMinCellRow As Integer = mySheet.Rows.Count
-        For irow As Integer = 1 To iMinCellRow
+        Dim iRowCount As Integer = mySheet.Rows.Count
+        For irow As Integer = 1 To iRowCount
             Debug.Print("Row:" & irow)
-            Dim iMinCellCol As Integer = mySheet.Columns.Count
-            For iCol As Integer = 1 To iMinCellCol
+            Dim iColCount As Integer = mySheet.Columns.Count
+            For iCol As Integer = 1 To iColCount
                 Dim sCellValue As String = mySheet.Range(irow, iCol).Text
                 If sCellValue Is Nothing Then Continue For
                 If (sCellValue.StartsWith("{") And sCellValue.EndsWith("}")) Then
@@ -543,9 +543,9 @@ Public Class clsJFLtoIceXLSX
         If Not File.Exists(sJPG) Then Return False
         mySheet.Range(iRow, iCol).Text = ""
         Try
-            Dim ClassBitmap As New Bitmap(Path.GetFullPath(sJPG))
+            Dim myBitmap As New Bitmap(Path.GetFullPath(sJPG))
             If sImageSize.Contains("x") = False Then
-                Dim dAspect = ClassBitmap.Width / ClassBitmap.Height
+                Dim dAspect = myBitmap.Width / myBitmap.Height
                 Dim dNewY = pelritoUtils.ToDouble(sImageSize) / dAspect
                 sImageSize = sImageSize & "x" & dNewY.ToString("0")
             End If
@@ -553,14 +553,14 @@ Public Class clsJFLtoIceXLSX
             Dim iySize As Integer = pelritoUtils.getCSVFieldI(1, sImageSize, "x")
             Dim horizoffset As Integer = 50
             Dim vertoffset As Integer = 5
-            Dim resizedImage = New Bitmap(ClassBitmap, New System.Drawing.Size(ixSize, iySize))
-            Dim neww1 As Spire.Xls.ExcelPicture = mySheet.Pictures.Add(iRow, iCol, resizedImage)
+            Dim resizedImage = New Bitmap(myBitmap, New System.Drawing.Size(ixSize, iySize))
+            Dim myPicture As Spire.Xls.ExcelPicture = mySheet.Pictures.Add(iRow, iCol, resizedImage)
             If Not sImageOffset = "" Then
                 horizoffset = pelritoUtils.getCSVFieldI(0, sImageOffset, "x")
                 vertoffset = pelritoUtils.getCSVFieldI(1, sImageOffset, "x")
             End If
-            neww1.LeftColumnOffset = horizoffset
-            neww1.TopRowOffset = vertoffset
+            myPicture.LeftColumnOffset = horizoffset
+            myPicture.TopRowOffset = vertoffset
 
         Catch ex As Exception
             pelritoUtils.ShowError("Invalid JPG - but continuing" & sJPG)
@@ -852,14 +852,14 @@ Public Class clsJFLtoIceXLSX
                 Else
                     sReplacementJSON = pelritoUtils.ReplaceJSONfield("isVet", "0", sReplacementJSON)
                 End If
-                Dim sRetentionCatXXX As String = pelritoUtils.ExtractJSONfield("Retention Category", sJSONLine)
+                Dim sRetentionCategory As String = pelritoUtils.ExtractJSONfield("Retention Category", sJSONLine)
                 ' Only values longer than 6 characters are split. Commas become "+" first, then
                 ' character 0 goes to RetentionCat and characters 3 to 5 go to ULE. For example,
                 ' "X1 ABC def" gives "X" and "ABC".
-                If sRetentionCatXXX.Length > 6 Then
-                    sRetentionCatXXX = sRetentionCatXXX.Replace(",", "+")
-                    sReplacementJSON = pelritoUtils.ReplaceJSONfield("RetentionCat", sRetentionCatXXX.Substring(0, 1), sReplacementJSON)
-                    sReplacementJSON = pelritoUtils.ReplaceJSONfield("ULE", sRetentionCatXXX.Substring(3, 3), sReplacementJSON)
+                If sRetentionCategory.Length > 6 Then
+                    sRetentionCategory = sRetentionCategory.Replace(",", "+")
+                    sReplacementJSON = pelritoUtils.ReplaceJSONfield("RetentionCat", sRetentionCategory.Substring(0, 1), sReplacementJSON)
+                    sReplacementJSON = pelritoUtils.ReplaceJSONfield("ULE", sRetentionCategory.Substring(3, 3), sReplacementJSON)
                 End If
                 Dim sRetentionClass As String = pelritoUtils.ExtractJSONfield("RetentionClass", sJSONLine)
                 ' Retention class names become digits and "+" becomes a comma, so
@@ -893,11 +893,11 @@ Public Class clsJFLtoIceXLSX
                     sReplacementJSON = pelritoUtils.ReplaceJSONfield("WestSprd", sEvenSprd, sReplacementJSON)
                 End If
                 If pelritoUtils.ExtractJSONfield("Width", sReplacementJSON) <> "" Then
-                    Dim sEvenSprd As String = pelritoUtils.ExtractJSONfield("Width", sReplacementJSON)
-                    sReplacementJSON = pelritoUtils.ReplaceJSONfield("NorthSprd", sEvenSprd, sReplacementJSON)
-                    sReplacementJSON = pelritoUtils.ReplaceJSONfield("EastSprd", sEvenSprd, sReplacementJSON)
-                    sReplacementJSON = pelritoUtils.ReplaceJSONfield("SouthSprd", sEvenSprd, sReplacementJSON)
-                    sReplacementJSON = pelritoUtils.ReplaceJSONfield("WestSprd", sEvenSprd, sReplacementJSON)
+                    Dim sWidth As String = pelritoUtils.ExtractJSONfield("Width", sReplacementJSON)
+                    sReplacementJSON = pelritoUtils.ReplaceJSONfield("NorthSprd", sWidth, sReplacementJSON)
+                    sReplacementJSON = pelritoUtils.ReplaceJSONfield("EastSprd", sWidth, sReplacementJSON)
+                    sReplacementJSON = pelritoUtils.ReplaceJSONfield("SouthSprd", sWidth, sReplacementJSON)
+                    sReplacementJSON = pelritoUtils.ReplaceJSONfield("WestSprd", sWidth, sReplacementJSON)
                 End If
                 ' TreeSpecies is built from the broadleaved, conifer and unusual lists only when
                 ' it is empty.
@@ -929,9 +929,9 @@ Public Class clsJFLtoIceXLSX
     ''' </summary>
     Private Sub RefreshAllWorkSheet(mySheet As Worksheet)
         Dim cells As CellRange() = mySheet.Cells
-        For Each column As CellRange In cells
+        For Each cell As CellRange In cells
             Try
-                If column.HasFormula = True Then column.ReparseFormulaString()
+                If cell.HasFormula = True Then cell.ReparseFormulaString()
             Catch
             End Try
         Next
@@ -1208,10 +1208,10 @@ Public Class clsJFLtoIceXLSX
         Dim lastColor As New System.Drawing.Color
         lastColor = Drawing.Color.White
         For Each mySheet As Worksheet In workbook.Worksheets
-            Dim iMinCellRow As Integer = mySheet.Rows.Count
-            For irow As Integer = 1 To iMinCellRow
-                Dim iMinCellCol As Integer = mySheet.Columns.Count
-                For iCol As Integer = 1 To iMinCellCol
+            Dim iRowCount As Integer = mySheet.Rows.Count
+            For irow As Integer = 1 To iRowCount
+                Dim iColCount As Integer = mySheet.Columns.Count
+                For iCol As Integer = 1 To iColCount
                     Dim bImageLink As Boolean = False
                     Dim sCellFullValue As String = mySheet.Range(irow, iCol).Text
                     Dim sCellVal As String = sCellFullValue
@@ -1350,9 +1350,9 @@ Public Class clsJFLtoIceXLSX
                                 If Not sLocalJPG = "" Then
                                     mySheet.Range(irow, iCol).Text = ""
                                     Try
-                                        Dim ClassBitmap As New Bitmap(Path.GetFullPath(sLocalJPG))
+                                        Dim myBitmap As New Bitmap(Path.GetFullPath(sLocalJPG))
                                         If sXLSsize.Contains("x") = False Then
-                                            Dim dAspect = ClassBitmap.Width / ClassBitmap.Height
+                                            Dim dAspect = myBitmap.Width / myBitmap.Height
                                             Dim dNewY = pelritoUtils.ToDouble(sXLSsize) / dAspect
                                             sXLSsize = sXLSsize & "x" & dNewY.ToString("0")
                                         End If
@@ -1360,14 +1360,14 @@ Public Class clsJFLtoIceXLSX
                                         Dim iySize As Integer = pelritoUtils.getCSVFieldI(1, sXLSsize, "x")
                                         Dim horizoffset As Integer = 50
                                         Dim vertoffset As Integer = 5
-                                        Dim resizedImage = New Bitmap(ClassBitmap, New System.Drawing.Size(ixSize, iySize))
-                                        Dim neww1 As Spire.Xls.ExcelPicture = mySheet.Pictures.Add(irow, iCol, resizedImage)
+                                        Dim resizedImage = New Bitmap(myBitmap, New System.Drawing.Size(ixSize, iySize))
+                                        Dim myPicture As Spire.Xls.ExcelPicture = mySheet.Pictures.Add(irow, iCol, resizedImage)
                                         If Not sXLSoffset = "" Then
                                             horizoffset = pelritoUtils.getCSVFieldI(0, sXLSoffset, "x")
                                             vertoffset = pelritoUtils.getCSVFieldI(1, sXLSoffset, "x")
                                         End If
-                                        neww1.LeftColumnOffset = horizoffset
-                                        neww1.TopRowOffset = vertoffset
+                                        myPicture.LeftColumnOffset = horizoffset
+                                        myPicture.TopRowOffset = vertoffset
 
                                     Catch ex As Exception
                                         pelritoUtils.ShowError("Invalid JPH - but continuing" & sLocalJPG)
@@ -1393,10 +1393,10 @@ Public Class clsJFLtoIceXLSX
                                 If Not sLocalJPG = "" Then
                                     mySheet.Range(irow, iCol).Text = ""
 
-                                    Dim ClassBitmap As New Bitmap(Path.GetFullPath(sLocalJPG))
-                                    Dim neww1 As Spire.Xls.ExcelPicture = mySheet.Pictures.Add(irow, iCol, ClassBitmap)
-                                    neww1.LeftColumnOffset = 10
-                                    neww1.TopRowOffset = 10
+                                    Dim myBitmap As New Bitmap(Path.GetFullPath(sLocalJPG))
+                                    Dim myPicture As Spire.Xls.ExcelPicture = mySheet.Pictures.Add(irow, iCol, myBitmap)
+                                    myPicture.LeftColumnOffset = 10
+                                    myPicture.TopRowOffset = 10
                                 End If
                             Else
                                 ' The numeric path is taken only when COMPANY has the value tested
@@ -1477,11 +1477,11 @@ Public Class clsJFLtoIceXLSX
         For Each wpsheet As Worksheet In workbook.Worksheets
             llines.Clear()
             Dim sTargetCSVname As String = sTargetFolder & "\" & wpsheet.Name & ".TXT"
-            Dim iMinCellRow As Integer = wpsheet.Rows.Count
-            For ii As Integer = 1 To iMinCellRow
+            Dim iRowCount As Integer = wpsheet.Rows.Count
+            For ii As Integer = 1 To iRowCount
                 Dim sline As String = ""
-                Dim iMinCellCol As Integer = wpsheet.Columns.Count
-                For iCol As Integer = 1 To iMinCellCol
+                Dim iColCount As Integer = wpsheet.Columns.Count
+                For iCol As Integer = 1 To iColCount
                     Dim sCellValue As String = wpsheet.Range(ii, iCol).Text
                     If sCellValue Is Nothing Then
                         sCellValue = ""
@@ -1535,9 +1535,9 @@ Public Class clsJFLtoIceXLSX
                     alCSVheaders.Add(sFieldName)
                     sheet.Range(1, iXLScol).Text = sFieldName
                     sheet.Range(1, iXLScol).Style.Font.IsBold = True
-                    Dim impopulation As String = pelritoUtils.ExtractJSONfield("ListEntries", sline)
-                    If Not impopulation = "" Then
-                        Dim lists As String() = impopulation.Split(",")
+                    Dim sListEntries As String = pelritoUtils.ExtractJSONfield("ListEntries", sline)
+                    If Not sListEntries = "" Then
+                        Dim lists As String() = sListEntries.Split(",")
                         Dim iNextListitem As Integer = 1
                         For Each sVal As String In lists
                             sheet.Range(iNextListitem, iXLScol + 50).Text = sVal
@@ -1614,14 +1614,14 @@ Public Class clsJFLtoIceXLSX
         Dim llines As New List(Of String)
         Dim wpsheet As Worksheet = workbook.Worksheets.First
         Dim fileWriter As New StreamWriter(sJSONFile)
-        Dim iMinCellRow As Integer = wpsheet.Rows.Count
-        For iline As Integer = 2 To iMinCellRow
+        Dim iRowCount As Integer = wpsheet.Rows.Count
+        For iline As Integer = 2 To iRowCount
             Dim FOID As String = wpsheet.Range(iline, 1).Text
             If FOID Is Nothing Or FOID = "" Then Continue For
             Dim sClass As String = If(wpsheet.Range(iline, 2).Text, "").Replace(" ", "")
             Dim sJSON As String = "{"
-            Dim iMinCellCol As Integer = wpsheet.Columns.Count
-            For iCol As Integer = 5 To iMinCellCol
+            Dim iColCount As Integer = wpsheet.Columns.Count
+            For iCol As Integer = 5 To iColCount
                 Dim sHeader As String = wpsheet.Range(1, iCol).Text
                 Dim svalue As String = wpsheet.Range(iline, iCol).Text
                 If sHeader Is Nothing Then sHeader = ""
@@ -1667,7 +1667,7 @@ Public Class clsJFLtoIceXLSX
         ' En dashes become hyphens so the split below works on either.
         sAsset = sAsset.Replace("–", "-")
         Dim sNewAssetName As String = pelritoUtils.getCSVField(2, sAsset, "-").Trim
-        Dim sFeatureStyling As String = ""
+        Dim sFeatureType As String = ""
         Dim alLines As New List(Of String)
         If sNewAssetName.Contains("/") Then sNewAssetName = pelritoUtils.getCSVField(0, sNewAssetName, "/").Trim
         sNewAssetName = sNewAssetName.Replace(" ", "_")
@@ -1684,10 +1684,10 @@ Public Class clsJFLtoIceXLSX
             ' The geometry row becomes a Point/Continuous/Area list. Its raw value is the default,
             ' and "Continuous" becomes "Linear" for FeatureType.
             If sFieldName = "Spatial_Geometry" Then
-                sFeatureStyling = pelritoUtils.getCSVField(5, sRawLine, vbTab)
-                sDefault = sFeatureStyling
+                sFeatureType = pelritoUtils.getCSVField(5, sRawLine, vbTab)
+                sDefault = sFeatureType
                 sFieldType = "List"
-                If sFeatureStyling = "Continuous" Then sFeatureStyling = "Linear"
+                If sFeatureType = "Continuous" Then sFeatureType = "Linear"
                 sListEntries = "Point,Continuous,Area"
             End If
             If sFieldName = "Asset_Type" Then
@@ -1744,7 +1744,7 @@ Public Class clsJFLtoIceXLSX
         Next
         ' The first line holds FeatureType and FeatureStyling, then "[" and the field lines. Every
         ' field line, the last included, ends in "},".
-        Dim sfirstLine As String = "{" & pelritoUtils.mkJSONpair("FeatureType", sFeatureStyling) & "," &
+        Dim sfirstLine As String = "{" & pelritoUtils.mkJSONpair("FeatureType", sFeatureType) & "," &
             pelritoUtils.mkJSONpair("FeatureStyling", "Black,0") & "},"
         alLines.Insert(0, sfirstLine)
         alLines.Insert(1, "[")
@@ -1795,8 +1795,8 @@ Public Class clsJFLtoIceXLSX
         If workbook.Worksheets.Count = 1 Then
             Dim wpsheet As Worksheet = workbook.Worksheets(0)
 
-            Dim iMinCellRow As Integer = wpsheet.Rows.Count
-            For ii As Integer = 1 To iMinCellRow
+            Dim iRowCount As Integer = wpsheet.Rows.Count
+            For ii As Integer = 1 To iRowCount
                 Dim sTargetCSVname As String = sTargetFolder & "\" & wpsheet.Name & ".TXT"
                 Dim sLeftMostCellVal As String = wpsheet.Range(ii, 1).Text
                 If Not sLeftMostCellVal Is Nothing Then
@@ -1903,8 +1903,8 @@ Public Class clsJFLtoIceXLSX
         Dim sBody As String = String.Format("Project: {0} {1}Report Production Time: {2} {3}{4}Please find attached the Daily Progress Report, summarised as {5}Total DesignPts: {6}{7}Total ObservationPts: {8} ({9} InTol){10}Observation points recorded in last 24 hours: {11} ({12} InTol){13}", sProject, Environment.NewLine, sReportTime, Environment.NewLine, Environment.NewLine, Environment.NewLine, iDesignPts, Environment.NewLine, iTotalObs, iIntol, Environment.NewLine, iObs24Ago, iInTolin24Ago, Environment.NewLine)
         ' The same tick id names the queued attachment and is passed to the portal.
         Dim sMsgID As String = DateTime.Now.Ticks.ToString
-        Dim sCopiedJFL As String = sExportQ & "\" & sMsgID & ".xlsx"
-        pelritoUtils.CopyFile(sTempXLSX, sCopiedJFL)
+        Dim sCopiedXLSX As String = sExportQ & "\" & sMsgID & ".xlsx"
+        pelritoUtils.CopyFile(sTempXLSX, sCopiedXLSX)
         SendEmailViaPortal(sTargetEmailAddress, sTitle, sBody, sMsgID)
         Return result
     End Function

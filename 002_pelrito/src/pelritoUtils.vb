@@ -243,7 +243,7 @@ Namespace Global
         ' ---------------------------------------------------------------- CSV (fields counted from 0)
 
         Private Function SplitFields(sLine As String, sDelim As String) As String()
-            Return CStr(If(sLine, "")).Split(New String() {sDelim}, StringSplitOptions.None)
+            Return If(sLine, "").Split(New String() {sDelim}, StringSplitOptions.None)
         End Function
 
         Public Function getCSVField(iIndex As Integer, sLine As String, sDelim As String) As String
@@ -665,7 +665,7 @@ Namespace Global
 
         ' A SQL string literal: 'text' with each ' doubled.
         Public Function sqlTextDelim(sText As String) As String
-            Return "'" & CStr(If(sText, "")).Replace("'", "''") & "'"
+            Return "'" & If(sText, "").Replace("'", "''") & "'"
         End Function
 
         ' ---------------------------------------------------------------- dates

@@ -437,7 +437,7 @@ Public Class clsJFLtoIceDOCX
         Dim bDeleteTable As Boolean = False
         For Each row As TableRow In table.Rows
           For Each cell As TableCell In row.Cells
-            For Each myParagraph As Paragraph In CType(cell, Body).Paragraphs
+            For Each myParagraph As Paragraph In cell.Paragraphs
               Dim sText As String = myParagraph.Text
               Debug.Print(sText)
               If sText.Contains("{") Then
@@ -491,7 +491,7 @@ Public Class clsJFLtoIceDOCX
         For Each table As Table In head.Tables
           For Each row As TableRow In table.Rows
             For Each cell As TableCell In row.Cells
-              For Each myParagraph As Paragraph In CType(cell, Body).Paragraphs
+              For Each myParagraph As Paragraph In cell.Paragraphs
                 Dim sText As String = myParagraph.Text
                 Debug.Print(sText)
                 If sText.Contains("{") Then
@@ -899,9 +899,9 @@ Public Class clsJFLtoIceDOCX
   Private Sub AddTableRow(t As Table, ByVal sFieldDesc As String, ByVal sFieldName As String, ByVal sFieldType As String)
 
     Dim _tableRow As TableRow = t.AddRow(2)
-    Dim myParaName As Paragraph = CType(_tableRow.Cells(0), Body).AddParagraph
+    Dim myParaName As Paragraph = _tableRow.Cells(0).AddParagraph
     myParaName.Text = sFieldDesc
-    Dim myParaValue As Paragraph = CType(_tableRow.Cells(1), Body).AddParagraph
+    Dim myParaValue As Paragraph = _tableRow.Cells(1).AddParagraph
     If sFieldType = "Photo" Then
       myParaValue.Text = "{IMAGE:" & sFieldName & ":200:}"
     ElseIf sFieldType = "Sketch" Then
@@ -1073,11 +1073,11 @@ Public Class clsJFLtoIceDOCX
   End Sub
   Private Sub AddMultipleHyperLinks(c As TableCell, ByVal sValue As String)
     If Not sValue.Contains("+") Then
-      CType(c, Body).AddParagraph.AppendHyperlink(mkLink(sValue), ShortenName(sValue), HyperlinkType.WebLink)
+      c.AddParagraph.AppendHyperlink(mkLink(sValue), ShortenName(sValue), HyperlinkType.WebLink)
     Else
       Dim sComps As String() = sValue.Split("+"c)
       For Each sComp In sComps
-        CType(c, Body).AddParagraph.AppendHyperlink(mkLink(sComp), ShortenName(sComp), HyperlinkType.WebLink)
+        c.AddParagraph.AppendHyperlink(mkLink(sComp), ShortenName(sComp), HyperlinkType.WebLink)
       Next
     End If
   End Sub
@@ -1098,7 +1098,7 @@ Public Class clsJFLtoIceDOCX
           If sValue.Contains(".JPG") Then
             AddMultipleHyperLinks(_tableRow.Cells(i), sValue)
           Else
-            CType(_tableRow.Cells(i), Body).AddParagraph.Text = getCSVField(i, Srow, ",")
+            _tableRow.Cells(i).AddParagraph.Text = getCSVField(i, Srow, ",")
           End If
         Next
       Next

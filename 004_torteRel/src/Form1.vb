@@ -715,9 +715,7 @@ Public Class Form1
         Dim sBad As String = sWrongRef.Substring(If(sWrongRef.Length < 6, sPrefix.Length, sWrongRef.Length - 6))
         If sPrefix = "" Or sBad = "" Then MsgBox("Realy Wrong") : Return ""
         Dim nNum As Integer = ToInt(sBad)
-        Dim sOut As String = sPrefix & nNum.ToString("0000000")
-
-        Return sOut
+        Return sPrefix & nNum.ToString("0000000")
     End Function
 
     Private Sub WriteBrilatecFix(sClass As String, sMultiSQLReport As String, ByRef sResuls As String)
@@ -981,8 +979,7 @@ Public Class Form1
     Private Function SetJobIDasSent(sDataSource As String, sJobID As String) As Boolean
         Dim thisExt As pelritoExternalDataSourceDefinition = LoadIndividualDataSource(sDataSource)
         Dim myDB As New pelritoDBaccess(thisExt.sSourceFile)
-        Dim bOK As Boolean = myDB.UpdateSingleField(thisExt.sSourceTable, thisExt.sSourceFOID, sJobID, "Sent", "Y", True)
-        Return bOK
+        Return myDB.UpdateSingleField(thisExt.sSourceTable, thisExt.sSourceFOID, sJobID, "Sent", "Y", True)
     End Function
 
     Public Function BuildNextAssignment(sAssignmentQuery As String) As String
@@ -1236,24 +1233,20 @@ Public Class Form1
 
         ValidateFOIDs(thisExt.sClass, thisExt.sSourceTable, thisExt.sSourceFOID)
 
-        Dim nRes As Integer = GenericPerformSourceQuery(thisExt, sExpandedQuery, sJFL)
-
-        Return nRes
+        Return GenericPerformSourceQuery(thisExt, sExpandedQuery, sJFL)
 
     End Function
 
     Public Function PerformQueryOnDataSource(sDataSource As String, sSQL As String, sJFL As String) As Integer
         Dim thisExt As pelritoExternalDataSourceDefinition = LoadIndividualDataSource(sDataSource)
-        Dim nRes As Integer = GenericPerformSourceQuery(thisExt, sSQL, sJFL)
-        Return nRes
+        Return GenericPerformSourceQuery(thisExt, sSQL, sJFL)
     End Function
 
     Public Function PerformConnectionTest(sSourceName As String, ByRef sErrorMsg As String) As Integer
         Try
             Dim thisExt As pelritoExternalDataSourceDefinition = LoadIndividualDataSource(sSourceName)
             Dim sSQL As String = "SELECT count(*) from " & thisExt.sSourceTable
-            Dim nRes As Integer = GenericPerformSourceQuery(thisExt, sSQL, "")
-            Return nRes
+            Return GenericPerformSourceQuery(thisExt, sSQL, "")
         Catch ex As Exception
             sErrorMsg = ex.Message
             Return -1
@@ -1336,8 +1329,7 @@ Public Class Form1
         sSQL = sSQL.Replace("<TABLE>", thisExt.sSourceTable)
         sSQL = sSQL.Replace("<DATASOURCE>", thisExt.sSourceTable)
         sSQL = sSQL.Replace("<FOIDFIELD>", thisExt.sSourceFOID)
-        Dim sres As String = GenericPerformQueryWithResults(thisExt, sSQL)
-        Return sres
+        Return GenericPerformQueryWithResults(thisExt, sSQL)
     End Function
 
     Public Sub SetScreenParameters(lx As Double, ly As Double, ux As Double, uy As Double)

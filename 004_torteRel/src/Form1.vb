@@ -1098,7 +1098,7 @@ Public Class Form1
                 jsn = pelritoUtils.ReplaceJSONfield("Age", nAge.ToString, jsn)
 
                 Dim sPeriod As String = CalcPeriod(dtCap)
-                jsn = pelritoUtils.ReplaceJSONfield("Period", sPeriod.ToString, jsn)
+                jsn = pelritoUtils.ReplaceJSONfield("Period", sPeriod, jsn)
 
                 streamtgt.WriteLine(jsn)
             Next

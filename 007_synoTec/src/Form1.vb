@@ -108,19 +108,19 @@ Public Class Form1
     Private Function StartMasterTemplateConversion(sJFL As String) As Integer
 
         Dim sTemplate As String = "Master Template"
-        Dim sJSON As String
+        Dim sXLSX As String
         If sJFL.Contains("|") Then
-            Dim sTempJFL As String = getCSVField(2, sJFL, "|")
+            Dim sCopyFolder As String = getCSVField(2, sJFL, "|")
             sTemplate = getCSVField(0, sJFL, "|")
             sJFL = getCSVField(1, sJFL, "|")
-            If sTempJFL <> "" Then
-                System.IO.Directory.CreateDirectory(sTempJFL)
-                Dim sCopyJFL As String = sTempJFL & "\" & System.IO.Path.GetFileName(sJFL)
+            If sCopyFolder <> "" Then
+                System.IO.Directory.CreateDirectory(sCopyFolder)
+                Dim sCopyJFL As String = sCopyFolder & "\" & System.IO.Path.GetFileName(sJFL)
                 CopyFile(sJFL, sCopyJFL)
                 sJFL = sCopyJFL
             End If
         End If
-        sJSON = System.IO.Path.ChangeExtension(sJFL, ".XLSX")
+        sXLSX = System.IO.Path.ChangeExtension(sJFL, ".XLSX")
 
         Dim sTemplateXLSX As String = System.IO.Path.ChangeExtension(pelritoUtils.GetFormFilePath("templates\" & sTemplate), ".xlsx")
 
@@ -154,14 +154,14 @@ Public Class Form1
             ' search pattern, and each matching file in that folder becomes its own XLSX with the
             ' results summed.
             If sJFL.Contains("Grid Tracking") Then
-                iIDX = jflToXLSX.ConvertJFLtoGridTrackingTemplate(sJFL, sJSON, sTemplateXLSX)
+                iIDX = jflToXLSX.ConvertJFLtoGridTrackingTemplate(sJFL, sXLSX, sTemplateXLSX)
             ElseIf Not sJFL.Contains("*") Then
-                iIDX = jflToXLSX.ConvertJFLtoPagedXLSTemplate(sJFL, sJSON, sTemplateXLSX)
+                iIDX = jflToXLSX.ConvertJFLtoPagedXLSTemplate(sJFL, sXLSX, sTemplateXLSX)
             Else
                 Dim asJFL() As String = System.IO.Directory.GetFiles(System.IO.Path.GetDirectoryName(sJFL), System.IO.Path.GetFileName(sJFL))
                 For Each sChildJFL In asJFL
-                    sJSON = System.IO.Path.ChangeExtension(sChildJFL, ".XLSX")
-                    iIDX += jflToXLSX.ConvertJFLtoPagedXLSTemplate(sChildJFL, sJSON, sTemplateXLSX)
+                    sXLSX = System.IO.Path.ChangeExtension(sChildJFL, ".XLSX")
+                    iIDX += jflToXLSX.ConvertJFLtoPagedXLSTemplate(sChildJFL, sXLSX, sTemplateXLSX)
                 Next
 
             End If
@@ -170,8 +170,8 @@ Public Class Form1
             ' No template was found, so the job is written with the simple layout.
             lblStatus.Text = "Converting To Default XLSX"
             Call pauseForSecs(1)
-            sJSON = System.IO.Path.ChangeExtension(sJSON, ".XLSX")
-            iIDX = jflToXLSX.ConvertJFLtoSimpleXLS(sJFL, sJSON, "")
+            sXLSX = System.IO.Path.ChangeExtension(sXLSX, ".XLSX")
+            iIDX = jflToXLSX.ConvertJFLtoSimpleXLS(sJFL, sXLSX, "")
         End If
 
         Beep()
@@ -232,10 +232,10 @@ Public Class Form1
     ''' </summary>
     Private Function StartQAConversion(sJFL As String) As Integer
 
-        Dim sTempJFL As String = ""
+        Dim sTempFolder As String = ""
         If sJFL.Contains("|") Then
-            sTempJFL = getCSVField(2, sJFL, "|")
-            System.IO.Directory.CreateDirectory(sTempJFL)
+            sTempFolder = getCSVField(2, sJFL, "|")
+            System.IO.Directory.CreateDirectory(sTempFolder)
             sJFL = getCSVField(1, sJFL, "|")
         End If
         Dim sJFLNetwork As String = System.IO.Path.GetDirectoryName(sJFL) & "\Network.JFL"
@@ -251,11 +251,11 @@ Public Class Form1
         Next
         Dim sJFLLines() As String = System.IO.File.ReadAllLines(sJFL)
         Dim as1 As String()
-        as1 = System.IO.Directory.GetFiles(sTempJFL & "\FormsToExport\", "*.jsn")
+        as1 = System.IO.Directory.GetFiles(sTempFolder & "\FormsToExport\", "*.jsn")
         Dim iRC As Integer
         For Each sName In as1
             Dim sStructure As String = System.IO.Path.GetFileNameWithoutExtension(sName)
-            Dim sThisJFL As String = sTempJFL & "\" & sStructure & ".JFL"
+            Dim sThisJFL As String = sTempFolder & "\" & sStructure & ".JFL"
             ' The StreamWriter overwrites any earlier file of that name.
             Dim sw As New StreamWriter(sThisJFL)
             sw.WriteLine(sJFLLines(0))

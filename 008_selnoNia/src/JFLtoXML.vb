@@ -469,7 +469,7 @@ Public Class JFLtoXML
                                     ' Each point needs an id attribute, because faces refer to
                                     ' points by that id.
                                     Dim sfoid As String = l5En.Attributes("id").Value
-                                    Dim sCoords As String = l5En.InnerText.ToString
+                                    Dim sCoords As String = l5En.InnerText
                                     Dim sTriNode As String = mkTriangleNodeJSON(sfoid, sCoords)
                                     sPNTLines.Add(sTriNode)
                                 Next
@@ -480,7 +480,7 @@ Public Class JFLtoXML
                                 Dim gCount As XmlNode = l4En
                                 For iFace As Integer = 0 To l4c - 1
                                     Dim l5En As XmlNode = gCount.ChildNodes(iFace)
-                                    Dim sv1v2v3 As String = l5En.InnerText.ToString
+                                    Dim sv1v2v3 As String = l5En.InnerText
                                     ' Faces look up vertices in sPNTLines, so Pnts must come
                                     ' before Faces in the Definition. Otherwise every vertex
                                     ' lookup fails and the face is skipped.

@@ -378,8 +378,7 @@ Partial Public Class frmMaster
 
     End Function
     Private Function GetMasterFormFilePath(ByVal sCompany As String, ByVal sFormName As String) As String
-        Dim sJSNFormPath As String = GetMyMasterConsoleRootFolder(sCompany) & "\Forms\" & sFormName & ".JSN"
-        Return sJSNFormPath
+        Return GetMyMasterConsoleRootFolder(sCompany) & "\Forms\" & sFormName & ".JSN"
     End Function
     Private Function doesFormContainsField(ByVal sCompany As String, ByVal sCLASS As String, ByVal sField As String) As Boolean
         Dim sJSNfilePath As String = GetMasterFormFilePath(sCompany, sCLASS)

@@ -518,8 +518,7 @@ Partial Public Class frmMaster
         For Each sLine In sProgammeLines
             Dim sFOID = pelritoUtils.getCSVField(0, sLine, ",")
             If sFOID = sFOIDToFind Then
-                Dim sValue = pelritoUtils.getCSVField(1, sLine, ",")
-                Return sValue
+                Return pelritoUtils.getCSVField(1, sLine, ",")
             End If
         Next
         Return ""

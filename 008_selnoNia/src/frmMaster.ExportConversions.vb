@@ -271,8 +271,7 @@ Partial Public Class frmMaster
             Return ""
         End If
         'zip export folder
-        Dim sZip As String = ZipFolder(sCSV, "*.*")
-        Return sZip
+        Return ZipFolder(sCSV, "*.*")
     End Function
 
     Private Function ConvertToZippedSHP(sCompany As String, sJFL As String, sExportFolder As String) As String
@@ -295,8 +294,7 @@ Partial Public Class frmMaster
             Return ""
         End If
         'zip export folder
-        Dim sZip As String = ZipFolder(sSHP, "*.*")
-        Return sZip
+        Return ZipFolder(sSHP, "*.*")
     End Function
     Private Function ConvertToZippedMidMif(sJFL As String, sExportFolder As String) As String
         Dim sMID As String = sExportFolder & "\" & Path.GetFileNameWithoutExtension(sJFL) & ".MID"
@@ -307,8 +305,7 @@ Partial Public Class frmMaster
             Return ""
         End If
         'zip export folder
-        Dim sZip As String = ZipFolder(sMID, "*.*")
-        Return sZip
+        Return ZipFolder(sMID, "*.*")
     End Function
 
     Private Function ConvertToKMZ(sJFL As String, sExportFolder As String) As String
@@ -336,8 +333,7 @@ Partial Public Class frmMaster
             Return ""
         End If
         'zip export folder
-        Dim sZip As String = ZipFolder(sDXF, "*.*")
-        Return sZip
+        Return ZipFolder(sDXF, "*.*")
     End Function
     Private Sub ValidateJPG(sLocalFile As String)
         Dim bBAD As Boolean = False

@@ -808,8 +808,7 @@ Partial Public Class frmMaster
             Return ""
         End If
 
-        Dim sResult As String = pelritoUtils.GetSetting(sSetting, sCompanyMiniFile)
-        Return sResult
+        Return pelritoUtils.GetSetting(sSetting, sCompanyMiniFile)
 
 
     End Function
@@ -836,9 +835,7 @@ Partial Public Class frmMaster
 
         Dim sConnectionLine As String = sSourcesTxt.Substring(niPos0, niposEnd - niPos0).Replace(Environment.NewLine, "")
 
-        Dim sReply As String = pelritoUtils.ExtractJSONfield(sSetting, sConnectionLine)
-
-        Return sReply
+        Return pelritoUtils.ExtractJSONfield(sSetting, sConnectionLine)
 
     End Function
 
@@ -863,9 +860,7 @@ Partial Public Class frmMaster
 
         Dim sConnectionLine As String = sSourcesTxt.Substring(niPos0, niposEnd - niPos0).Replace(Environment.NewLine, "")
 
-        Dim sReply As String = pelritoUtils.ExtractJSONfield(sSetting, sConnectionLine)
-
-        Return sReply
+        Return pelritoUtils.ExtractJSONfield(sSetting, sConnectionLine)
 
     End Function
 

@@ -47,8 +47,7 @@ Partial Public Class frmMaster
         sTempJFLlist = File.ReadAllLines(sJFL)
         swTempJFL = New StreamWriter(sJFL)
         For Each sTmp In sTempJFLlist
-            Dim sText = mkForceDaldarixJSON(sTmp)
-            swTempJFL.WriteLine(sText)
+            swTempJFL.WriteLine(mkForceDaldarixJSON(sTmp))
         Next
         swTempJFL.Close()
         Return nRes
@@ -527,11 +526,8 @@ Partial Public Class frmMaster
     Private Function PerformBackgroundMapQueryToJFL(sCompany As String, sClass As String, squerySQL As String, sQueryJFL As String) As Integer
         Dim PG As New pelrito.clsJFLtoPostGIS
         Dim sPostGISConnectionFile As String
-        Dim nRes As Integer
         sPostGISConnectionFile = GetMyMasterConsoleRootFolder(sCompany) & "\KportalHostedPostGIS.postgisconnection"
-        nRes = PG.RebuildJFLfromPostGISDBquery(sPostGISConnectionFile, "", sClass, squerySQL, sQueryJFL)
-
-        Return nRes
+        Return PG.RebuildJFLfromPostGISDBquery(sPostGISConnectionFile, "", sClass, squerySQL, sQueryJFL)
     End Function
 
     Private Function PerformJFLtoBkgnd(sQueryJFL As String) As String

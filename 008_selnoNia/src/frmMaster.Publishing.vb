@@ -215,8 +215,7 @@ Partial Public Class frmMaster
         Dim xCust As New clsCustomisations
 
         Dim lPTS2 As List(Of dPT3d) = xCust.SimplifyGeom(lPTS, 0.1, bIsClosed)
-        Dim sReturngeom As String = PolyLinetoWKT(lPTS2, bIsClosed)
-        Return sReturngeom
+        Return PolyLinetoWKT(lPTS2, bIsClosed)
     End Function
 
     Private Function GenertateCleasingReport(sAccount As String, sSourceJFL As String)
@@ -678,8 +677,7 @@ Partial Public Class frmMaster
             Dim sClass As String = ExtractJSONfield("_CLASS", sLine)
 
             If sClass.ToUpper = "JOBCARD" Then
-                Dim sClassAMMENDED As String = UpdateJSONField("_CLASS", "JobLocation", sLine)
-                sLine = sClassAMMENDED
+                sLine = UpdateJSONField("_CLASS", "JobLocation", sLine)
             End If
 
             xWriter.WriteLine(sLine)
@@ -810,8 +808,7 @@ Partial Public Class frmMaster
     Private Function ConvertCSVToJFL(sCSV As String, sJFL As String, sCompany As String) As Boolean
         Dim xConverter As New JFLtoASCII
         xConverter.SetConversionSetting("IIS", sCompany)
-        Dim bResult As Boolean = xConverter.ConvertCSVtoJFL(sCSV, sJFL, "")
-        Return bResult
+        Return xConverter.ConvertCSVtoJFL(sCSV, sJFL, "")
 
     End Function
     Private Function ConvertCSVToJFL2(sCSV As String, sCompany As String, sJFLFolder As String) As Boolean
@@ -875,23 +872,19 @@ Partial Public Class frmMaster
         xConverter.SetSetting("DUPLICATEFOIDONIMOPRT", "True")
 
         If _sForceCompanyNameinFOID <> "" Then
-            Dim sForms As Object = GetMyMasterConsoleRootFolder(_sForceCompanyNameinFOID) & "\Forms"
+            Dim sForms As String = GetMyMasterConsoleRootFolder(_sForceCompanyNameinFOID) & "\Forms"
             SetConfigSetting("DESKTOPFORMSFOLDER", sForms)
             xConverter.SetSetting("COMPANYNAME", _sForceCompanyNameinFOID)
         End If
 
-        Dim bResult As Boolean = xConverter.ConvertSHPtoJFL(sSHP, sJFL, "")
-
-        Return bResult
+        Return xConverter.ConvertSHPtoJFL(sSHP, sJFL, "")
 
     End Function
 
     Private Function ConvertMIDToJFL(sMID As String, sJFL As String) As Boolean
 
         Dim xConverter As New JFLtoASCII
-        Dim bResult As Boolean = xConverter.ConvertMIDMIFtoJFL(sMID, sJFL, "")
-
-        Return bResult
+        Return xConverter.ConvertMIDMIFtoJFL(sMID, sJFL, "")
 
     End Function
 

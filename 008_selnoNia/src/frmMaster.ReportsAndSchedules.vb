@@ -276,8 +276,7 @@ Partial Public Class frmMaster
         iPos = iPos + sFind.Length + 1
         Dim iEnd As Integer = sSettings.IndexOf("+", iPos)
         If iEnd = -1 Then Return ""
-        Dim sVal As String = sSettings.Substring(iPos, iEnd - iPos)
-        Return sVal
+        Return sSettings.Substring(iPos, iEnd - iPos)
 
     End Function
 

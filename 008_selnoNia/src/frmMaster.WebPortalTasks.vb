@@ -646,8 +646,6 @@ Partial Public Class frmMaster
 
     Private Function CallExternalQueryRunner(ByVal sRoot As String, ByVal sReportFormat As String, ByVal sReportExt As String) As String
 
-        Dim sTempReport As String
-
 
         Dim sQueryApp As String = "C:\k-matic\reportapp\pelritoExternalQueryRunner.exe"
         Dim sOutputFile As String
@@ -684,9 +682,7 @@ Partial Public Class frmMaster
         pelritoUtils.StartNewApp(sQueryApp, sParams, True, True, False)
         pelritoUtils.AppendToFile(System.IO.Path.GetDirectoryName(sQueryApp) & "\Shell.log", "Looking for:" & sOutputFile)
 
-        sTempReport = sOutputFile
-
-        Return sTempReport
+        Return sOutputFile
 
     End Function
 
@@ -738,8 +734,7 @@ Partial Public Class frmMaster
     Private Function GetPortalUsersEmail(ByVal sCompany As String, ByVal sPortalUser As String) As String
         Dim sUserFile As String = _sPortalConfigFolder & "\" & sCompany & "\K-Users\" & sPortalUser & ".TXT"
         If Not IO.File.Exists(sUserFile) Then Return ""
-        Dim sEMail As String = pelritoUtils.GetSetting("EMAIL", sUserFile, -1)
-        Return sEMail
+        Return pelritoUtils.GetSetting("EMAIL", sUserFile, -1)
     End Function
 
     Private Function getSingleJobReportName(ByVal sTempReport As String)

@@ -341,8 +341,7 @@ Partial Public Class frmMaster
         If Not sFile.Contains("outbox") Then Return False
         Dim sTarget As String = sFile.Replace("outbox", "sent")
         Directory.CreateDirectory(Path.GetDirectoryName(sTarget))
-        Dim bCp As Boolean = pelritoUtils.CopyFile(sSource, sTarget)
-        Return bCp
+        Return pelritoUtils.CopyFile(sSource, sTarget)
     End Function
 
     Private Function CopyToFailed(ByVal sFile As String)
@@ -351,8 +350,7 @@ Partial Public Class frmMaster
         If Not sFile.Contains("outbox") Then Return False
         Dim sTarget As String = sFile.Replace("outbox", "failed")
         Directory.CreateDirectory(Path.GetDirectoryName(sTarget))
-        Dim bCp As Boolean = pelritoUtils.CopyFile(sSource, sTarget)
-        Return bCp
+        Return pelritoUtils.CopyFile(sSource, sTarget)
     End Function
     ''' <summary>
     ''' Each subfolder uploads to a remote folder of the same name. Files lying directly in the

@@ -121,10 +121,10 @@ Public Class JFLtoXML
         Dim i As Integer = 0
         Dim str As String = ""
         Dim outTheFarm As StreamWriter = New StreamWriter(sJFL)
-        Dim inTheJFL As StreamReader = New StreamReader(sXML)
+        Dim inTheXML As StreamReader = New StreamReader(sXML)
         Dim sXMLName As String = Path.GetFileNameWithoutExtension(sXML)
 
-        xmlDoc.Load(inTheJFL)
+        xmlDoc.Load(inTheXML)
 
         ' read animals form xml and add to JFL
 
@@ -188,7 +188,7 @@ Public Class JFLtoXML
         ' The writer must be closed before the file is renamed and before the pregnancy filter
         ' reopens it.
         outTheFarm.Close()
-        inTheJFL.Close()
+        inTheXML.Close()
 
 
         'Find the meain details for the farm, herd test type and interp and reexpand the options in the list (from abbreviate values in xml)
@@ -431,9 +431,9 @@ Public Class JFLtoXML
         Dim i As Integer = 0
         Dim str As String = ""
         Dim outTheFarm As StreamWriter = New StreamWriter(sJFL)
-        Dim inTheJFL As StreamReader = New StreamReader(sXML)
+        Dim inTheXML As StreamReader = New StreamReader(sXML)
         Dim sXMLName As String = Path.GetFileNameWithoutExtension(sXML)
-        xmlDoc.Load(inTheJFL)
+        xmlDoc.Load(inTheXML)
 
         'An arrat of the point lines to be reacalled whne writing the surfaces lines
         Dim sPNTLines As New List(Of String)
@@ -500,7 +500,7 @@ Public Class JFLtoXML
             Next
         End If
         outTheFarm.Close()
-        inTheJFL.Close()
+        inTheXML.Close()
         Return True
     End Function
 

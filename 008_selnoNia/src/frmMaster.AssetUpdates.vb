@@ -19,7 +19,7 @@ Partial Public Class frmMaster
         ' Single quotes are doubled so the values stay inside their SQL string literals.
         Dim sSQL As String = "SELECT FOID," & sGeomField & ",featclass,fielduser,project,jobname,json FROM <TABLE> WHERE company='" & Replace(sShortAcct, "'", "''") & "' AND FOID='" & Replace(sFOID, "'", "''") & "'"
         ' The tick count gives each run its own queue file name.
-        Dim sFinalCSV As String = _sDigitiserFolder & "\JFLQueue\FeatureExplode-" & Now.Ticks.ToString & ".JFL"
+        Dim sFinalJFL As String = _sDigitiserFolder & "\JFLQueue\FeatureExplode-" & Now.Ticks.ToString & ".JFL"
         ' The lookup runs before the queue file is opened, so an unknown FOID leaves no file
         ' behind.
         If BuildSimpleJFL(sShortAcct, sTempJFL, sSQL) = False Then
@@ -28,7 +28,7 @@ Partial Public Class frmMaster
         End If
 
         Dim sJFLData() As String = File.ReadAllLines(sTempJFL)
-        Dim sWriter As New StreamWriter(sFinalCSV)
+        Dim sWriter As New StreamWriter(sFinalJFL)
         Dim sHeader As String = mkJobHeader("Manual Edit", sPortalUserName, sShortAcct)
         sWriter.WriteLine(sHeader)
 
@@ -59,7 +59,7 @@ Partial Public Class frmMaster
         ' With nothing exploded the queue file holds only the header, so it is deleted rather than
         ' queued.
         If iExplodeCount < 1 Then
-            DeleteFile(sFinalCSV)
+            DeleteFile(sFinalJFL)
             WritePortalNotification(sShortAcct, sPortalUserName, "0  Features Exploded", "", "")
         Else
             WritePortalNotification(sShortAcct, sPortalUserName, iExplodeCount.ToString & " Feature Explode Started", "", "")
@@ -255,11 +255,11 @@ Partial Public Class frmMaster
 
     Private Sub ArchiveFile(sFile As String)
         Dim sFolder As String = Path.GetDirectoryName(sFile)
-        Dim sArchivedate As String = sFolder & "\Archived"
-        Directory.CreateDirectory(sArchivedate)
+        Dim sArchiveFolder As String = sFolder & "\Archived"
+        Directory.CreateDirectory(sArchiveFolder)
         ' For example, JobCard.JSN is copied to Archived\JobCard-<ticks>.JSN, so every run keeps
         ' its own copy.
-        Dim sBackupFormDef As String = sArchivedate & "\" & Path.GetFileNameWithoutExtension(sFile) & "-" & Now.Ticks.ToString & Path.GetExtension(sFile)
+        Dim sBackupFormDef As String = sArchiveFolder & "\" & Path.GetFileNameWithoutExtension(sFile) & "-" & Now.Ticks.ToString & Path.GetExtension(sFile)
         CopyFile(sFile, sBackupFormDef)
     End Sub
 

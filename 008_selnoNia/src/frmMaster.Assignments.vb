@@ -179,9 +179,9 @@ Partial Public Class frmMaster
         Dim sPDFtoJPG As String = "C:\DaldaRix\apps\PDFtoJPG\PDFtoJPG.exe"
         Dim sJPG As String = Path.ChangeExtension(sPDF, ".jpg")
         DeleteFile(sJPG)
-        Dim sAutoRotate As Boolean = False
+        Dim bAutoRotate As Boolean = False
         Dim sPDFtoJPGparams As String = """file:" & sPDF & """"
-        If sAutoRotate Then
+        If bAutoRotate Then
             sPDFtoJPGparams &= " ""270"""
 
         End If

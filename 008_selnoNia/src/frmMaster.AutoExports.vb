@@ -228,8 +228,8 @@ Partial Public Class frmMaster
         'get height error
         Dim sJFLHeight As String = pelritoUtils.ToDouble(pelritoUtils.ExtractJSONfield("Z", sJFLline)) + pelritoUtils.ToDouble(pelritoUtils.ExtractJSONfield("dH", sJFLline))
         Dim sCSVheight As String = pelritoUtils.getCSVFieldN(3, sCSVline, ",")
-        Dim iError As Double = sCSVheight - sJFLHeight
-        Return iError.ToString("0.000")
+        Dim dError As Double = sCSVheight - sJFLHeight
+        Return dError.ToString("0.000")
     End Function
     Private Function InterpoltatedHError(sRO As String, sJFLlines() As String, sCSVlines() As String) As Double
         'search down
@@ -330,11 +330,11 @@ Partial Public Class frmMaster
         Dim sChildJFLs = IO.File.ReadAllLines(sChildResults)
 
         Dim exporthelper As New ExportHelper()
-        Dim ccc = exporthelper.ExtractClassList(sChildResults) 'use this to move old data to new data
+        Dim lClasses = exporthelper.ExtractClassList(sChildResults) 'use this to move old data to new data
 
         Dim sRebuild = "" 'Rebuild existing node
         'finally combine data
-        For Each cls As ExportHelper.ClassSummaryType In ccc
+        For Each cls As ExportHelper.ClassSummaryType In lClasses
             Dim iCount = 1
             For Each theClass In sChildJFLs
                 'get classes

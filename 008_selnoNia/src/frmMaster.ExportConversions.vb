@@ -562,7 +562,7 @@ Partial Public Class frmMaster
 
     End Sub
     Private Function CopyToCorrectCompany(sJFL As String, sCompany As String, sUser As String, sExport As String, sLocalRoot As String)
-        Dim sCorrectConfigFile As String
+        Dim sImportedJFL As String
         Dim sDataFolder As String = sLocalRoot & "\" & sCompany & " DaldaRix\DesktopData"
         Dim sExportFolder As String = sDataFolder & "\Export"
         Dim sImportFolder As String = sDataFolder & "\inbox\" & sUser
@@ -572,18 +572,18 @@ Partial Public Class frmMaster
         Directory.CreateDirectory(sImportFolder)
         Directory.CreateDirectory(sExportFolder)
 
-        sCorrectConfigFile = sImportFolder & "\" & Path.GetFileName(sJFL)
+        sImportedJFL = sImportFolder & "\" & Path.GetFileName(sJFL)
         AddProgress(Path.GetFileNameWithoutExtension(sJFL) & " move to Company " & sCompany & " User " & sUser)
         'move any images as well
         Dim sMEDIA As List(Of String) = ExtractAllPhotoNamesFromJFL(sJFL)
 
-        If CopyFile(sJFL, sCorrectConfigFile) Then
+        If CopyFile(sJFL, sImportedJFL) Then
 
             If Not getAppPath.Contains("Debug") Then DeleteFile(sJFL)
             CopyListOfFiles(Path.GetDirectoryName(sJFL), sMEDIA, sDataFolder & "\ImageLibrary", True)
             'may now be exporting as well - create a copy of this file and put it in export for this company!
             If Not sExport = "" Then
-                ExportSingleFile(sCorrectConfigFile, sExportFolder, sLocalRoot)
+                ExportSingleFile(sImportedJFL, sExportFolder, sLocalRoot)
             End If
 
         End If

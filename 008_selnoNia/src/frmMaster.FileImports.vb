@@ -313,10 +313,10 @@ Partial Public Class frmMaster
             End If
         End If
 
-        Dim O32PG As New pelrito.clsJFLtoPostGIS
-        If bExportingRAY Then O32PG.SetToGrayExport(True)
+        Dim PG As New pelrito.clsJFLtoPostGIS
+        If bExportingRAY Then PG.SetToGrayExport(True)
         AddProgress("1" & "Table:" & sTablename & "=" & sSQL)
-        Dim iConversionResult As Integer = O32PG.RebuildJFLfromPostGISDBquery(sConfigFile, sTablename, sFeatclass, sSQL, sJFL)
+        Dim iConversionResult As Integer = PG.RebuildJFLfromPostGISDBquery(sConfigFile, sTablename, sFeatclass, sSQL, sJFL)
         If iConversionResult < 0 Then Return False
 
         If sFilter.StartsWith("ADHOC") Then
@@ -389,9 +389,9 @@ Partial Public Class frmMaster
         If sFilterField <> "" Then
             sSQL += " AND kglobal.jsonvalue(json,'" & Replace(sFilterField, "'", "''") & "')='" & Replace(sFilterValue, "'", "''") & "'"
         End If
-        Dim O32PG As New pelrito.clsJFLtoPostGIS
+        Dim PG As New pelrito.clsJFLtoPostGIS
         Dim sOpenDefectsJFL As String = sRoot & "\Temp\OpenDefects.JFL"
-        Dim iResult As Integer = O32PG.RebuildJFLfromPostGISDBquery(sConfigFile, sTablename, sFeatclass, sSQL, sOpenDefectsJFL)
+        Dim iResult As Integer = PG.RebuildJFLfromPostGISDBquery(sConfigFile, sTablename, sFeatclass, sSQL, sOpenDefectsJFL)
 
         'Merge to current JFL
         If iResult > 0 Then
@@ -436,9 +436,9 @@ Partial Public Class frmMaster
 
         sSQL = "SELECT foid," & sGeomField & ",featclass,json FROM " & sTablename & " WHERE company = '" & Replace(sCompany, "'", "''") & "' AND featclass in (" & QuoteSqlLiteralList(sFeatclassList) & ") AND kglobal.jsonvalue(json,'Scheme')='" & Replace(sScheme, "'", "''") & "'"
 
-        Dim O32PG As New pelrito.clsJFLtoPostGIS
+        Dim PG As New pelrito.clsJFLtoPostGIS
         Dim sJobAssetsJFL As String = sRoot & "\Temp\JobAssets.JFL"
-        Dim iResult As Integer = O32PG.RebuildJFLfromPostGISDBquery(sConfigFile, sTablename, "*", sSQL, sJobAssetsJFL)
+        Dim iResult As Integer = PG.RebuildJFLfromPostGISDBquery(sConfigFile, sTablename, "*", sSQL, sJobAssetsJFL)
 
         'Merge to current JFL
         If iResult > 0 Then

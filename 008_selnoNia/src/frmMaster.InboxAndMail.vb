@@ -746,7 +746,7 @@ Partial Public Class frmMaster
         Dim sMhDown As String = GetMhRef(oPts.Last, sLines)
 
         Dim dlevelUp As Double = GetCoverlevel(smhUp, sLines)
-        Dim sLevelDown As Double = GetCoverlevel(sMhDown, sLines)
+        Dim dLevelDown As Double = GetCoverlevel(sMhDown, sLines)
 
 
         If dlevelUp > 0 And smhUp <> "" Then
@@ -760,11 +760,11 @@ Partial Public Class frmMaster
 
         End If
 
-        If sLevelDown > 0 And sMhDown <> "" Then
+        If dLevelDown > 0 And sMhDown <> "" Then
             Dim dsDNDPTH As Double = pelritoUtils.ToDouble(pelritoUtils.ExtractJSONfield("dndepth", sChildLine))
-            Dim ddownInvert As Double = sLevelDown - dsDNDPTH
+            Dim ddownInvert As Double = dLevelDown - dsDNDPTH
             sChildLine = pelritoUtils.ReplaceJSONfield("dninv", ddownInvert.ToString("0.000"), sChildLine)
-            sChildLine = pelritoUtils.ReplaceJSONfield("dncovlev", sLevelDown.ToString("0.000"), sChildLine)
+            sChildLine = pelritoUtils.ReplaceJSONfield("dncovlev", dLevelDown.ToString("0.000"), sChildLine)
             sChildLine = pelritoUtils.ReplaceJSONfield(_sDOWNREFfield, sMhDown, sChildLine)
 
         End If

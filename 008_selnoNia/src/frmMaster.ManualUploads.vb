@@ -132,12 +132,12 @@ Partial Public Class frmMaster
     Private Sub mk3DJFL(s2DJFL As String, sMXJFL As String, sJFL As String)
         Dim dDepthOfAssetBelowSeaBed As Double = 2.2
         If Not File.Exists(s2DJFL) Then Exit Sub
-        Dim d2DLines As String() = File.ReadAllLines(s2DJFL)
-        Dim dMXLines As String() = File.ReadAllLines(sMXJFL)
+        Dim s2DLines As String() = File.ReadAllLines(s2DJFL)
+        Dim sMXLines As String() = File.ReadAllLines(sMXJFL)
 
         ' sort into lists
         Dim lsMXs As New List(Of dPT3d)
-        For Each sLine In dMXLines
+        For Each sLine In sMXLines
             Dim sCLASS As String = ExtractJSONfield("_CLASS", sLine)
             If sCLASS.StartsWith("MX") Then
                 Dim sWKT As String = ExtractJSONfield("_GEOM", sLine)
@@ -151,7 +151,7 @@ Partial Public Class frmMaster
 
 
         Dim swJFL As New StreamWriter(sJFL)
-        For Each sLine In d2DLines
+        For Each sLine In s2DLines
             Dim sCLASS As String = ExtractJSONfield("_CLASS", sLine)
 
             If Not sCLASS.StartsWith("MX") Then
@@ -198,7 +198,7 @@ Partial Public Class frmMaster
         Next
         'bring in all the mxs
 
-        For Each sLine In dMXLines
+        For Each sLine In sMXLines
             Dim sCLASS As String = ExtractJSONfield("_CLASS", sLine)
             If sCLASS.StartsWith("MX") Then
                 Dim sWKT As String = ExtractJSONfield("_GEOM", sLine)
@@ -492,7 +492,7 @@ Partial Public Class frmMaster
     End Function
 
     Private Sub FindAZipFile(sFolder As String, sTargetFolder As String)
-        Dim dFolders As String()
+        Dim sFolders As String()
         Dim sFolder2 As String
         Dim sFolderName As String
         Dim sZIPs As String()
@@ -502,8 +502,8 @@ Partial Public Class frmMaster
         If Not Directory.Exists(sFolder) Then Exit Sub
 
         '###recursive subdir call
-        dFolders = Directory.GetDirectories(sFolder)
-        For Each sFolder2 In dFolders
+        sFolders = Directory.GetDirectories(sFolder)
+        For Each sFolder2 In sFolders
             sFolderName = Path.GetFileName(sFolder2)
             FindAZipFile(sFolder & "\" & sFolderName, sTargetFolder & "\" & sFolderName)
         Next

@@ -220,7 +220,7 @@ Partial Public Class frmMaster
 
     Private Function GenertateCleasingReport(sAccount As String, sSourceJFL As String)
 
-        Dim sRootFolder As String = ReplaceFirst(sAccount, "K-", "")
+        Dim sShortAcct As String = ReplaceFirst(sAccount, "K-", "")
         Dim sAllLines As String() = File.ReadAllLines(sSourceJFL)
         Dim sMyFolder As String = Path.GetDirectoryName(sSourceJFL)
         DeleteFiles(sMyFolder, "*.CSV")
@@ -233,13 +233,13 @@ Partial Public Class frmMaster
             Dim lUnusedKeys As New List(Of String)
 
             Dim sCSVFilename As String = sMyFolder & "\" & xClassType.sClass & ".CSV"
-            Dim sFormDef As String = _sMasterConsoleDataFolder & "\" & sRootFolder & " K-matic\Forms\" & xClassType.sClass & ".JSN"
+            Dim sFormDef As String = _sMasterConsoleDataFolder & "\" & sShortAcct & " K-matic\Forms\" & xClassType.sClass & ".JSN"
 
             If xClassType.sClass = "GeneralDefect" Then
                 Continue For
             End If
 
-            Dim sFile2 As New System.IO.StreamWriter(sCSVFilename)
+            Dim swCSV As New System.IO.StreamWriter(sCSVFilename)
 
             Dim lFormFields As List(Of ExportHelper.FieldDefEntry)
             If System.IO.File.Exists(sFormDef) Then
@@ -291,9 +291,9 @@ Partial Public Class frmMaster
 
                     'the ignored data - if any of these fields appear in any of the objects in a form, add these columns tot he END of the CSV
 
-                    Dim l As List(Of String) = ExtractJSONFieldNames(sLine)
+                    Dim lFieldNames As List(Of String) = ExtractJSONFieldNames(sLine)
 
-                    For Each sF As String In l
+                    For Each sF As String In lFieldNames
                         If sF = "llgeom" Then Continue For
 
                         If lUnusedKeys.Contains(sF) = False And myCSVDic.ContainsKey(sF) = False Then
@@ -315,13 +315,13 @@ Partial Public Class frmMaster
                     Dim sThisLine As String = DicToString(myCSVDic)
                     sHEader = DicToStringHeader(myCSVDic)
 
-                    sFile2.WriteLine(sThisLine)
+                    swCSV.WriteLine(sThisLine)
 
                 End If
 
             Next
 
-            sFile2.Close()
+            swCSV.Close()
             InsertFileFirstLine(sCSVFilename, sHEader)
 
         Next

@@ -71,9 +71,9 @@ Partial Public Class frmMaster
             RemapOldTKAFields(sSelJFL)
         End If
         If GetConfigSettingMasterConsole(sCompany, "GENEXURLFIELD") = "1" Then
-            Dim sComp As String = GetConfigSettingMasterConsole(sCompany, "COMPANYTOKEN")
+            Dim sToken As String = GetConfigSettingMasterConsole(sCompany, "COMPANYTOKEN")
             SetConfigSetting("EXPORTCOMPANY", sCompany)
-            SetConfigSetting("COMPANYTOKEN", sComp)
+            SetConfigSetting("COMPANYTOKEN", sToken)
             ExURlPrep(sSelJFL)
         End If
 

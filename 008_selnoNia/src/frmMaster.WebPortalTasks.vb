@@ -17,9 +17,9 @@ Partial Public Class frmMaster
 
         Dim sJobHeader As String = pelritoUtils.GetJobHeaderLine(sJFL)
 
-        Dim QQQ As New ExportHelper
+        Dim xHelper As New ExportHelper
         Dim oClassList As List(Of ExportHelper.ClassSummaryType)
-        oClassList = QQQ.ExtractClassList(sJFL)
+        oClassList = xHelper.ExtractClassList(sJFL)
 
         Dim sSummary As String = ""
 

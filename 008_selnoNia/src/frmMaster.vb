@@ -239,7 +239,7 @@ Partial Public Class frmMaster
         Dim bByPassHTTP As Boolean = False
         ' Config keys use the account with its first "K-" removed; "K-ABC" reads settings under
         ' "ABC".
-        Dim sSnag As String = ReplaceFirst(sAccount, "K-", "")
+        Dim sShortAcct As String = ReplaceFirst(sAccount, "K-", "")
         If Not IO.Directory.Exists(sLocalFolder) Then Return 0
         Dim sOutboxFilesForUpload() As String = IO.Directory.GetFiles(sLocalFolder, "*.*")
         If sOutboxFilesForUpload.Count = 0 Then Return 0
@@ -248,8 +248,8 @@ Partial Public Class frmMaster
         AddHandler ooIFTP.eProgressMessage, AddressOf AddProgress
         AddHandler ooIFTP.eErrorMessage, AddressOf AddProgress
 
-        If GetConfigSettingMasterConsole(sSnag, "SKIPFTPSEND").ToLower = "true" Then bByPassFTP = True
-        If GetConfigSettingMasterConsole(sSnag, "SKIPHTTPSEND").ToLower = "true" Then bByPassHTTP = True
+        If GetConfigSettingMasterConsole(sShortAcct, "SKIPFTPSEND").ToLower = "true" Then bByPassFTP = True
+        If GetConfigSettingMasterConsole(sShortAcct, "SKIPHTTPSEND").ToLower = "true" Then bByPassHTTP = True
 
         ooIFTP.ReadConfigFromSettings()
         ooIFTP.Configure("", sAccount, "", 0)
@@ -368,9 +368,9 @@ Partial Public Class frmMaster
 
     Private Function UploadAllFormsNow(ByVal sAccount As String, ByVal sFormFolder As String, ByVal iCheckSum As Long,
                                        ByVal bZip As Boolean) As Integer
-        Dim sSnag As String = ReplaceFirst(sAccount, "K-", "")
+        Dim sShortAcct As String = ReplaceFirst(sAccount, "K-", "")
         If Not IO.Directory.Exists(sFormFolder) Then Return 0
-        If GetConfigSettingMasterConsole(sSnag, "SKIPFTPSEND").ToLower = "true" Then Return 0
+        If GetConfigSettingMasterConsole(sShortAcct, "SKIPFTPSEND").ToLower = "true" Then Return 0
 
         Dim lFormsFilesForUpload As List(Of String) = Directory.GetFiles(sFormFolder, "*.*").ToList
         Dim sRemoteFolder As String = "/Forms"

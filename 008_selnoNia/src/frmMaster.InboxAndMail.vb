@@ -903,8 +903,7 @@ Partial Public Class frmMaster
             Dim sfieldName As String = pelritoUtils.ExtractJSONfield("FieldName", sField)
             If sfieldName <> "" Then
                 ' Every field is defined as Text of length 100, whatever the form says.
-                Dim q As New ExportHelper.FieldDefEntry(sfieldName, "Text", "100", 0)
-                sReply.Add(q)
+                sReply.Add(New ExportHelper.FieldDefEntry(sfieldName, "Text", "100", 0))
             End If
 
         Next

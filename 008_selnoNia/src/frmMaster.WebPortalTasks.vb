@@ -117,8 +117,6 @@ Partial Public Class frmMaster
 
     Private Function FindaUploadedResource(ByVal sRootFolder As String, ByVal sCompany As String, ByVal sTaskName As String, ByVal sWild As String)
 
-        Dim sUPloadName As String = ""
-
         Dim iPos As Integer = sTaskName.LastIndexOf("-")
         If (iPos > -1) Then
             sTaskName = sTaskName.Substring(0, iPos)
@@ -151,9 +149,7 @@ Partial Public Class frmMaster
 
         If (sFiles.Length = 0) Then Return ""
 
-        sUPloadName = sTaskName & "\" & IO.Path.GetFileName(sFiles.First)
-
-        Return sUPloadName
+        Return sTaskName & "\" & IO.Path.GetFileName(sFiles.First)
 
     End Function
 
@@ -743,8 +739,7 @@ Partial Public Class frmMaster
 
         If Not IO.File.Exists(sTempReportInfo) Then Return ""
 
-        Dim sInstruction = pelritoUtils.ReadCompleteFile(sTempReportInfo)
-        Return "-" & sInstruction
+        Return "-" & pelritoUtils.ReadCompleteFile(sTempReportInfo)
 
     End Function
 

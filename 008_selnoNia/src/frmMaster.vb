@@ -449,8 +449,7 @@ Partial Public Class frmMaster
         AddProgress("Validating Forms: " & lstJSNFormsFiles.Count())
         Dim iGroupCheckSum As Long
         For Each sFile As String In lstJSNFormsFiles
-            Dim iCheckSum As Long = GetFileCheckSum(sFile)
-            iGroupCheckSum += iCheckSum
+            iGroupCheckSum += GetFileCheckSum(sFile)
         Next
 
         Dim sAuditOnPort As String = sFormFolder & "\Audit.TXT"

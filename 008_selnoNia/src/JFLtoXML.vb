@@ -121,10 +121,10 @@ Public Class JFLtoXML
         Dim i As Integer = 0
         Dim str As String = ""
         Dim outTheFarm As StreamWriter = New StreamWriter(sJFL)
-        Dim inTheJFL As StreamReader = New StreamReader(sXML)
+        Dim inTheXML As StreamReader = New StreamReader(sXML)
         Dim sXMLName As String = Path.GetFileNameWithoutExtension(sXML)
 
-        xmlDoc.Load(inTheJFL)
+        xmlDoc.Load(inTheXML)
 
         ' read animals form xml and add to JFL
 
@@ -188,7 +188,7 @@ Public Class JFLtoXML
         ' The writer must be closed before the file is renamed and before the pregnancy filter
         ' reopens it.
         outTheFarm.Close()
-        inTheJFL.Close()
+        inTheXML.Close()
 
 
         'Find the meain details for the farm, herd test type and interp and reexpand the options in the list (from abbreviate values in xml)
@@ -431,9 +431,9 @@ Public Class JFLtoXML
         Dim i As Integer = 0
         Dim str As String = ""
         Dim outTheFarm As StreamWriter = New StreamWriter(sJFL)
-        Dim inTheJFL As StreamReader = New StreamReader(sXML)
+        Dim inTheXML As StreamReader = New StreamReader(sXML)
         Dim sXMLName As String = Path.GetFileNameWithoutExtension(sXML)
-        xmlDoc.Load(inTheJFL)
+        xmlDoc.Load(inTheXML)
 
         'An arrat of the point lines to be reacalled whne writing the surfaces lines
         Dim sPNTLines As New List(Of String)
@@ -469,7 +469,7 @@ Public Class JFLtoXML
                                     ' Each point needs an id attribute, because faces refer to
                                     ' points by that id.
                                     Dim sfoid As String = l5En.Attributes("id").Value
-                                    Dim sCoords As String = l5En.InnerText.ToString
+                                    Dim sCoords As String = l5En.InnerText
                                     Dim sTriNode As String = mkTriangleNodeJSON(sfoid, sCoords)
                                     sPNTLines.Add(sTriNode)
                                 Next
@@ -480,7 +480,7 @@ Public Class JFLtoXML
                                 Dim gCount As XmlNode = l4En
                                 For iFace As Integer = 0 To l4c - 1
                                     Dim l5En As XmlNode = gCount.ChildNodes(iFace)
-                                    Dim sv1v2v3 As String = l5En.InnerText.ToString
+                                    Dim sv1v2v3 As String = l5En.InnerText
                                     ' Faces look up vertices in sPNTLines, so Pnts must come
                                     ' before Faces in the Definition. Otherwise every vertex
                                     ' lookup fails and the face is skipped.
@@ -500,7 +500,7 @@ Public Class JFLtoXML
             Next
         End If
         outTheFarm.Close()
-        inTheJFL.Close()
+        inTheXML.Close()
         Return True
     End Function
 

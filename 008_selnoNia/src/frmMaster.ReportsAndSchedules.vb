@@ -71,9 +71,9 @@ Partial Public Class frmMaster
             RemapOldTKAFields(sSelJFL)
         End If
         If GetConfigSettingMasterConsole(sCompany, "GENEXURLFIELD") = "1" Then
-            Dim sComp As String = GetConfigSettingMasterConsole(sCompany, "COMPANYTOKEN")
+            Dim sToken As String = GetConfigSettingMasterConsole(sCompany, "COMPANYTOKEN")
             SetConfigSetting("EXPORTCOMPANY", sCompany)
-            SetConfigSetting("COMPANYTOKEN", sComp)
+            SetConfigSetting("COMPANYTOKEN", sToken)
             ExURlPrep(sSelJFL)
         End If
 
@@ -276,8 +276,7 @@ Partial Public Class frmMaster
         iPos = iPos + sFind.Length + 1
         Dim iEnd As Integer = sSettings.IndexOf("+", iPos)
         If iEnd = -1 Then Return ""
-        Dim sVal As String = sSettings.Substring(iPos, iEnd - iPos)
-        Return sVal
+        Return sSettings.Substring(iPos, iEnd - iPos)
 
     End Function
 

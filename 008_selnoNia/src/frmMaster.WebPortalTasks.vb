@@ -17,9 +17,9 @@ Partial Public Class frmMaster
 
         Dim sJobHeader As String = pelritoUtils.GetJobHeaderLine(sJFL)
 
-        Dim QQQ As New ExportHelper
+        Dim xHelper As New ExportHelper
         Dim oClassList As List(Of ExportHelper.ClassSummaryType)
-        oClassList = QQQ.ExtractClassList(sJFL)
+        oClassList = xHelper.ExtractClassList(sJFL)
 
         Dim sSummary As String = ""
 
@@ -117,8 +117,6 @@ Partial Public Class frmMaster
 
     Private Function FindaUploadedResource(ByVal sRootFolder As String, ByVal sCompany As String, ByVal sTaskName As String, ByVal sWild As String)
 
-        Dim sUPloadName As String = ""
-
         Dim iPos As Integer = sTaskName.LastIndexOf("-")
         If (iPos > -1) Then
             sTaskName = sTaskName.Substring(0, iPos)
@@ -151,9 +149,7 @@ Partial Public Class frmMaster
 
         If (sFiles.Length = 0) Then Return ""
 
-        sUPloadName = sTaskName & "\" & IO.Path.GetFileName(sFiles.First)
-
-        Return sUPloadName
+        Return sTaskName & "\" & IO.Path.GetFileName(sFiles.First)
 
     End Function
 
@@ -646,8 +642,6 @@ Partial Public Class frmMaster
 
     Private Function CallExternalQueryRunner(ByVal sRoot As String, ByVal sReportFormat As String, ByVal sReportExt As String) As String
 
-        Dim sTempReport As String
-
 
         Dim sQueryApp As String = "C:\k-matic\reportapp\pelritoExternalQueryRunner.exe"
         Dim sOutputFile As String
@@ -684,9 +678,7 @@ Partial Public Class frmMaster
         pelritoUtils.StartNewApp(sQueryApp, sParams, True, True, False)
         pelritoUtils.AppendToFile(System.IO.Path.GetDirectoryName(sQueryApp) & "\Shell.log", "Looking for:" & sOutputFile)
 
-        sTempReport = sOutputFile
-
-        Return sTempReport
+        Return sOutputFile
 
     End Function
 
@@ -738,8 +730,7 @@ Partial Public Class frmMaster
     Private Function GetPortalUsersEmail(ByVal sCompany As String, ByVal sPortalUser As String) As String
         Dim sUserFile As String = _sPortalConfigFolder & "\" & sCompany & "\K-Users\" & sPortalUser & ".TXT"
         If Not IO.File.Exists(sUserFile) Then Return ""
-        Dim sEMail As String = pelritoUtils.GetSetting("EMAIL", sUserFile, -1)
-        Return sEMail
+        Return pelritoUtils.GetSetting("EMAIL", sUserFile, -1)
     End Function
 
     Private Function getSingleJobReportName(ByVal sTempReport As String)
@@ -748,8 +739,7 @@ Partial Public Class frmMaster
 
         If Not IO.File.Exists(sTempReportInfo) Then Return ""
 
-        Dim sInstruction = pelritoUtils.ReadCompleteFile(sTempReportInfo)
-        Return "-" & sInstruction
+        Return "-" & pelritoUtils.ReadCompleteFile(sTempReportInfo)
 
     End Function
 

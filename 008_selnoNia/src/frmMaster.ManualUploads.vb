@@ -47,8 +47,7 @@ Partial Public Class frmMaster
         sTempJFLlist = File.ReadAllLines(sJFL)
         swTempJFL = New StreamWriter(sJFL)
         For Each sTmp In sTempJFLlist
-            Dim sText = mkForceDaldarixJSON(sTmp)
-            swTempJFL.WriteLine(sText)
+            swTempJFL.WriteLine(mkForceDaldarixJSON(sTmp))
         Next
         swTempJFL.Close()
         Return nRes
@@ -133,12 +132,12 @@ Partial Public Class frmMaster
     Private Sub mk3DJFL(s2DJFL As String, sMXJFL As String, sJFL As String)
         Dim dDepthOfAssetBelowSeaBed As Double = 2.2
         If Not File.Exists(s2DJFL) Then Exit Sub
-        Dim d2DLines As String() = File.ReadAllLines(s2DJFL)
-        Dim dMXLines As String() = File.ReadAllLines(sMXJFL)
+        Dim s2DLines As String() = File.ReadAllLines(s2DJFL)
+        Dim sMXLines As String() = File.ReadAllLines(sMXJFL)
 
         ' sort into lists
         Dim lsMXs As New List(Of dPT3d)
-        For Each sLine In dMXLines
+        For Each sLine In sMXLines
             Dim sCLASS As String = ExtractJSONfield("_CLASS", sLine)
             If sCLASS.StartsWith("MX") Then
                 Dim sWKT As String = ExtractJSONfield("_GEOM", sLine)
@@ -152,7 +151,7 @@ Partial Public Class frmMaster
 
 
         Dim swJFL As New StreamWriter(sJFL)
-        For Each sLine In d2DLines
+        For Each sLine In s2DLines
             Dim sCLASS As String = ExtractJSONfield("_CLASS", sLine)
 
             If Not sCLASS.StartsWith("MX") Then
@@ -199,7 +198,7 @@ Partial Public Class frmMaster
         Next
         'bring in all the mxs
 
-        For Each sLine In dMXLines
+        For Each sLine In sMXLines
             Dim sCLASS As String = ExtractJSONfield("_CLASS", sLine)
             If sCLASS.StartsWith("MX") Then
                 Dim sWKT As String = ExtractJSONfield("_GEOM", sLine)
@@ -493,7 +492,7 @@ Partial Public Class frmMaster
     End Function
 
     Private Sub FindAZipFile(sFolder As String, sTargetFolder As String)
-        Dim dFolders As String()
+        Dim sFolders As String()
         Dim sFolder2 As String
         Dim sFolderName As String
         Dim sZIPs As String()
@@ -503,8 +502,8 @@ Partial Public Class frmMaster
         If Not Directory.Exists(sFolder) Then Exit Sub
 
         '###recursive subdir call
-        dFolders = Directory.GetDirectories(sFolder)
-        For Each sFolder2 In dFolders
+        sFolders = Directory.GetDirectories(sFolder)
+        For Each sFolder2 In sFolders
             sFolderName = Path.GetFileName(sFolder2)
             FindAZipFile(sFolder & "\" & sFolderName, sTargetFolder & "\" & sFolderName)
         Next
@@ -527,11 +526,8 @@ Partial Public Class frmMaster
     Private Function PerformBackgroundMapQueryToJFL(sCompany As String, sClass As String, squerySQL As String, sQueryJFL As String) As Integer
         Dim PG As New pelrito.clsJFLtoPostGIS
         Dim sPostGISConnectionFile As String
-        Dim nRes As Integer
         sPostGISConnectionFile = GetMyMasterConsoleRootFolder(sCompany) & "\KportalHostedPostGIS.postgisconnection"
-        nRes = PG.RebuildJFLfromPostGISDBquery(sPostGISConnectionFile, "", sClass, squerySQL, sQueryJFL)
-
-        Return nRes
+        Return PG.RebuildJFLfromPostGISDBquery(sPostGISConnectionFile, "", sClass, squerySQL, sQueryJFL)
     End Function
 
     Private Function PerformJFLtoBkgnd(sQueryJFL As String) As String

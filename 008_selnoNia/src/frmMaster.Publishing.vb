@@ -215,13 +215,12 @@ Partial Public Class frmMaster
         Dim xCust As New clsCustomisations
 
         Dim lPTS2 As List(Of dPT3d) = xCust.SimplifyGeom(lPTS, 0.1, bIsClosed)
-        Dim sReturngeom As String = PolyLinetoWKT(lPTS2, bIsClosed)
-        Return sReturngeom
+        Return PolyLinetoWKT(lPTS2, bIsClosed)
     End Function
 
     Private Function GenertateCleasingReport(sAccount As String, sSourceJFL As String)
 
-        Dim sRootFolder As String = ReplaceFirst(sAccount, "K-", "")
+        Dim sShortAcct As String = ReplaceFirst(sAccount, "K-", "")
         Dim sAllLines As String() = File.ReadAllLines(sSourceJFL)
         Dim sMyFolder As String = Path.GetDirectoryName(sSourceJFL)
         DeleteFiles(sMyFolder, "*.CSV")
@@ -234,13 +233,13 @@ Partial Public Class frmMaster
             Dim lUnusedKeys As New List(Of String)
 
             Dim sCSVFilename As String = sMyFolder & "\" & xClassType.sClass & ".CSV"
-            Dim sFormDef As String = _sMasterConsoleDataFolder & "\" & sRootFolder & " K-matic\Forms\" & xClassType.sClass & ".JSN"
+            Dim sFormDef As String = _sMasterConsoleDataFolder & "\" & sShortAcct & " K-matic\Forms\" & xClassType.sClass & ".JSN"
 
             If xClassType.sClass = "GeneralDefect" Then
                 Continue For
             End If
 
-            Dim sFile2 As New System.IO.StreamWriter(sCSVFilename)
+            Dim swCSV As New System.IO.StreamWriter(sCSVFilename)
 
             Dim lFormFields As List(Of ExportHelper.FieldDefEntry)
             If System.IO.File.Exists(sFormDef) Then
@@ -292,9 +291,9 @@ Partial Public Class frmMaster
 
                     'the ignored data - if any of these fields appear in any of the objects in a form, add these columns tot he END of the CSV
 
-                    Dim l As List(Of String) = ExtractJSONFieldNames(sLine)
+                    Dim lFieldNames As List(Of String) = ExtractJSONFieldNames(sLine)
 
-                    For Each sF As String In l
+                    For Each sF As String In lFieldNames
                         If sF = "llgeom" Then Continue For
 
                         If lUnusedKeys.Contains(sF) = False And myCSVDic.ContainsKey(sF) = False Then
@@ -316,13 +315,13 @@ Partial Public Class frmMaster
                     Dim sThisLine As String = DicToString(myCSVDic)
                     sHEader = DicToStringHeader(myCSVDic)
 
-                    sFile2.WriteLine(sThisLine)
+                    swCSV.WriteLine(sThisLine)
 
                 End If
 
             Next
 
-            sFile2.Close()
+            swCSV.Close()
             InsertFileFirstLine(sCSVFilename, sHEader)
 
         Next
@@ -678,8 +677,7 @@ Partial Public Class frmMaster
             Dim sClass As String = ExtractJSONfield("_CLASS", sLine)
 
             If sClass.ToUpper = "JOBCARD" Then
-                Dim sClassAMMENDED As String = UpdateJSONField("_CLASS", "JobLocation", sLine)
-                sLine = sClassAMMENDED
+                sLine = UpdateJSONField("_CLASS", "JobLocation", sLine)
             End If
 
             xWriter.WriteLine(sLine)
@@ -810,8 +808,7 @@ Partial Public Class frmMaster
     Private Function ConvertCSVToJFL(sCSV As String, sJFL As String, sCompany As String) As Boolean
         Dim xConverter As New JFLtoASCII
         xConverter.SetConversionSetting("IIS", sCompany)
-        Dim bResult As Boolean = xConverter.ConvertCSVtoJFL(sCSV, sJFL, "")
-        Return bResult
+        Return xConverter.ConvertCSVtoJFL(sCSV, sJFL, "")
 
     End Function
     Private Function ConvertCSVToJFL2(sCSV As String, sCompany As String, sJFLFolder As String) As Boolean
@@ -875,23 +872,19 @@ Partial Public Class frmMaster
         xConverter.SetSetting("DUPLICATEFOIDONIMOPRT", "True")
 
         If _sForceCompanyNameinFOID <> "" Then
-            Dim sForms As Object = GetMyMasterConsoleRootFolder(_sForceCompanyNameinFOID) & "\Forms"
+            Dim sForms As String = GetMyMasterConsoleRootFolder(_sForceCompanyNameinFOID) & "\Forms"
             SetConfigSetting("DESKTOPFORMSFOLDER", sForms)
             xConverter.SetSetting("COMPANYNAME", _sForceCompanyNameinFOID)
         End If
 
-        Dim bResult As Boolean = xConverter.ConvertSHPtoJFL(sSHP, sJFL, "")
-
-        Return bResult
+        Return xConverter.ConvertSHPtoJFL(sSHP, sJFL, "")
 
     End Function
 
     Private Function ConvertMIDToJFL(sMID As String, sJFL As String) As Boolean
 
         Dim xConverter As New JFLtoASCII
-        Dim bResult As Boolean = xConverter.ConvertMIDMIFtoJFL(sMID, sJFL, "")
-
-        Return bResult
+        Return xConverter.ConvertMIDMIFtoJFL(sMID, sJFL, "")
 
     End Function
 

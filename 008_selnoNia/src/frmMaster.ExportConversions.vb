@@ -271,8 +271,7 @@ Partial Public Class frmMaster
             Return ""
         End If
         'zip export folder
-        Dim sZip As String = ZipFolder(sCSV, "*.*")
-        Return sZip
+        Return ZipFolder(sCSV, "*.*")
     End Function
 
     Private Function ConvertToZippedSHP(sCompany As String, sJFL As String, sExportFolder As String) As String
@@ -295,8 +294,7 @@ Partial Public Class frmMaster
             Return ""
         End If
         'zip export folder
-        Dim sZip As String = ZipFolder(sSHP, "*.*")
-        Return sZip
+        Return ZipFolder(sSHP, "*.*")
     End Function
     Private Function ConvertToZippedMidMif(sJFL As String, sExportFolder As String) As String
         Dim sMID As String = sExportFolder & "\" & Path.GetFileNameWithoutExtension(sJFL) & ".MID"
@@ -307,8 +305,7 @@ Partial Public Class frmMaster
             Return ""
         End If
         'zip export folder
-        Dim sZip As String = ZipFolder(sMID, "*.*")
-        Return sZip
+        Return ZipFolder(sMID, "*.*")
     End Function
 
     Private Function ConvertToKMZ(sJFL As String, sExportFolder As String) As String
@@ -336,8 +333,7 @@ Partial Public Class frmMaster
             Return ""
         End If
         'zip export folder
-        Dim sZip As String = ZipFolder(sDXF, "*.*")
-        Return sZip
+        Return ZipFolder(sDXF, "*.*")
     End Function
     Private Sub ValidateJPG(sLocalFile As String)
         Dim bBAD As Boolean = False
@@ -566,7 +562,7 @@ Partial Public Class frmMaster
 
     End Sub
     Private Function CopyToCorrectCompany(sJFL As String, sCompany As String, sUser As String, sExport As String, sLocalRoot As String)
-        Dim sCorrectConfigFile As String
+        Dim sImportedJFL As String
         Dim sDataFolder As String = sLocalRoot & "\" & sCompany & " DaldaRix\DesktopData"
         Dim sExportFolder As String = sDataFolder & "\Export"
         Dim sImportFolder As String = sDataFolder & "\inbox\" & sUser
@@ -576,18 +572,18 @@ Partial Public Class frmMaster
         Directory.CreateDirectory(sImportFolder)
         Directory.CreateDirectory(sExportFolder)
 
-        sCorrectConfigFile = sImportFolder & "\" & Path.GetFileName(sJFL)
+        sImportedJFL = sImportFolder & "\" & Path.GetFileName(sJFL)
         AddProgress(Path.GetFileNameWithoutExtension(sJFL) & " move to Company " & sCompany & " User " & sUser)
         'move any images as well
         Dim sMEDIA As List(Of String) = ExtractAllPhotoNamesFromJFL(sJFL)
 
-        If CopyFile(sJFL, sCorrectConfigFile) Then
+        If CopyFile(sJFL, sImportedJFL) Then
 
             If Not getAppPath.Contains("Debug") Then DeleteFile(sJFL)
             CopyListOfFiles(Path.GetDirectoryName(sJFL), sMEDIA, sDataFolder & "\ImageLibrary", True)
             'may now be exporting as well - create a copy of this file and put it in export for this company!
             If Not sExport = "" Then
-                ExportSingleFile(sCorrectConfigFile, sExportFolder, sLocalRoot)
+                ExportSingleFile(sImportedJFL, sExportFolder, sLocalRoot)
             End If
 
         End If

@@ -746,7 +746,7 @@ Partial Public Class frmMaster
         Dim sMhDown As String = GetMhRef(oPts.Last, sLines)
 
         Dim dlevelUp As Double = GetCoverlevel(smhUp, sLines)
-        Dim sLevelDown As Double = GetCoverlevel(sMhDown, sLines)
+        Dim dLevelDown As Double = GetCoverlevel(sMhDown, sLines)
 
 
         If dlevelUp > 0 And smhUp <> "" Then
@@ -760,11 +760,11 @@ Partial Public Class frmMaster
 
         End If
 
-        If sLevelDown > 0 And sMhDown <> "" Then
+        If dLevelDown > 0 And sMhDown <> "" Then
             Dim dsDNDPTH As Double = pelritoUtils.ToDouble(pelritoUtils.ExtractJSONfield("dndepth", sChildLine))
-            Dim ddownInvert As Double = sLevelDown - dsDNDPTH
+            Dim ddownInvert As Double = dLevelDown - dsDNDPTH
             sChildLine = pelritoUtils.ReplaceJSONfield("dninv", ddownInvert.ToString("0.000"), sChildLine)
-            sChildLine = pelritoUtils.ReplaceJSONfield("dncovlev", sLevelDown.ToString("0.000"), sChildLine)
+            sChildLine = pelritoUtils.ReplaceJSONfield("dncovlev", dLevelDown.ToString("0.000"), sChildLine)
             sChildLine = pelritoUtils.ReplaceJSONfield(_sDOWNREFfield, sMhDown, sChildLine)
 
         End If
@@ -808,8 +808,7 @@ Partial Public Class frmMaster
             Return ""
         End If
 
-        Dim sResult As String = pelritoUtils.GetSetting(sSetting, sCompanyMiniFile)
-        Return sResult
+        Return pelritoUtils.GetSetting(sSetting, sCompanyMiniFile)
 
 
     End Function
@@ -836,9 +835,7 @@ Partial Public Class frmMaster
 
         Dim sConnectionLine As String = sSourcesTxt.Substring(niPos0, niposEnd - niPos0).Replace(Environment.NewLine, "")
 
-        Dim sReply As String = pelritoUtils.ExtractJSONfield(sSetting, sConnectionLine)
-
-        Return sReply
+        Return pelritoUtils.ExtractJSONfield(sSetting, sConnectionLine)
 
     End Function
 
@@ -863,9 +860,7 @@ Partial Public Class frmMaster
 
         Dim sConnectionLine As String = sSourcesTxt.Substring(niPos0, niposEnd - niPos0).Replace(Environment.NewLine, "")
 
-        Dim sReply As String = pelritoUtils.ExtractJSONfield(sSetting, sConnectionLine)
-
-        Return sReply
+        Return pelritoUtils.ExtractJSONfield(sSetting, sConnectionLine)
 
     End Function
 
@@ -908,8 +903,7 @@ Partial Public Class frmMaster
             Dim sfieldName As String = pelritoUtils.ExtractJSONfield("FieldName", sField)
             If sfieldName <> "" Then
                 ' Every field is defined as Text of length 100, whatever the form says.
-                Dim q As New ExportHelper.FieldDefEntry(sfieldName, "Text", "100", 0)
-                sReply.Add(q)
+                sReply.Add(New ExportHelper.FieldDefEntry(sfieldName, "Text", "100", 0))
             End If
 
         Next

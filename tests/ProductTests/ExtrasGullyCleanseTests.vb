@@ -1,5 +1,5 @@
-''' <summary>The frmExtras tools of frmExtras.7.vb, each through its link click on files the test writes.</summary>
-Public Class Extras7Tests
+''' <summary>The frmExtras tools of frmExtras.GullyCleanse.vb, each through its link click on files the test writes.</summary>
+Public Class ExtrasGullyCleanseTests
 
     <Fact>
     Public Sub LinkLabel52_TabFile_OneAddJsonAttributeScriptPerFoid()

@@ -1,5 +1,5 @@
-''' <summary>The frmExtras tools of frmExtras.8.vb, each through its link click on files the test writes.</summary>
-Public Class Extras8Tests
+''' <summary>The frmExtras tools of frmExtras.Housekeeping.vb, each through its link click on files the test writes.</summary>
+Public Class ExtrasHousekeepingTests
 
     Private Shared Sub Write(sRoot As String, ParamArray sFiles() As String)
         For Each sFile As String In sFiles

@@ -1,8 +1,8 @@
 ''' <summary>
-''' frmExtras.5.vb's tools: forms to tables and map styles, heights from nearby levels, field name and field
+''' frmExtras.Survey.vb's tools: forms to tables and map styles, heights from nearby levels, field name and field
 ''' clean-ups, profile outliers, chainage marks, pot re-positioning and empty JPGs restored from the archive.
 ''' </summary>
-Public Class Extras5Tests
+Public Class ExtrasSurveyTests
 
     <Fact>
     Public Sub JsnToXlsTabulatesTheFieldsOfEachFormInAFolder()

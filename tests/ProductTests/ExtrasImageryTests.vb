@@ -4,11 +4,11 @@ Imports System.Windows.Forms
 Imports selnoNia
 
 ''' <summary>
-''' frmExtras.3.vb's tools: the manual WMS cache (the WMS stand-in on 127.0.0.1:8090), Potree intensity files, pano
+''' frmExtras.Imagery.vb's tools: the manual WMS cache (the WMS stand-in on 127.0.0.1:8090), Potree intensity files, pano
 ''' road names, file splitting, the JPG resize, BraroRex merging, the ASCII and transform checks, section
 ''' duplication and the CountrySide fix.
 ''' </summary>
-Public Class Extras3Tests
+Public Class ExtrasImageryTests
 
     <Fact>
     Public Sub ManualWmsCacheFetchesEachTileOfTheAreaWithItsWorldFile()

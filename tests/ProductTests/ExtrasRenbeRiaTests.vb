@@ -1,8 +1,8 @@
 ''' <summary>
-''' frmExtras.4.vb's tools: RenbeRia forms, conditions and analysis, MX image fixing, the projection grid, DAC
+''' frmExtras.RenbeRia.vb's tools: RenbeRia forms, conditions and analysis, MX image fixing, the projection grid, DAC
 ''' matching, trimming to a boundary, the Future Networks preparation and the Dalvenix de-duplication.
 ''' </summary>
-Public Class Extras4Tests
+Public Class ExtrasRenbeRiaTests
 
     <Fact>
     Public Sub RenbeRiaFormsGetOneFormPerLayerWithItsFields()

@@ -1,5 +1,5 @@
-''' <summary>The frmExtras tools of frmExtras.9.vb, each through its link click on files the test writes.</summary>
-Public Class Extras9Tests
+''' <summary>The frmExtras tools of frmExtras.Trees.vb, each through its link click on files the test writes.</summary>
+Public Class ExtrasTreesTests
 
     <Fact>
     Public Sub LinkLabel70_TreeRows_BecomeLocationsAndInspectionsWithTheirConditionRow()

@@ -1,7 +1,7 @@
 Imports selnoNia
 
-''' <summary>The frmExtras tools of frmExtras.6.vb, each through its link click on files the test writes.</summary>
-Public Class Extras6Tests
+''' <summary>The frmExtras tools of frmExtras.HLD.vb, each through its link click on files the test writes.</summary>
+Public Class ExtrasHLDTests
 
     <Fact>
     Public Sub LinkLabel42_PortalUserReport_ListsEachCompanysUsersButField()

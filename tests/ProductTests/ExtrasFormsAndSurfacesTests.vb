@@ -1,7 +1,7 @@
 Imports NPOI.HSSF.UserModel
 
-''' <summary>The frmExtras tools of frmExtras.11.vb, each through its link click on files the test writes.</summary>
-Public Class Extras11Tests
+''' <summary>The frmExtras tools of frmExtras.FormsAndSurfaces.vb, each through its link click on files the test writes.</summary>
+Public Class ExtrasFormsAndSurfacesTests
 
     <Fact>
     Public Sub LinkLabel27_XLStoJSN_SynoTecWritesAFormPerDictionaryAsset()

@@ -1,7 +1,7 @@
 Imports selnoNia
 
-''' <summary>frmExtras.2.vb's tools: ESB and gully histories, ESB replay, the K-Services folders, the compressed OSTN grid.</summary>
-Public Class Extras2Tests
+''' <summary>frmExtras.History.vb's tools: ESB and gully histories, ESB replay, the K-Services folders, the compressed OSTN grid.</summary>
+Public Class ExtrasHistoryTests
 
     <Fact>
     Public Sub EsbHistoryWritesEachTasksHistoryFromItsLastSegment()

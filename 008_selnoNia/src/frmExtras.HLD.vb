@@ -262,7 +262,6 @@ Partial Public Class frmExtras
     ''' id 7 gives FOID "CD-North-pots-7".
     ''' </summary>
     Private Function RecodeHLDLine(sJobName As String, sHLDLine As String) As String
-        Dim sHLDLine0 = sHLDLine
         Dim sClass = ExtractJSONfield("_CLASS", sHLDLine)
         Dim sGEOM = ExtractJSONfield("_GEOM", sHLDLine)
         Dim sId = ExtractJSONfield("id", sHLDLine)

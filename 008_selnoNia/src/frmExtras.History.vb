@@ -378,8 +378,6 @@ Partial Public Class frmExtras
                 If sScanF <> sName Then
 
                 Else
-                    Dim enaFile As Microsoft.VisualBasic.FileAttribute
-                    enaFile = FileAttribute.Normal
                     Dim myObjFile As New FileInfo(sScanF)
                     ' Files last written before 1 May 2017 are not staged.
                     If myObjFile.LastWriteTime < mindate Then bDoit = False
@@ -485,7 +483,6 @@ Partial Public Class frmExtras
     ''' input returns 0 before the shift, so it reads back the same as an input equal to -dOrigin.
     ''' </summary>
     Private Function CompressdShort(ByVal dVal As Double, ByVal dOrigin As Double) As Int16
-        Dim i As Int16 = 0
         If dVal = 0 Then Return 0
         dVal = dVal + dOrigin
         dVal = dVal * 1000
@@ -494,8 +491,7 @@ Partial Public Class frmExtras
         If System.Math.Abs(dVal) > 32000 Then MessageBox.Show("To Big")
         ' Math.Round uses banker's rounding by default, so an exact .5 goes to the even neighbour:
         ' 12.5 becomes 12 and 13.5 becomes 14.
-        i = Convert.ToInt16(System.Math.Round(dVal))
-        Return i
+        Return Convert.ToInt16(System.Math.Round(dVal))
     End Function
 
     ''' <summary>
@@ -533,7 +529,6 @@ Partial Public Class frmExtras
                 binWriter.Write(dh)
 
 
-                Dim b As Boolean = True
             End While
         Finally
             sr.Close()

@@ -106,8 +106,7 @@ Partial Public Class frmExtras
 
         ' Directory.GetFiles does not guarantee any order, so which of several matches is taken
         ' can vary.
-        sPriority = aFiles(0)
-        Return sPriority
+        Return aFiles(0)
     End Function
     Private Function UpdateSinglePortalCompany(sPortalCompanyFolder As String, sOldConnectionMatch As String, sNewConnectionString As String) As Boolean
         Dim sTheConnectionFile = getFirstFileMatch(sPortalCompanyFolder, "*.postgisconnection")
@@ -729,8 +728,7 @@ Partial Public Class frmExtras
             iNextYear = DateTime.Now.Year + 1
         End If
 
-        Dim sFinalDate As String = "1-" & sInspectionMonth & "-" & iNextYear
-        Return sFinalDate
+        Return "1-" & sInspectionMonth & "-" & iNextYear
     End Function
 
     ''' <summary>

@@ -341,8 +341,7 @@ Partial Public Class frmExtras
         Dim dLatRatio As Double = (dLat - dLat00 - row * latInc) / latInc
         Dim value1 As Double = (b00 + (b10 - b00) * dLngRatio)
         Dim value2 As Double = (b01 + (b11 - b01) * dLngRatio)
-        Dim value3 As Double = value1 + (value2 - value1) * dLatRatio
-        Return value3
+        Return value1 + (value2 - value1) * dLatRatio
     End Function
 
     Private Sub LinkLabel10_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles LinkLabel10.LinkClicked
@@ -642,8 +641,7 @@ Partial Public Class frmExtras
         If iNum > 1 Then
             Return ""
         End If
-        Dim sfoid As String = pelritoUtils.ExtractJSONfield("_FOID", sFDline)
-        Return sfoid
+        Return pelritoUtils.ExtractJSONfield("_FOID", sFDline)
     End Function
 
     Private Sub ReSetFieldID(sSource As String, sTarget As String)

@@ -6,8 +6,6 @@ Partial Public Class frmExtras
         Public sName As String
 
         Public Function ToROJSON() As String
-            Dim dRef3d = New pelritoMaths.dPT3d(523381.816, 273427.061, 50)
-
             ' Reference-object records take their position from the observation itself.
             Dim dObsLoc = CoorindateObservation()
             Dim sThing = mkJSONpair("_FOID", "K4D-RO-" & sName) & ","

@@ -49,8 +49,7 @@ Partial Public Class frmExtras
         ' A range that cannot be trimmed gives an empty string. The caller reports 'cant trim' and
         ' writes nothing.
         If dPT3ds1 Is Nothing Then Return ""
-        Dim sNewWKT As String = pelritoMaths.PolyLinetoWKT(dPT3ds1, False)
-        Return sNewWKT
+        Return pelritoMaths.PolyLinetoWKT(dPT3ds1, False)
     End Function
 
     Private Sub ReGenConnectConditions(sSourceCond As String, sSourceJFL As String, sTarget As String)
@@ -643,8 +642,7 @@ Partial Public Class frmExtras
         ' Returns the text before the first '[', the header without its field list. A '[' at index
         ' 0, or none at all, gives ''.
         If incIND > 0 Then
-            sJson = sJson.Substring(0, incIND)
-            Return sJson
+            Return sJson.Substring(0, incIND)
         End If
         Return ""
     End Function

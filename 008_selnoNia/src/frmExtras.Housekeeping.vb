@@ -410,7 +410,7 @@ Partial Public Class frmExtras
                         iDelCount += 1
                         ' Bytes / 1000 gives kilobytes here, and the final / 1000 gives megabytes.
                         ' For example, 2,500,000 bytes adds 2500 here and 2.5 to the total.
-                        dBackupSize += (Convert.ToDouble(pelritoUtils.GetFileLength(sTargetCopy)) / 1000.0)
+                        dBackupSize += (pelritoUtils.GetFileLength(sTargetCopy) / 1000.0)
                     End If
                 End If
             End If
@@ -464,7 +464,7 @@ Partial Public Class frmExtras
                     If (pelritoUtils.CopyFile(sFName, sTargetCopy)) Then
                         pelritoUtils.DeleteFile(sFName)
                         iDelCount += 1
-                        dTotMoveSize += Convert.ToDouble(pelritoUtils.GetFileLength(sTargetCopy)) / 1000.0 / 1000.0
+                        dTotMoveSize += pelritoUtils.GetFileLength(sTargetCopy) / 1000.0 / 1000.0
                     End If
                 End If
             End If

@@ -536,7 +536,7 @@ Partial Public Class frmExtras
         Dim sDumpedData() As String = File.ReadAllLines(sJFLDump)
         Dim fs As New StreamWriter(sInspectionReloadJFL)
         Dim iNumRead As Integer = 0
-        Dim iNumCopied As Integer = 0
+        Dim iNumDropped As Integer = 0
         For Each sLine As String In sMasterGulloies
             Dim qJFL As New clsQuickJFL(sLine)
             ' Master lines with no _CLASS are left out of both the ID match and the location
@@ -557,14 +557,14 @@ Partial Public Class frmExtras
                 If sGullyID = "" Then sGullyID = ExtractJSONfield("GullyFoid", sLine)
                 If sGullyID = "" Then sGullyID = sGullyID
                 ' A match by ID is tried before a match by location. Inspections that match
-                ' neither way are dropped, and iNumCopied counts them.
+                ' neither way are dropped, and iNumDropped counts them.
                 If inMasterList(sGullyID, lstQuickGulloes, sNewParentFoid) Then
                     sNewDefectLine = FormatAsGullyInspections(sNewParentFoid, sLine)
                 ElseIf MatchToClosestGully(sLine, lstQuickGulloes, sNewParentFoid) Then
                     sNewDefectLine = FormatAsGullyInspections(sNewParentFoid, sLine)
                 Else
                     sNewDefectLine = ""
-                    iNumCopied += 1
+                    iNumDropped += 1
                 End If
             End If
             If Not sNewDefectLine = "" Then fs.WriteLine(sNewDefectLine)

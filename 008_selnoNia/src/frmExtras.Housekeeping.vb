@@ -612,10 +612,10 @@ Partial Public Class frmExtras
         Dim aData() As String = File.ReadAllLines(sSourceData)
 
         Dim iCount As Integer
-        For Each sDAC In aData
+        For Each sRow In aData
             ' The file name is the second tab-separated field, with surrounding double quotes
             ' trimmed. Rows whose .xlsx is missing from the archive are skipped.
-            Dim sFR As String = pelritoUtils.getCSVField(1, sDAC, vbTab).Trim(""""c)
+            Dim sFR As String = pelritoUtils.getCSVField(1, sRow, vbTab).Trim(""""c)
             Dim sFrom As String = sArchiveFolder & "\" & sFR & ".xlsx"
             Dim sTarget As String = sTargetFolder & "\" & sFR & ".xlsx"
 

@@ -249,7 +249,7 @@ Partial Public Class frmExtras
 
         ' The starting value of 100 is the largest offset accepted, so lines farther than 100
         ' units from the point are never chosen. The variable holds the best offset found so far.
-        Dim fBestChn As Double = 100
+        Dim dBestOffset As Double = 100
         Dim geWithin As String = ""
         Dim dBestChn As Double = -1
         Dim dBestBrg As Double = -1
@@ -266,8 +266,8 @@ Partial Public Class frmExtras
                 Dim dOffset As Double
                 Dim bHit As Boolean = pelritoMaths.CalcChainageDownLine(dPT3ds, dPT, dChainage, dOffset)
                 If bHit Then
-                    If Math.Abs(dOffset) < fBestChn Then
-                        fBestChn = Math.Abs(dOffset)
+                    If Math.Abs(dOffset) < dBestOffset Then
+                        dBestOffset = Math.Abs(dOffset)
                         dBestChn = dChainage
                         geWithin = sGeom
                         dBestBrg = pelritoMaths.CalcBearingDownLine(dPT3ds, dBestChn)

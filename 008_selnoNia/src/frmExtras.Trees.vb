@@ -270,12 +270,12 @@ Partial Public Class frmExtras
                     newlines.Add(sline)
                 Else
                     Dim sOldLine As String = newlines.Item(iPtr)
-                    Dim dOldinspecti_1 = pelritoUtils.ExtractJSONfield("inspecti_1", sOldLine)
-                    Dim dNewinspecti_1 = pelritoUtils.ExtractJSONfield("inspecti_1", sline)
+                    Dim sOldinspecti_1 = pelritoUtils.ExtractJSONfield("inspecti_1", sOldLine)
+                    Dim sNewinspecti_1 = pelritoUtils.ExtractJSONfield("inspecti_1", sline)
                     ' On a repeated geometry, the line with the larger inspecti_1 as an integer
                     ' wins, and a tie keeps the earlier line. A replaced line moves to the end, so
                     ' output order can differ from input order.
-                    If pelritoUtils.ToInt(dNewinspecti_1) > pelritoUtils.ToInt(dOldinspecti_1) Then
+                    If pelritoUtils.ToInt(sNewinspecti_1) > pelritoUtils.ToInt(sOldinspecti_1) Then
                         newlines.RemoveAt(iPtr)
                         newlines.Add(sline)
                     End If

@@ -1,7 +1,7 @@
 Imports System.Globalization
 
 ''' <summary>
-''' frmExtras tools that gave wrong results (issue 20), each started by its link click on records made here.
+''' frmExtras tools that gave wrong results, each started by its link click on records made here.
 ''' </summary>
 Public Class ExtrasSlipTests
 

@@ -49,8 +49,7 @@ Partial Public Class frmExtras
         ' A range that cannot be trimmed gives an empty string. The caller reports 'cant trim' and
         ' writes nothing.
         If dPT3ds1 Is Nothing Then Return ""
-        Dim sNewWKT As String = pelritoMaths.PolyLinetoWKT(dPT3ds1, False)
-        Return sNewWKT
+        Return pelritoMaths.PolyLinetoWKT(dPT3ds1, False)
     End Function
 
     Private Sub ReGenConnectConditions(sSourceCond As String, sSourceJFL As String, sTarget As String)
@@ -250,7 +249,7 @@ Partial Public Class frmExtras
 
         ' The starting value of 100 is the largest offset accepted, so lines farther than 100
         ' units from the point are never chosen. The variable holds the best offset found so far.
-        Dim fBestChn As Double = 100
+        Dim dBestOffset As Double = 100
         Dim geWithin As String = ""
         Dim dBestChn As Double = -1
         Dim dBestBrg As Double = -1
@@ -267,8 +266,8 @@ Partial Public Class frmExtras
                 Dim dOffset As Double
                 Dim bHit As Boolean = pelritoMaths.CalcChainageDownLine(dPT3ds, dPT, dChainage, dOffset)
                 If bHit Then
-                    If Math.Abs(dOffset) < fBestChn Then
-                        fBestChn = Math.Abs(dOffset)
+                    If Math.Abs(dOffset) < dBestOffset Then
+                        dBestOffset = Math.Abs(dOffset)
                         dBestChn = dChainage
                         geWithin = sGeom
                         dBestBrg = pelritoMaths.CalcBearingDownLine(dPT3ds, dBestChn)
@@ -643,8 +642,7 @@ Partial Public Class frmExtras
         ' Returns the text before the first '[', the header without its field list. A '[' at index
         ' 0, or none at all, gives ''.
         If incIND > 0 Then
-            sJson = sJson.Substring(0, incIND)
-            Return sJson
+            Return sJson.Substring(0, incIND)
         End If
         Return ""
     End Function

@@ -106,8 +106,7 @@ Partial Public Class frmExtras
 
         ' Directory.GetFiles does not guarantee any order, so which of several matches is taken
         ' can vary.
-        sPriority = aFiles(0)
-        Return sPriority
+        Return aFiles(0)
     End Function
     Private Function UpdateSinglePortalCompany(sPortalCompanyFolder As String, sOldConnectionMatch As String, sNewConnectionString As String) As Boolean
         Dim sTheConnectionFile = getFirstFileMatch(sPortalCompanyFolder, "*.postgisconnection")
@@ -411,7 +410,7 @@ Partial Public Class frmExtras
                         iDelCount += 1
                         ' Bytes / 1000 gives kilobytes here, and the final / 1000 gives megabytes.
                         ' For example, 2,500,000 bytes adds 2500 here and 2.5 to the total.
-                        dBackupSize += (Convert.ToDouble(pelritoUtils.GetFileLength(sTargetCopy)) / 1000.0)
+                        dBackupSize += (pelritoUtils.GetFileLength(sTargetCopy) / 1000.0)
                     End If
                 End If
             End If
@@ -465,7 +464,7 @@ Partial Public Class frmExtras
                     If (pelritoUtils.CopyFile(sFName, sTargetCopy)) Then
                         pelritoUtils.DeleteFile(sFName)
                         iDelCount += 1
-                        dTotMoveSize += Convert.ToDouble(pelritoUtils.GetFileLength(sTargetCopy)) / 1000.0 / 1000.0
+                        dTotMoveSize += pelritoUtils.GetFileLength(sTargetCopy) / 1000.0 / 1000.0
                     End If
                 End If
             End If
@@ -613,10 +612,10 @@ Partial Public Class frmExtras
         Dim aData() As String = File.ReadAllLines(sSourceData)
 
         Dim iCount As Integer
-        For Each sDAC In aData
+        For Each sRow In aData
             ' The file name is the second tab-separated field, with surrounding double quotes
             ' trimmed. Rows whose .xlsx is missing from the archive are skipped.
-            Dim sFR As String = pelritoUtils.getCSVField(1, sDAC, vbTab).Trim(""""c)
+            Dim sFR As String = pelritoUtils.getCSVField(1, sRow, vbTab).Trim(""""c)
             Dim sFrom As String = sArchiveFolder & "\" & sFR & ".xlsx"
             Dim sTarget As String = sTargetFolder & "\" & sFR & ".xlsx"
 
@@ -729,8 +728,7 @@ Partial Public Class frmExtras
             iNextYear = DateTime.Now.Year + 1
         End If
 
-        Dim sFinalDate As String = "1-" & sInspectionMonth & "-" & iNextYear
-        Return sFinalDate
+        Return "1-" & sInspectionMonth & "-" & iNextYear
     End Function
 
     ''' <summary>

@@ -161,8 +161,8 @@ Namespace Global
         End Function
 
         ' Sets a field's value: replaced where the field exists, else added as the last field of the record.
-        Public Function UpdateJSONField(sField As String, sValue As Object, sLine As Object) As String
-            Dim sText As String = CStr(If(sLine, ""))
+        Public Function UpdateJSONField(sField As String, sValue As Object, sLine As String) As String
+            Dim sText As String = If(sLine, "")
             Dim lst As List(Of JPair) = ParseJSONLine(sText)
             Dim p As JPair = FindPair(lst, sField)
             Dim sVal As String = """" & CStr(If(sValue, "")) & """"
@@ -179,8 +179,8 @@ Namespace Global
         End Function
 
         ' Removes the field with its comma.
-        Public Function RemoveJSONfield(sField As String, sLine As Object) As String
-            Dim sText As String = CStr(If(sLine, ""))
+        Public Function RemoveJSONfield(sField As String, sLine As String) As String
+            Dim sText As String = If(sLine, "")
             Dim p As JPair = FindPair(ParseJSONLine(sText), sField)
             If p Is Nothing Then Return sText
             Dim iStart As Integer = p.KeyStart
@@ -317,9 +317,9 @@ Namespace Global
         End Sub
 
         ' A company's own configuration; with no company, the desktop configuration.
-        Public Function GetConfigSettingMasterConsole(sCompany As String, sKey As Object) As String
-            If sCompany = "" Then Return GetConfigSetting(CStr(sKey))
-            Return GetSetting(CStr(sKey), GetMyMasterConsoleRootFolder(sCompany) & "\settings.txt")
+        Public Function GetConfigSettingMasterConsole(sCompany As String, sKey As String) As String
+            If sCompany = "" Then Return GetConfigSetting(sKey)
+            Return GetSetting(sKey, GetMyMasterConsoleRootFolder(sCompany) & "\settings.txt")
         End Function
 
         Public Sub SetConfigSettingMasterConsole(sCompany As String, sKey As String, sValue As String)
@@ -403,8 +403,8 @@ Namespace Global
         End Function
 
         ' The company of a path inside a "<Company> DaldaRix" folder, else "".
-        Public Function ExtractMasterCompanyName(sPath As Object) As String
-            For Each sPart As String In CStr(If(sPath, "")).Split("\"c, "/"c).Reverse()
+        Public Function ExtractMasterCompanyName(sPath As String) As String
+            For Each sPart As String In If(sPath, "").Split("\"c, "/"c).Reverse()
                 If sPart.ToLower().EndsWith(" daldarix") Then Return sPart.Substring(0, sPart.Length - 9).Trim()
             Next
             Return ""
@@ -441,12 +441,12 @@ Namespace Global
 
         ' ---------------------------------------------------------------- files (failures are logged, never thrown)
 
-        Public Function CopyFile(sSource As Object, sTarget As Object) As Boolean
+        Public Function CopyFile(sSource As String, sTarget As String) As Boolean
             Try
-                File.Copy(CStr(sSource), CStr(sTarget), True)
+                File.Copy(sSource, sTarget, True)
                 Return True
             Catch ex As Exception
-                logtofile("CopyFile " & CStr(sSource) & " -> " & CStr(sTarget) & ": " & ex.Message)
+                logtofile("CopyFile " & sSource & " -> " & sTarget & ": " & ex.Message)
                 Return False
             End Try
         End Function
@@ -496,11 +496,11 @@ Namespace Global
             End Try
         End Function
 
-        Public Sub WriteCompleteFile(sFile As Object, sText As Object)
+        Public Sub WriteCompleteFile(sFile As String, sText As String)
             Try
-                File.WriteAllText(CStr(sFile), CStr(If(sText, "")))
+                File.WriteAllText(sFile, If(sText, ""))
             Catch ex As Exception
-                logtofile("WriteCompleteFile " & CStr(sFile) & ": " & ex.Message)
+                logtofile("WriteCompleteFile " & sFile & ": " & ex.Message)
             End Try
         End Sub
 
@@ -512,12 +512,12 @@ Namespace Global
             End Try
         End Sub
 
-        Public Function ReadAllLines(sFile As Object) As List(Of String)
+        Public Function ReadAllLines(sFile As String) As List(Of String)
             Try
-                If Not File.Exists(CStr(sFile)) Then Return New List(Of String)
-                Return File.ReadAllLines(CStr(sFile)).ToList()
+                If Not File.Exists(sFile) Then Return New List(Of String)
+                Return File.ReadAllLines(sFile).ToList()
             Catch ex As Exception
-                logtofile("ReadAllLines " & CStr(sFile) & ": " & ex.Message)
+                logtofile("ReadAllLines " & sFile & ": " & ex.Message)
                 Return New List(Of String)
             End Try
         End Function
@@ -527,9 +527,9 @@ Namespace Global
             Return New FileInfo(sFile).Length
         End Function
 
-        Public Function GetFileCount(sFolder As Object, sPattern As String) As Integer
-            If Not Directory.Exists(CStr(sFolder)) Then Return 0
-            Return Directory.GetFiles(CStr(sFolder), sPattern).Length
+        Public Function GetFileCount(sFolder As String, sPattern As String) As Integer
+            If Not Directory.Exists(sFolder) Then Return 0
+            Return Directory.GetFiles(sFolder, sPattern).Length
         End Function
 
         ' The sum of the file's bytes.
@@ -560,10 +560,10 @@ Namespace Global
         ' ---------------------------------------------------------------- processes
 
         ' Starts a program (a .exe through mono when not on Windows); the fifth argument is False at every caller.
-        Public Sub StartNewApp(sApp As Object, sParams As String, bWait As Boolean, bHidden As Boolean, bOther As Boolean)
-            Dim psi As New ProcessStartInfo(CStr(sApp), sParams)
+        Public Sub StartNewApp(sApp As String, sParams As String, bWait As Boolean, bHidden As Boolean, bOther As Boolean)
+            Dim psi As New ProcessStartInfo(sApp, sParams)
             If Environment.OSVersion.Platform = PlatformID.Unix OrElse Environment.OSVersion.Platform = PlatformID.MacOSX Then
-                Dim sExe As String = CStr(sApp).Replace("\"c, "/"c)
+                Dim sExe As String = sApp.Replace("\"c, "/"c)
                 psi.FileName = sExe
                 If sExe.ToLower().EndsWith(".exe") Then
                     psi.FileName = "mono"
@@ -579,7 +579,7 @@ Namespace Global
                     If bWait Then p.WaitForExit()
                 End Using
             Catch ex As Exception
-                logtofile("StartNewApp " & CStr(sApp) & " " & sParams & ": " & ex.Message)
+                logtofile("StartNewApp " & sApp & " " & sParams & ": " & ex.Message)
             End Try
         End Sub
 
